@@ -34,7 +34,7 @@ Public Class ArtPVHoReCaArtComposto
     ''' <summary>
     ''' This is read only when CodTipoEntitaAnag is Variante.
     ''' </summary>
-    Public CodTipoVariante As HoReCaTipoVar
+    Public CodTipoVariante As Articoli.HoReCaTipoVar
 
     ''' <summary>
     ''' Assegna valori di default alla struttura
@@ -51,7 +51,7 @@ Public Class ArtPVHoReCaArtComposto
 
       CodArt = String.Empty
       DescrArt = String.Empty
-      CodTipoVariante = HoReCaTipoVar.Nessuno
+      CodTipoVariante = Articoli.HoReCaTipoVar.Nessuno
     End Sub
   End Structure
 

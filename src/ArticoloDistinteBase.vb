@@ -1,6 +1,6 @@
 Imports TPCommonDB
 Imports TPCommonDB.MSSqlServer
-Imports ZenraVia.Articoli.TipoVendArt
+Imports ZenraVia.Articoli.Articoli
 Public Class ArticoloDistinteBase
     Implements IDisposable
 

@@ -339,7 +339,7 @@ Public Class LogicaGestArt
                         ' In the local cluster, an accepted article whose base price moved gets a
                         ' shelf label queued and keeps its state. If only tiers 2 to 5 moved it is
                         ' marked Variato instead.
-                        If Art.CodStato = Articoli.CodStato.Accettato Then
+                        If Art.CodStato = Articoli.CodStato.Nessuno Then
 
                             If VarPrezziVendBaseAbbass OrElse VarPrezziVendBaseAument Then
                                 dbEtichetteCodaStampa.SetFlagEtichettaScaffale(Art.ID, 0, False, False, False, False, VarPrezziVendBaseAbbass, VarPrezziVendBaseAument, False, Nothing, False)
@@ -354,7 +354,7 @@ Public Class LogicaGestArt
 
                         ' In other clusters any applied change marks an accepted article as
                         ' Variato. No label is queued.
-                        If Art.CodStato = Articoli.CodStato.Accettato Then
+                        If Art.CodStato = Articoli.CodStato.Nessuno Then
                             Art.CodStato = Articoli.CodStato.Variato
                             dbAnag.UpdItem(Art)
                         End If
@@ -481,7 +481,7 @@ Public Class LogicaGestArt
                 ' Only accepted members whose base VAT-inclusive price actually changed are marked
                 ' Variato and queued for a label. The comparison is against that member's previous
                 ' price.
-                If Articolo_grp.CodStato = Articoli.CodStato.Accettato AndAlso
+                If Articolo_grp.CodStato = Articoli.CodStato.Nessuno AndAlso
                     Not Articolo_PrezzoVendCluster.PrezzoVendIvato = Articolo_PrezzoVendCluster_grp.PrezzoVendIvato Then
 
                     Articolo_grp.CodStato = Articoli.CodStato.Variato
@@ -979,7 +979,7 @@ Public Class LogicaGestArt
                             ' Nel caso di salvataggio solo del prezzo di acquisto i prezzi di vendita rimangono invariati. Quindi non c'è bisogno di verificare
                             If Not SalvaSoloPrezzoAcq Then
                                 Art = dbAnag.GetItem(ArtPrzVendClu.IDArt)
-                                If Art.CodStato = Articoli.CodStato.Accettato AndAlso Not ArtPrzVendClu.PrezzoVendIvato = ArtPrzVendCluOld.PrezzoVendIvato Then
+                                If Art.CodStato = Articoli.CodStato.Nessuno AndAlso Not ArtPrzVendClu.PrezzoVendIvato = ArtPrzVendCluOld.PrezzoVendIvato Then
                                     Art.CodStato = Articoli.CodStato.Variato
                                     dbAnag.UpdItem(Art)
                                 End If
@@ -1032,7 +1032,7 @@ Public Class LogicaGestArt
                                     End If
 
                                     ' Aggiornamento Stato Articolo
-                                    If Art.CodStato = Articoli.CodStato.Accettato AndAlso
+                                    If Art.CodStato = Articoli.CodStato.Nessuno AndAlso
                                         Not ArtCodCassa.Prezzo = ArtPrzVendCluOld.PrezzoVendIvato Then
 
                                         Art.CodStato = Articoli.CodStato.Variato
@@ -1427,7 +1427,7 @@ Public Class LogicaGestArt
                 Articolo_grp = dbAnag.GetItem(Articolo_PrezzoVendCluster.IDArt)
                 ' Only a change in the base VAT-inclusive price moves an accepted article to
                 ' Variato. Changes in tiers 2 to 5 alone do not.
-                If Articolo_grp.CodStato = Articoli.CodStato.Accettato AndAlso
+                If Articolo_grp.CodStato = Articoli.CodStato.Nessuno AndAlso
                     Not Articolo_PrezzoVendCluster.PrezzoVendIvato = OldArticolo_PrezzoVendCluster.PrezzoVendIvato Then
                     Articolo_grp.CodStato = Articoli.CodStato.Variato
                     dbAnag.UpdItem(Articolo_grp)

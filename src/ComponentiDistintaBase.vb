@@ -1,0 +1,7 @@
+Public Class ComponentiDistintaBase
+
+    Public Enum Tipo As Short
+        Articolo = 1
+    End Enum
+
+End Class
