@@ -1,5 +1,8 @@
 Imports System.Data.SqlClient
 
+' The tests share one database, and some change every article's state: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' The settings of stubs/start-database.sh, and the data a test inserts itself.
 Public Module TestDatabase
 
@@ -29,6 +32,44 @@ Public Module TestDatabase
     ''' <summary>A code no other test uses.</summary>
     Public Function NewCode(Optional ByVal Prefix As String = "T") As String
         Return Prefix & Guid.NewGuid().ToString("N").Substring(0, 12).ToUpperInvariant()
+    End Function
+
+End Module
+
+' Articles and lookup rows the tests build on.
+Public Module TestData
+
+    ''' <summary>Inserts a row into a lookup table with a new code and returns its ID.</summary>
+    Public Function Lookup(ByVal Table As String, ByVal IDColumn As String, Optional ByVal Extra As String = "", Optional ByVal ExtraValues As String = "") As Integer
+        Dim code = NewCode("L")
+        Sql(String.Format("INSERT INTO {0} (Codice, Descrizione{1}) VALUES ('{2}', 'Descr {2}'{3})", Table, Extra, code, ExtraValues))
+        Return CInt(Sql(String.Format("SELECT {0} FROM {1} WHERE Codice = '{2}'", IDColumn, Table, code)))
+    End Function
+
+    ''' <summary>A complete new article, not yet saved.</summary>
+    Public Function NewArticle(Optional ByVal Descrizione As String = "Articolo di prova") As Articoli.Articolo
+        Dim a As New Articoli.Articolo
+        a.SetDefault()
+        a.Codice = NewCode("A")
+        a.Descrizione = Descrizione
+        a.DescrBreve = Descrizione
+        a.IDUnitaMisuraConf = Lookup("UnitaMisura", "IDUnitaMisura", ", Sigla", ", 'PZ'")
+        a.IDAliquotaIVA = Lookup("AliquotaIVA", "IDAliquotaIVA", ", Aliquota", ", 22")
+        a.IDRepartoCassa = Lookup("RepartoCassa", "IDRepartoCassa")
+        Return a
+    End Function
+
+    ''' <summary>Saves a new article with Articoli.AddItem and returns it as saved.</summary>
+    Public Function AddArticle(Optional ByVal Descrizione As String = "Articolo di prova") As Articoli.Articolo
+        Dim a = NewArticle(Descrizione)
+        Using db As New Articoli(Params())
+            db.AddItem(a)
+        End Using
+        Return a
+    End Function
+
+    Public Function ArticleState(ByVal IDArt As Integer) As Object
+        Return Sql("SELECT CodStato FROM Articolo WHERE IDArt = " & IDArt)
     End Function
 
 End Module

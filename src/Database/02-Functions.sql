@@ -22,4 +22,26 @@ BEGIN
     RETURN IF(pRicevuto = 0 AND pAttuale = 0, 1, pRicevuto);
 END//
 
+-- The next number of a HoReCa variant article (HoReCaCodTipoArt 999).
+CREATE FUNCTION ufnProssimoCodiceVariante() RETURNS SMALLINT
+READS SQL DATA
+BEGIN
+    RETURN 1 + COALESCE((SELECT MAX(a.HoReCaCodiceVariante) FROM Articolo a WHERE a.HoReCaCodTipoArt = 999), 0);
+END//
+
+-- A flag typed BOOL, so that clients read computed flags as booleans.
+CREATE FUNCTION ufnBool(pValore INT) RETURNS BOOL
+DETERMINISTIC
+BEGIN
+    RETURN COALESCE(pValore, 0) <> 0;
+END//
+
+-- The newest bill-of-materials association of an article (bills of materials are not kept per store,
+-- so IDPV is not used); 0 when it has none.
+CREATE FUNCTION ufnGetIDUltimoAbbinamentoArticoloCombDistintaBase(IDPV INT, IDArt INT) RETURNS INT
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT MAX(d.IDArtDistintaBase) FROM Articolo_DistintaBase d WHERE d.IDArt = IDArt), 0);
+END//
+
 DELIMITER ;

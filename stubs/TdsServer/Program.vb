@@ -23,6 +23,8 @@ Module Program
         csb.Password = Setting("ZV_DB_PASSWORD", "zenravia")
         csb.SslMode = MySqlSslMode.None
         csb.AllowUserVariables = True
+        ' The server runs with NO_BACKSLASH_ESCAPES, so that a backslash in a string is a plain character, as in T-SQL.
+        csb.NoBackslashEscapes = True
         csb.Pooling = False
 
         Dim listener As New TcpListener(IPAddress.Loopback, CInt(Setting("ZV_TDS_PORT", "14330")))

@@ -1,0 +1,137 @@
+-- ZenraVia.Articoli database, MariaDB dialect: views, loaded after the functions.
+-- Lookups are LEFT JOINs with COALESCE: text '', numbers 0, IDs -1, dates 1900-01-01.
+
+-- The articles each offer line covers: 1 a till code's article, 2 an article, 3 a group, 4 a till department.
+CREATE VIEW viewOffertaDettaglio_Articoli AS
+SELECT d.IDOffertaDettaglio, d.IDOffertaTestata, c.IDArt
+FROM OffertaDettaglio d JOIN Articolo_CodiciCassa c ON c.IDArtCodCassa = d.IDEntitaAnag
+WHERE d.CodTipoEntitaAnag = 1
+UNION ALL
+SELECT d.IDOffertaDettaglio, d.IDOffertaTestata, a.IDArt
+FROM OffertaDettaglio d JOIN Articolo a ON a.IDArt = d.IDEntitaAnag
+WHERE d.CodTipoEntitaAnag = 2
+UNION ALL
+SELECT d.IDOffertaDettaglio, d.IDOffertaTestata, a.IDArt
+FROM OffertaDettaglio d JOIN Articolo a ON a.IDGruppoArt = d.IDEntitaAnag
+WHERE d.CodTipoEntitaAnag = 3 AND d.IDEntitaAnag <> -1
+UNION ALL
+SELECT d.IDOffertaDettaglio, d.IDOffertaTestata, a.IDArt
+FROM OffertaDettaglio d JOIN Articolo a ON a.IDRepartoCassa = d.IDEntitaAnag
+WHERE d.CodTipoEntitaAnag = 4 AND d.IDEntitaAnag <> -1;
+
+-- The same rows, with the header's cluster, for the lines in force today.
+CREATE VIEW viewOffertaDettaglio_ArticoliAttivi AS
+SELECT o.IDOffertaDettaglio, o.IDOffertaTestata, o.IDArt, t.IDClusterPrezzi
+FROM viewOffertaDettaglio_Articoli o
+JOIN OffertaTestata t ON t.IDOffertaTestata = o.IDOffertaTestata
+JOIN OffertaDettaglio d ON d.IDOffertaDettaglio = o.IDOffertaDettaglio
+WHERE t.CodStato IN (2, 3)
+  AND CURDATE() BETWEEN DATE(t.DataInizio) AND DATE(t.DataFine)
+  AND (t.CodGGAttivazione & (1 << WEEKDAY(CURDATE()))) <> 0
+  AND d.CodStato NOT IN (2, 3)
+  AND (d.DataInizio = '1900-01-01' OR CURDATE() BETWEEN DATE(d.DataInizio) AND DATE(d.DataFine));
+
+CREATE VIEW viewArticolo AS
+SELECT a.*,
+    ufnBool(EXISTS (SELECT 1 FROM viewOffertaDettaglio_ArticoliAttivi x WHERE x.IDArt = a.IDArt)) AS FLInOfferta,
+    COALESCE(rc.Codice, '') AS CodRepartoCassa, COALESCE(rc.Descrizione, '') AS DescrRepartoCassa,
+    COALESCE(cat.Codice, '') AS CodCategoria, COALESCE(cat.Descrizione, '') AS DescrCategoria,
+    COALESCE(cl.Codice, '') AS CodClasse, COALESCE(cl.Descrizione, '') AS DescrClasse,
+    COALESCE(scl.Codice, '') AS CodSottoClasse, COALESCE(scl.Descrizione, '') AS DescrSottoClasse,
+    COALESCE(umc.Codice, '') AS CodUnitaMisuraConf, COALESCE(umc.Sigla, '') AS UnitaMisuraConf,
+    COALESCE(uma.Codice, '') AS CodUnitaMisuraAcq,
+    COALESCE(iva.Aliquota, CAST(0 AS DECIMAL(5,2))) AS AliquotaIVA,
+    ufnDecodifica('StatoAnagrafica', a.CodStato) AS DescrStato,
+    COALESCE((SELECT c.Codice FROM Articolo_CodiciCassa c WHERE c.IDArt = a.IDArt AND c.CodTipo IN (1, 3, 4, 5, 6)
+              ORDER BY c.DataInserimento DESC, c.IDArtCodCassa DESC LIMIT 1), '') AS UltimoCodiceCassa,
+    COALESCE((SELECT MAX(c.DataUltimaVendita) FROM Articolo_CodiciCassa c WHERE c.IDArt = a.IDArt),
+             CAST('1900-01-01' AS DATETIME)) AS DataUltimaVenditaCasse,
+    ufnBool(EXISTS (SELECT 1 FROM Articolo_DistintaBase db WHERE db.IDArt = a.IDArt)
+            OR EXISTS (SELECT 1 FROM Articolo_DistintaBaseVend dv WHERE dv.IDArt = a.IDArt)) AS HasDiBa,
+    CAST(0 AS DECIMAL(18,3)) AS QtaGiacenza,
+    CAST(0 AS DECIMAL(18,3)) AS QtaMisuraGiacenza
+FROM Articolo a
+LEFT JOIN RepartoCassa rc ON rc.IDRepartoCassa = a.IDRepartoCassa
+LEFT JOIN Categoria cat ON cat.IDCategoria = a.IDCategoria
+LEFT JOIN Classe cl ON cl.IDClasse = a.IDClasse
+LEFT JOIN SottoClasse scl ON scl.IDSottoClasse = a.IDSottoClasse
+LEFT JOIN UnitaMisura umc ON umc.IDUnitaMisura = a.IDUnitaMisuraConf
+LEFT JOIN UnitaMisura uma ON uma.IDUnitaMisura = a.IDUnitaMisuraAcq
+LEFT JOIN AliquotaIVA iva ON iva.IDAliquotaIVA = a.IDAliquotaIVA;
+
+-- Selection list of articles, with the prices of the default cluster.
+CREATE VIEW viewElencoArticoli AS
+SELECT v.IDArt, v.Codice, v.Descrizione, v.DescrBreve, v.CodStato, v.DescrStato, v.CodTipoVendArt,
+    v.HoReCaCodTipoArt, v.EComm_FLAttivo, v.FLInOfferta,
+    v.IDGruppoArt, COALESCE(g.Codice, '') AS CodGruppoArticoli, COALESCE(g.Descrizione, '') AS DescrGruppoArticoli,
+    v.IDCategoria, v.CodCategoria, v.DescrCategoria, v.IDClasse, v.CodClasse, v.DescrClasse,
+    v.IDSottoClasse, v.CodSottoClasse, v.DescrSottoClasse, v.IDRepartoCassa, v.CodRepartoCassa, v.DescrRepartoCassa,
+    v.IDAliquotaIVA, COALESCE(iva.Codice, '') AS CodAliquotaIVA, v.AliquotaIVA,
+    v.IDUnitaMisuraConf, v.CodUnitaMisuraConf AS CodUnitaMisura, v.UnitaMisuraConf,
+    v.IDUnitaMisuraAcq, v.CodUnitaMisuraAcq, COALESCE(uma.Sigla, '') AS UnitaMisuraAcq,
+    v.IDProduttore, COALESCE(pr.Codice, '') AS CodProduttore, COALESCE(pr.Descrizione, '') AS DescrProduttore,
+    COALESCE(pv.Codice, '') AS CodProvenienza, COALESCE(cmp.Codice, '') AS CodComposizione,
+    v.UltimoCodiceCassa AS CodiceCassa,
+    COALESCE(ls.Codice, '') AS CodiceLayoutEtichettaStandard,
+    COALESCE(lo.Codice, '') AS CodiceLayoutEtichettaOfferta,
+    COALESCE(lp.Codice, '') AS CodiceLayoutEtichettaProdotto,
+    COALESCE(p.PrezzoAcq, 0) AS PrezzoAcq,
+    COALESCE(p.PrezzoVend, 0) AS PrezzoVend, COALESCE(p.PrezzoVend2, 0) AS PrezzoVend2,
+    COALESCE(p.PrezzoVend3, 0) AS PrezzoVend3, COALESCE(p.PrezzoVend4, 0) AS PrezzoVend4,
+    COALESCE(p.PrezzoVend5, 0) AS PrezzoVend5,
+    COALESCE(p.PrezzoVendIvato, 0) AS PrezzoVendIvato, COALESCE(p.PrezzoVendIvato2, 0) AS PrezzoVendIvato2,
+    COALESCE(p.PrezzoVendIvato3, 0) AS PrezzoVendIvato3, COALESCE(p.PrezzoVendIvato4, 0) AS PrezzoVendIvato4,
+    COALESCE(p.PrezzoVendIvato5, 0) AS PrezzoVendIvato5,
+    COALESCE(p.CodStatoAssortimento, 0) AS CodStatoAssortimento
+FROM viewArticolo v
+LEFT JOIN GruppoArticoli g ON g.IDGruppoArt = v.IDGruppoArt
+LEFT JOIN AliquotaIVA iva ON iva.IDAliquotaIVA = v.IDAliquotaIVA
+LEFT JOIN UnitaMisura uma ON uma.IDUnitaMisura = v.IDUnitaMisuraAcq
+LEFT JOIN Produttore pr ON pr.IDProduttore = v.IDProduttore
+LEFT JOIN Provenienza pv ON pv.IDProvenienza = v.IDProvenienza
+LEFT JOIN Composizione cmp ON cmp.IDComposizione = v.IDComposizione
+LEFT JOIN LayoutEtichetta ls ON ls.IDLayoutEtichetta = v.IDLayoutEtichettaStandard
+LEFT JOIN LayoutEtichetta lo ON lo.IDLayoutEtichetta = v.IDLayoutEtichettaOfferta
+LEFT JOIN LayoutEtichetta lp ON lp.IDLayoutEtichetta = v.IDLayoutEtichettaProdotto
+LEFT JOIN ClusterPrezzi cd ON cd.FLDefault = 1
+LEFT JOIN Articolo_PrezzoVendCluster p ON p.IDArt = v.IDArt AND p.IDClusterPrezzi = cd.IDClusterPrezzi;
+
+-- The articles covered by lines of offers with a change to send to the stores.
+CREATE VIEW viewArticolo_VariazioniOfferte AS
+SELECT o.IDOffertaDettaglio, o.IDOffertaTestata, t.CodStato AS CodStatoOfferta, v.*
+FROM viewOffertaDettaglio_Articoli o
+JOIN OffertaTestata t ON t.IDOffertaTestata = o.IDOffertaTestata
+JOIN viewArticolo v ON v.IDArt = o.IDArt
+WHERE t.CodStato IN (1, 3, 4);
+
+-- The stores of each offer.
+CREATE VIEW viewOffertaTestata_PuntiVendita AS
+SELECT t.IDOffertaTestata, p.IDPV
+FROM OffertaTestata t
+JOIN PuntoVendita p ON FIND_IN_SET(CAST(p.IDPV AS CHAR), REPLACE(REPLACE(t.IDPVAttivazione, ' ', ''), '|', ',')) > 0;
+
+CREATE VIEW viewArticolo_PuntoVendita_HoReCa AS
+SELECT h.*,
+    a.Codice AS CodArt, a.CodStato AS CodStatoArt,
+    COALESCE(pv.Codice, '') AS CodPV, COALESCE(pv.Descrizione, '') AS DescrPV,
+    COALESCE(r.Codice, '') AS HoReCaCodReparto, COALESCE(r.Descrizione, '') AS HoReCaDescrReparto,
+    COALESCE(c1.Codice, '') AS HoReCaCodCentroPrep, COALESCE(c1.Descrizione, '') AS HoReCaDescrCentroPrep,
+    COALESCE(c2.Codice, '') AS HoReCaCodCentroPrep2, COALESCE(c2.Descrizione, '') AS HoReCaDescrCentroPrep2,
+    ufnDecodifica('TipoCalcoloPrzArtCombinazione', h.CodTipoCalcoloPrezzoArtCombinazione) AS DecrTipoCalcoloPrezzoArtCombinazione,
+    COALESCE(p.CodStatoAssortimento, 0) AS CodStatoAssortimento
+FROM Articolo_PuntoVendita_HoReCa h
+JOIN Articolo a ON a.IDArt = h.IDArt
+LEFT JOIN PuntoVendita pv ON pv.IDPV = h.IDPV
+LEFT JOIN HoReCaReparto r ON r.IDHoReCaReparto = h.IDHoReCaReparto
+LEFT JOIN HoReCaCentroPrep c1 ON c1.IDHoReCaCentroPrep = h.IDHoReCaCentroPrep
+LEFT JOIN HoReCaCentroPrep c2 ON c2.IDHoReCaCentroPrep = h.IDHoReCaCentroPrep2
+LEFT JOIN Articolo_PrezzoVendCluster p ON p.IDArt = h.IDArt AND p.IDClusterPrezzi = pv.IDClusterPrezzi;
+
+CREATE VIEW viewArticolo_ECommImg AS
+SELECT e.*, COALESCE(a.Codice, '') AS CodArt
+FROM Articolo_ECommImg e
+LEFT JOIN Articolo a ON a.IDArt = e.IDArt;
+
+CREATE VIEW viewArticolo_InfornazioniEtichettaProdotto AS
+SELECT i.*, ufnDecodifica('InfoEtichettaProdotto', i.Codice) AS Descrizione
+FROM Articolo_InfornazioniEtichettaProdotto i;
