@@ -474,7 +474,7 @@ Public Class ArticoloCodiciBilancia
             ItemRow.Item(TableField_Nota) = .Nota
             ' The timestamp is not carried into the row, so an item built back from it by
             ' DataRow2Item has no timestamp.
-            ItemRow.Item(TableField_TimeStampCol) = Nothing
+            ItemRow.Item(TableField_TimeStampCol) = DBNull.Value
 
             ' The lookup filter compares Codice with the enum's number. For example,
             ' VenditaCorpo gives the filter "Codice = 2".
@@ -507,6 +507,7 @@ Public Class ArticoloCodiciBilancia
         DataRow2Item.SetDefault()
         With DataRow2Item
             .ID = CInt(ItemRow.Item(TableField_ID))
+            .IDArt = CInt(ItemRow.Item(TableField_IDArt))
             .IDArtCodCassa = CInt(ItemRow.Item(TableField_IDArtCodCassa))
             .CodStato = CInt(ItemRow.Item(TableField_CodStato))
             .IDBancoBilancia = CInt(ItemRow.Item(TableField_IDBancoBilancia))

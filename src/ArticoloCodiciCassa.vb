@@ -857,7 +857,7 @@ Public Class ArticoloCodiciCassa
       Throw New ArgumentException("Parametro non valorizzato correttamente.", "Prefisso")
     End If
 
-    If Not Lunghezza.Equals(8) AndAlso Not Lunghezza.Equals(13) Then
+    If Not Lunghezza.Equals(CByte(8)) AndAlso Not Lunghezza.Equals(CByte(13)) Then
       Throw New ArgumentException("La lunghezza del codice deve essere 8 o 13", "Lunghezza")
     End If
 

@@ -73,3 +73,41 @@ Public Module TestData
     End Function
 
 End Module
+
+' Codes, prices and offers the tests build on.
+Public Module TestData2
+
+    ''' <summary>Codes and descriptions of a domain of Decodifica, as callers load their lookup tables.</summary>
+    Public Function LookupTable(ByVal Dominio As String) As DataTable
+        Using conn As SqlConnection = New TPCommonDB.MSSqlServer().OpenDBConn(Params())
+            Return New TPCommonDB.MSSqlServer().GetDataTable("SELECT Codice, Descrizione FROM Decodifica WHERE Dominio = '" & Dominio & "'", conn, "Codice")
+        End Using
+    End Function
+
+    Public Function DefaultCluster() As Integer
+        Return CInt(Sql("SELECT IDClusterPrezzi FROM ClusterPrezzi WHERE FLDefault = 1"))
+    End Function
+
+    ''' <summary>A till code of the article, saved with ArticoloCodiciCassa.AddItem.</summary>
+    Public Function AddCodiceCassa(ByVal IDArt As Integer, Optional ByVal Codice As String = Nothing, Optional ByVal Tipo As ArticoloCodiciCassa.Tipo = ArticoloCodiciCassa.Tipo.ALFANUM) As ArticoloCodiciCassa.ArticoloCodiceCassa
+        Dim c As New ArticoloCodiciCassa.ArticoloCodiceCassa
+        c.SetDefault()
+        c.IDArt = IDArt
+        c.Codice = If(Codice, NewCode("C"))
+        c.CodTipo = Tipo
+        Using db As New ArticoloCodiciCassa(Params())
+            db.AddItem(c)
+        End Using
+        Return c
+    End Function
+
+    ''' <summary>An offer header in the given state, in force today in the default cluster, with one line.</summary>
+    Public Function AddOfferLine(ByVal CodStato As Integer, ByVal CodTipoEntitaAnag As Integer, ByVal IDEntitaAnag As Integer, Optional ByVal PrezzoVend As Decimal = 0) As Integer
+        Dim code = NewCode("O")
+        Sql(String.Format("INSERT INTO OffertaTestata (Codice, Descrizione, CodStato, IDClusterPrezzi, DataInizio, DataFine) VALUES ('{0}', 'Offerta {0}', {1}, {2}, CURDATE() - INTERVAL 1 DAY, CURDATE() + INTERVAL 1 DAY)", code, CodStato, DefaultCluster()))
+        Dim offer = CInt(Sql(String.Format("SELECT IDOffertaTestata FROM OffertaTestata WHERE Codice = '{0}'", code)))
+        Sql(String.Format(Globalization.CultureInfo.InvariantCulture, "INSERT INTO OffertaDettaglio (IDOffertaTestata, CodStato, CodTipoEntitaAnag, IDEntitaAnag, PrezzoVend) VALUES ({0}, 0, {1}, {2}, {3})", offer, CodTipoEntitaAnag, IDEntitaAnag, PrezzoVend))
+        Return offer
+    End Function
+
+End Module

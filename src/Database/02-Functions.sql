@@ -44,4 +44,57 @@ BEGIN
     RETURN COALESCE((SELECT MAX(d.IDArtDistintaBase) FROM Articolo_DistintaBase d WHERE d.IDArt = IDArt), 0);
 END//
 
+-- VAT-inclusive tier-1 price of an article in the default cluster; 0 when none.
+CREATE FUNCTION ufnPrezzoVendIvatoDefault(pIDArt INT) RETURNS DECIMAL(18,4)
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT p.PrezzoVendIvato FROM Articolo_PrezzoVendCluster p
+                     JOIN ClusterPrezzi c ON c.IDClusterPrezzi = p.IDClusterPrezzi AND c.FLDefault = 1
+                     WHERE p.IDArt = pIDArt LIMIT 1), 0);
+END//
+
+-- The lowest-ID offer line in force today that covers an article; -1 when none.
+CREATE FUNCTION ufnIDOffertaDettaglioAttiva(pIDArt INT) RETURNS INT
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT MIN(x.IDOffertaDettaglio) FROM viewOffertaDettaglio_ArticoliAttivi x WHERE x.IDArt = pIDArt), -1);
+END//
+
+-- The default label layout of a type (1 shelf, 2 offer, 3 product, 4 lot); -1 when none.
+CREATE FUNCTION ufnLayoutEtichettaDefault(pCodTipo INT) RETURNS INT
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT MIN(l.IDLayoutEtichetta) FROM LayoutEtichetta l WHERE l.CodTipo = pCodTipo AND l.FLDefault = 1), -1);
+END//
+
+-- Descriptions of the label reasons set ('1') in a label-reason mask, joined with ', '.
+CREATE FUNCTION ufnDescrCausaleEtichetta(pMaschera CHAR(20)) RETURNS VARCHAR(1000)
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT GROUP_CONCAT(d.Descrizione ORDER BY d.Codice SEPARATOR ', ') FROM Decodifica d
+                     WHERE d.Dominio = 'CausaleEtichetta' AND SUBSTRING(pMaschera, d.Codice, 1) = '1'), '');
+END//
+
+-- The newest purchase-price history row of an article in a cluster as ten fields joined with '|':
+-- PrezzoAcq, CostoAggVal, CostoAggPerc, ScontoVal, ScontoPerc, ScontoMerce, PrezzoAcqNetto, Ventilazioni,
+-- IDFornitore, CodArtForn; '' when there is none.
+CREATE FUNCTION ufnInfoPrezzoAcq(pIDClusterPrezzi INT, pIDArt INT) RETURNS VARCHAR(500)
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT CONCAT_WS('|', s.PrezzoAcq, s.CostoAggVal, s.CostoAggPerc, s.ScontoVal, s.ScontoPerc, s.ScontoMerce,
+                                      s.PrezzoAcqNetto, s.Ventilazioni, s.IDFornitore, s.CodArtForn)
+                     FROM Articolo_StoricoPrezziAcq s WHERE s.IDClusterPrezzi = pIDClusterPrezzi AND s.IDArt = pIDArt
+                     ORDER BY s.Data DESC LIMIT 1), '');
+END//
+
+-- The last purchase price of an article recorded for a store up to a day; 0 when none.
+CREATE FUNCTION ufnGetUltimoPrezzoAcq(IDPV INT, IDArt INT, Data DATE) RETURNS DECIMAL(18,4)
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT s.PrezzoAcqNetto FROM Articolo_StoricoPrezziAcq s
+                     JOIN PuntoVendita pv ON pv.IDClusterPrezzi = s.IDClusterPrezzi AND pv.IDPV = IDPV
+                     WHERE s.IDArt = IDArt AND s.Data < Data + INTERVAL 1 DAY
+                     ORDER BY s.Data DESC LIMIT 1), 0);
+END//
+
 DELIMITER ;

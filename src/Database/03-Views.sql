@@ -135,3 +135,129 @@ LEFT JOIN Articolo a ON a.IDArt = e.IDArt;
 CREATE VIEW viewArticolo_InfornazioniEtichettaProdotto AS
 SELECT i.*, ufnDecodifica('InfoEtichettaProdotto', i.Codice) AS Descrizione
 FROM Articolo_InfornazioniEtichettaProdotto i;
+
+-- ---------------------------------------------------------------------------------------------------
+-- Area 2: till codes, scale codes, cluster prices, label queue
+-- ---------------------------------------------------------------------------------------------------
+
+CREATE VIEW viewArticolo_CodiciCassa AS
+SELECT c.*,
+    ufnDecodifica('TipoCodiceCassa', c.CodTipo) AS DescrTipo,
+    ufnDecodifica('StatoAnagrafica', c.CodStato) AS DescrStato,
+    COALESCE(a.Descrizione, '') AS DescrArt, COALESCE(a.Codice, '') AS CodArt, COALESCE(a.CodStato, 0) AS CodStatoArt,
+    IF(c.DataUltimaVendita = '1900-01-01', '', DATE_FORMAT(c.DataUltimaVendita, '%d/%m/%Y')) AS DataUltimaVenditaTesto,
+    COALESCE(rf.Codice, '') AS CodRaccoltaFid,
+    COALESCE(rf.DataInizio, CAST('1900-01-01' AS DATETIME)) AS RaccoltaFidelity_DataInizio,
+    COALESCE(rf.DataFine, CAST('1900-01-01' AS DATETIME)) AS RaccoltaFidelity_DataFine,
+    COALESCE(ct.Codice, '') AS CodCategoriaTessFid,
+    COALESCE(ls.Codice, '') AS CodiceLayoutEtichettaStandard,
+    COALESCE(lo.Codice, '') AS CodiceLayoutEtichettaOfferta,
+    CAST(IF(c.Prezzo <> 0, c.Prezzo, ufnPrezzoVendIvatoDefault(c.IDArt) * c.NumPezzi) AS DECIMAL(18,4)) AS PrezzoVendPVLocale,
+    COALESCE((SELECT d.CodOffertaCassa FROM OffertaDettaglio d
+              WHERE d.IDOffertaDettaglio = ufnIDOffertaDettaglioAttiva(c.IDArt)), -1) AS CodOffertaCassa
+FROM Articolo_CodiciCassa c
+LEFT JOIN Articolo a ON a.IDArt = c.IDArt
+LEFT JOIN RaccoltaFid rf ON rf.IDRaccoltaFid = c.IDRaccoltaFid
+LEFT JOIN CategoriaTessFid ct ON ct.IDCategoriaTessFid = c.IDCategoriaTessFid
+LEFT JOIN LayoutEtichetta ls ON ls.IDLayoutEtichetta = c.IDLayoutEtichettaStandard
+LEFT JOIN LayoutEtichetta lo ON lo.IDLayoutEtichetta = c.IDLayoutEtichettaOfferta;
+
+-- Till codes touched by lines of offers with a change to send: a till-code line gives its own code,
+-- any other line every till code of each article it covers.
+CREATE VIEW viewArticolo_CodiciCassa_VariazioniOfferte AS
+SELECT d.IDOffertaDettaglio, d.IDOffertaTestata, v.*
+FROM OffertaDettaglio d
+JOIN OffertaTestata t ON t.IDOffertaTestata = d.IDOffertaTestata AND t.CodStato IN (1, 3, 4)
+JOIN viewArticolo_CodiciCassa v ON v.IDArtCodCassa = d.IDEntitaAnag
+WHERE d.CodTipoEntitaAnag = 1
+UNION ALL
+SELECT o.IDOffertaDettaglio, o.IDOffertaTestata, v.*
+FROM viewOffertaDettaglio_Articoli o
+JOIN OffertaTestata t ON t.IDOffertaTestata = o.IDOffertaTestata AND t.CodStato IN (1, 3, 4)
+JOIN OffertaDettaglio d ON d.IDOffertaDettaglio = o.IDOffertaDettaglio AND d.CodTipoEntitaAnag <> 1
+JOIN viewArticolo_CodiciCassa v ON v.IDArt = o.IDArt;
+
+CREATE VIEW viewArticolo_CodiciBilancia AS
+SELECT b.*,
+    ufnDecodifica('StatoAnagrafica', b.CodStato) AS DescrStato,
+    ufnDecodifica('TipoCodiceBilancia', b.CodTipo) AS DescrTipo,
+    COALESCE(bb.Numero, 0) AS NumBancoBilancia,
+    COALESCE(CONCAT(bb.Numero, ' - ', bb.Descrizione), '') AS DescrBancoBilancia,
+    COALESCE(c.Codice, '') AS ArtCodiceCassa,
+    COALESCE(a.Codice, '') AS CodArt, COALESCE(a.CodStato, 0) AS CodStatoArt
+FROM Articolo_CodiciBilancia b
+LEFT JOIN BancoBilancia bb ON bb.IDBancoBilancia = b.IDBancoBilancia
+LEFT JOIN Articolo_CodiciCassa c ON c.IDArtCodCassa = b.IDArtCodCassa
+LEFT JOIN Articolo a ON a.IDArt = b.IDArt;
+
+CREATE VIEW viewArticolo_CodiciBilancia_VariazioniOfferte AS
+SELECT o.IDOffertaDettaglio, o.IDOffertaTestata, v.*
+FROM viewOffertaDettaglio_Articoli o
+JOIN OffertaTestata t ON t.IDOffertaTestata = o.IDOffertaTestata AND t.CodStato IN (1, 3, 4)
+JOIN viewArticolo_CodiciBilancia v ON v.IDArt = o.IDArt;
+
+CREATE VIEW viewArticolo_PrezzoVendCluster AS
+SELECT p.*,
+    COALESCE(cl.Codice, '') AS Codice, COALESCE(cl.Descrizione, '') AS Descrizione, COALESCE(cl.FLDefault, ufnBool(0)) AS FLDefault,
+    COALESCE(a.Descrizione, '') AS DescrArt, COALESCE(a.Codice, '') AS CodArt, COALESCE(a.CodStato, 0) AS CodStatoArt,
+    COALESCE(iva.Aliquota, CAST(0 AS DECIMAL(5,2))) AS AliquotaIVA, COALESCE(iva.Codice, '') AS CodAliquotaIVA,
+    CAST(ROUND(p.PrezzoAcq * (1 + COALESCE(iva.Aliquota, 0) / 100), 4) AS DECIMAL(18,4)) AS PrezzoAcqIvato,
+    ufnInfoPrezzoAcq(p.IDClusterPrezzi, p.IDArt) AS InfoPrezzoAcq,
+    CAST((SELECT COUNT(*) FROM viewOffertaDettaglio_ArticoliAttivi x
+          WHERE x.IDArt = p.IDArt AND x.IDClusterPrezzi = p.IDClusterPrezzi) AS INT) AS OfferteAttive
+FROM Articolo_PrezzoVendCluster p
+LEFT JOIN ClusterPrezzi cl ON cl.IDClusterPrezzi = p.IDClusterPrezzi
+LEFT JOIN Articolo a ON a.IDArt = p.IDArt
+LEFT JOIN AliquotaIVA iva ON iva.IDAliquotaIVA = a.IDAliquotaIVA;
+
+-- For each line of an offer with a change to send, the price row of each article it covers, in the
+-- header's cluster.
+CREATE VIEW viewArticolo_PrezzoVendCluster_VariazioniOfferte AS
+SELECT o.IDOffertaDettaglio, o.IDOffertaTestata, v.*
+FROM viewOffertaDettaglio_Articoli o
+JOIN OffertaTestata t ON t.IDOffertaTestata = o.IDOffertaTestata AND t.CodStato IN (1, 3, 4)
+JOIN viewArticolo_PrezzoVendCluster v ON v.IDArt = o.IDArt AND v.IDClusterPrezzi = t.IDClusterPrezzi;
+
+-- The label print queue: (a) shelf labels of articles, (b) shelf labels of till codes, (c) product labels.
+CREATE VIEW viewArticolo_Etichette_CodaStampa AS
+SELECT q.*,
+    ufnBool(q.IDOffertaDettaglio <> -1) AS FLInOfferta,
+    COALESCE(l.CodTipo, 0) AS CodTipoLayoutEtichettaStampare,
+    COALESCE(l.Codice, '') AS CodLayoutEtichettaStampare,
+    COALESCE(l.Descrizione, '') AS DescrLayoutEtichettaStampare
+FROM (
+    SELECT a.IDArt, -1 AS IDArtCodCassa, -1 AS IDArtCodBilancia, ufnIDOffertaDettaglioAttiva(a.IDArt) AS IDOffertaDettaglio,
+        a.IDLayoutEtichettaStampare, CAST(a.NumEtichetteStampare AS INT) AS NumEtichetteStampare,
+        a.Codice, a.Descrizione, ufnBool(0) AS FLEtichettaCodiceCassa, ufnBool(0) AS FLEtichettaProdotto,
+        -1 AS IDLotto,
+        ufnPrezzoVendIvatoDefault(a.IDArt) AS PrezzoVendIvato,
+        a.CodCategoria, a.DescrCategoria, a.CodClasse, a.DescrClasse, a.CodSottoClasse, a.DescrSottoClasse,
+        a.CodRepartoCassa, a.DescrRepartoCassa, a.CodCausaleEtichetteStampare, a.EtichetteCodTerm, a.OrdEtichetteFlussoTerm,
+        ufnDescrCausaleEtichetta(a.CodCausaleEtichetteStampare) AS DescrCausaleEtichetteStampare
+    FROM viewArticolo a
+    WHERE a.IDLayoutEtichettaStampare <> -1 AND a.NumEtichetteStampare <> 0
+    UNION ALL
+    SELECT c.IDArt, c.IDArtCodCassa, -1, ufnIDOffertaDettaglioAttiva(c.IDArt),
+        c.IDLayoutEtichettaStampare, CAST(c.NumEtichetteStampare AS INT),
+        c.Codice, IF(TRIM(c.Descrizione) <> '', c.Descrizione, a.Descrizione), ufnBool(1), ufnBool(0),
+        -1,
+        CAST(IF(c.Prezzo <> 0, c.Prezzo, ufnPrezzoVendIvatoDefault(c.IDArt) * c.NumPezzi) AS DECIMAL(18,4)),
+        a.CodCategoria, a.DescrCategoria, a.CodClasse, a.DescrClasse, a.CodSottoClasse, a.DescrSottoClasse,
+        a.CodRepartoCassa, a.DescrRepartoCassa, a.CodCausaleEtichetteStampare, a.EtichetteCodTerm, a.OrdEtichetteFlussoTerm,
+        ufnDescrCausaleEtichetta(a.CodCausaleEtichetteStampare)
+    FROM Articolo_CodiciCassa c
+    JOIN viewArticolo a ON a.IDArt = c.IDArt
+    WHERE c.IDLayoutEtichettaStampare <> -1 AND c.NumEtichetteStampare <> 0
+    UNION ALL
+    SELECT a.IDArt, -1, -1, ufnIDOffertaDettaglioAttiva(a.IDArt),
+        a.IDLayoutEtichettaProdottoStampare, a.NumEtichetteProdottoStampare,
+        a.Codice, a.Descrizione, ufnBool(0), ufnBool(1),
+        a.IDLottoEtichettaProdottoStampare,
+        ufnPrezzoVendIvatoDefault(a.IDArt),
+        a.CodCategoria, a.DescrCategoria, a.CodClasse, a.DescrClasse, a.CodSottoClasse, a.DescrSottoClasse,
+        a.CodRepartoCassa, a.DescrRepartoCassa, a.CodCausaleEtichetteStampare, a.EtichetteCodTerm, a.OrdEtichetteFlussoTerm,
+        ufnDescrCausaleEtichetta(a.CodCausaleEtichetteStampare)
+    FROM viewArticolo a
+    WHERE a.IDLayoutEtichettaProdottoStampare <> -1 AND a.NumEtichetteProdottoStampare <> 0
+) q
+LEFT JOIN LayoutEtichetta l ON l.IDLayoutEtichetta = q.IDLayoutEtichettaStampare;

@@ -433,4 +433,396 @@ BEGIN
         TimeStampCol = VALUES(TimeStampCol);
 END//
 
+-- ---------------------------------------------------------------------------------------------------
+-- Area 2: till codes, scale codes, cluster prices, label queue
+-- ---------------------------------------------------------------------------------------------------
+
+CREATE PROCEDURE uspInsArtCodCassa(
+    IN IDArt INT, IN Codice VARCHAR(20), IN CodTipo TINYINT UNSIGNED, IN CodStato TINYINT UNSIGNED,
+    IN Descrizione VARCHAR(255), IN NumPezzi SMALLINT, IN Prezzo DECIMAL(18,4), IN ScontoVal DECIMAL(18,4),
+    IN ScontoPerc DECIMAL(18,4), IN IDLayoutEtichettaStandard INT, IN IDLayoutEtichettaOfferta INT,
+    IN NumEtichetteStandard TINYINT UNSIGNED, IN NumEtichetteOfferta TINYINT UNSIGNED, IN NumEtichetteStampare TINYINT UNSIGNED,
+    IN IDRaccoltaFid INT, IN IDCategoriaTessFid INT, IN CostoPunti INT, IN FLEtichettaScaffale BOOL, IN FLEtichettaProdotto BOOL,
+    OUT TimeStampCol BIGINT, OUT IDArtCodCassa INT)
+BEGIN
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Articolo_CodiciCassa c WHERE c.Codice = Codice),
+                    CONCAT('Articolo_CodiciCassa Codice ', Codice, ': codice gia'' utilizzato'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_CodiciCassa (IDArt, Codice, CodTipo, CodStato, Descrizione, NumPezzi, Prezzo, ScontoVal, ScontoPerc,
+        IDLayoutEtichettaStandard, IDLayoutEtichettaOfferta, NumEtichetteStandard, NumEtichetteOfferta, NumEtichetteStampare,
+        IDLayoutEtichettaStampare, IDRaccoltaFid, IDCategoriaTessFid, CostoPunti, FLEtichettaScaffale, FLEtichettaProdotto,
+        DataUltimaVendita, DataInserimento, TimeStampCol)
+    VALUES (IDArt, Codice, CodTipo, ufnCodStatoInserimento(CodStato), Descrizione, NumPezzi, Prezzo, ScontoVal, ScontoPerc,
+        IDLayoutEtichettaStandard, IDLayoutEtichettaOfferta, NumEtichetteStandard, NumEtichetteOfferta, NumEtichetteStampare,
+        -1, IDRaccoltaFid, IDCategoriaTessFid, CostoPunti, FLEtichettaScaffale, FLEtichettaProdotto,
+        '1900-01-01', NOW(3), TimeStampCol);
+    SET IDArtCodCassa = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdArtCodCassa(
+    IN IDArtCodCassa INT,
+    IN IDArt INT, IN Codice VARCHAR(20), IN CodTipo TINYINT UNSIGNED, IN CodStato TINYINT UNSIGNED,
+    IN Descrizione VARCHAR(255), IN NumPezzi SMALLINT, IN Prezzo DECIMAL(18,4), IN ScontoVal DECIMAL(18,4),
+    IN ScontoPerc DECIMAL(18,4), IN IDLayoutEtichettaStandard INT, IN IDLayoutEtichettaOfferta INT,
+    IN NumEtichetteStandard TINYINT UNSIGNED, IN NumEtichetteOfferta TINYINT UNSIGNED, IN NumEtichetteStampare TINYINT UNSIGNED,
+    IN IDRaccoltaFid INT, IN IDCategoriaTessFid INT, IN CostoPunti INT, IN FLEtichettaScaffale BOOL, IN FLEtichettaProdotto BOOL,
+    IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE vStato TINYINT UNSIGNED;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT c.TimeStampCol, c.CodStato INTO vVersione, vStato FROM Articolo_CodiciCassa c WHERE c.IDArtCodCassa = IDArtCodCassa FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_CodiciCassa', CONCAT('IDArtCodCassa ', IDArtCodCassa), vVersione, OriginalTimeStampCol);
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Articolo_CodiciCassa c WHERE c.Codice = Codice AND c.IDArtCodCassa <> IDArtCodCassa),
+                    CONCAT('Articolo_CodiciCassa Codice ', Codice, ': codice gia'' utilizzato'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    -- NumEtichetteStampare belongs to the label queue and is left as it is.
+    UPDATE Articolo_CodiciCassa c SET c.IDArt = IDArt, c.Codice = Codice, c.CodTipo = CodTipo,
+        c.CodStato = ufnCodStatoAggiornamento(CodStato, vStato), c.Descrizione = Descrizione, c.NumPezzi = NumPezzi,
+        c.Prezzo = Prezzo, c.ScontoVal = ScontoVal, c.ScontoPerc = ScontoPerc,
+        c.IDLayoutEtichettaStandard = IDLayoutEtichettaStandard, c.IDLayoutEtichettaOfferta = IDLayoutEtichettaOfferta,
+        c.NumEtichetteStandard = NumEtichetteStandard, c.NumEtichetteOfferta = NumEtichetteOfferta,
+        c.IDRaccoltaFid = IDRaccoltaFid, c.IDCategoriaTessFid = IDCategoriaTessFid, c.CostoPunti = CostoPunti,
+        c.FLEtichettaScaffale = FLEtichettaScaffale, c.FLEtichettaProdotto = FLEtichettaProdotto, c.TimeStampCol = TimeStampCol
+    WHERE c.IDArtCodCassa = IDArtCodCassa;
+    COMMIT;
+END//
+
+-- Delete rule: a code never sent (state 4) goes at once; any other gets state 2.
+CREATE PROCEDURE uspDelArtCodCassa(IN IDArtCodCassa INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE vStato TINYINT UNSIGNED;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT c.TimeStampCol, c.CodStato INTO vVersione, vStato FROM Articolo_CodiciCassa c WHERE c.IDArtCodCassa = IDArtCodCassa FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_CodiciCassa', CONCAT('IDArtCodCassa ', IDArtCodCassa), vVersione, TimeStampCol);
+    IF vStato = 4 THEN
+        DELETE FROM Articolo_CodiciCassa WHERE Articolo_CodiciCassa.IDArtCodCassa = IDArtCodCassa;
+    ELSE
+        UPDATE Articolo_CodiciCassa c SET c.CodStato = 2, c.TimeStampCol = NEXT VALUE FOR seqTimeStampCol
+        WHERE c.IDArtCodCassa = IDArtCodCassa;
+    END IF;
+    COMMIT;
+END//
+
+-- Reset rule: 2 removes the code (freeing it for reuse), 1, 4, 98 and 99 become 0.
+CREATE PROCEDURE uspResetCodStatoArticoloCodiceCassa(IN IDArtCodCassa INT)
+BEGIN
+    DELETE FROM Articolo_CodiciCassa WHERE Articolo_CodiciCassa.IDArtCodCassa = IDArtCodCassa AND Articolo_CodiciCassa.CodStato = 2;
+    UPDATE Articolo_CodiciCassa c SET c.CodStato = 0 WHERE c.IDArtCodCassa = IDArtCodCassa AND c.CodStato IN (1, 4, 98, 99);
+END//
+
+-- A new short PLU for the article: the lowest positive number of at most 5 digits that no till code uses.
+CREATE PROCEDURE uspGeneraCodicePLUBreve(IN IDArt INT)
+BEGIN
+    DECLARE vCodice INT;
+    CALL uspRifiuta(NOT EXISTS (SELECT 1 FROM Articolo a WHERE a.IDArt = IDArt), CONCAT('Articolo IDArt ', IDArt, ': record non trovato'));
+    SELECT MIN(n.Numero) INTO vCodice FROM (
+        SELECT 1 AS Numero
+        UNION ALL
+        SELECT CAST(c.Codice AS UNSIGNED) + 1 FROM Articolo_CodiciCassa c WHERE c.Codice REGEXP '^[1-9][0-9]{0,4}$') n
+    WHERE n.Numero <= 99999
+      AND NOT EXISTS (SELECT 1 FROM Articolo_CodiciCassa c WHERE c.Codice = CAST(n.Numero AS CHAR));
+    CALL uspRifiuta(vCodice IS NULL, 'Articolo_CodiciCassa: nessun PLU breve libero');
+    INSERT INTO Articolo_CodiciCassa (IDArt, Codice, CodTipo, CodStato, DataInserimento)
+    VALUES (IDArt, CAST(vCodice AS CHAR), 2, 4, NOW(3));
+END//
+
+CREATE PROCEDURE uspInsArtCodBilancia(
+    IN IDArt INT, IN IDArtCodCassa INT, IN CodStato TINYINT UNSIGNED, IN IDBancoBilancia INT, IN CodTipo TINYINT UNSIGNED,
+    IN Codice VARCHAR(20), IN CodTasto SMALLINT, IN Descrizione VARCHAR(100), IN Prezzo DECIMAL(18,4), IN ScontoVal DECIMAL(18,4),
+    IN GGConservazione SMALLINT, IN CodLayout SMALLINT, IN Tara DECIMAL(18,3),
+    IN Etichetta1 VARCHAR(100), IN Etichetta2 VARCHAR(100), IN Etichetta3 VARCHAR(100), IN Etichetta4 VARCHAR(100),
+    IN Etichetta5 VARCHAR(100), IN Etichetta6 VARCHAR(100), IN Etichetta7 VARCHAR(100), IN Etichetta8 VARCHAR(100),
+    IN Etichetta9 VARCHAR(100), IN Etichetta10 VARCHAR(100), IN FLTracciabilita BOOL, IN Varieta VARCHAR(50),
+    IN Origine VARCHAR(50), IN Categoria VARCHAR(50), IN Calibro VARCHAR(50), IN Nota TEXT,
+    OUT TimeStampCol BIGINT, OUT IDArtCodBilancia INT)
+BEGIN
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Articolo_CodiciBilancia b WHERE b.Codice = Codice AND b.IDBancoBilancia = IDBancoBilancia),
+                    CONCAT('Articolo_CodiciBilancia Codice ', Codice, ' IDBancoBilancia ', IDBancoBilancia, ': codice gia'' utilizzato'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_CodiciBilancia (IDArt, IDArtCodCassa, CodStato, IDBancoBilancia, CodTipo, Codice, CodTasto, Descrizione,
+        Prezzo, ScontoVal, GGConservazione, CodLayout, Tara, Etichetta1, Etichetta2, Etichetta3, Etichetta4, Etichetta5,
+        Etichetta6, Etichetta7, Etichetta8, Etichetta9, Etichetta10, FLTracciabilita, Varieta, Origine, Categoria, Calibro,
+        Nota, TimeStampCol)
+    VALUES (IDArt, IDArtCodCassa, ufnCodStatoInserimento(CodStato), IDBancoBilancia, CodTipo, Codice, CodTasto, Descrizione,
+        Prezzo, ScontoVal, GGConservazione, CodLayout, Tara, Etichetta1, Etichetta2, Etichetta3, Etichetta4, Etichetta5,
+        Etichetta6, Etichetta7, Etichetta8, Etichetta9, Etichetta10, FLTracciabilita, Varieta, Origine, Categoria, Calibro,
+        Nota, TimeStampCol);
+    SET IDArtCodBilancia = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdArtCodBilancia(
+    IN IDArtCodBilancia INT,
+    IN IDArt INT, IN IDArtCodCassa INT, IN CodStato TINYINT UNSIGNED, IN IDBancoBilancia INT, IN CodTipo TINYINT UNSIGNED,
+    IN Codice VARCHAR(20), IN CodTasto SMALLINT, IN Descrizione VARCHAR(100), IN Prezzo DECIMAL(18,4), IN ScontoVal DECIMAL(18,4),
+    IN GGConservazione SMALLINT, IN CodLayout SMALLINT, IN Tara DECIMAL(18,3),
+    IN Etichetta1 VARCHAR(100), IN Etichetta2 VARCHAR(100), IN Etichetta3 VARCHAR(100), IN Etichetta4 VARCHAR(100),
+    IN Etichetta5 VARCHAR(100), IN Etichetta6 VARCHAR(100), IN Etichetta7 VARCHAR(100), IN Etichetta8 VARCHAR(100),
+    IN Etichetta9 VARCHAR(100), IN Etichetta10 VARCHAR(100), IN FLTracciabilita BOOL, IN Varieta VARCHAR(50),
+    IN Origine VARCHAR(50), IN Categoria VARCHAR(50), IN Calibro VARCHAR(50), IN Nota TEXT,
+    IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE vStato TINYINT UNSIGNED;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT b.TimeStampCol, b.CodStato INTO vVersione, vStato FROM Articolo_CodiciBilancia b
+    WHERE b.IDArtCodBilancia = IDArtCodBilancia FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_CodiciBilancia', CONCAT('IDArtCodBilancia ', IDArtCodBilancia), vVersione, OriginalTimeStampCol);
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Articolo_CodiciBilancia b WHERE b.Codice = Codice AND b.IDBancoBilancia = IDBancoBilancia
+                                                                   AND b.IDArtCodBilancia <> IDArtCodBilancia),
+                    CONCAT('Articolo_CodiciBilancia Codice ', Codice, ' IDBancoBilancia ', IDBancoBilancia, ': codice gia'' utilizzato'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_CodiciBilancia b SET b.IDArt = IF(IDArt = -1, b.IDArt, IDArt), b.IDArtCodCassa = IDArtCodCassa,
+        b.CodStato = ufnCodStatoAggiornamento(CodStato, vStato), b.IDBancoBilancia = IDBancoBilancia, b.CodTipo = CodTipo,
+        b.Codice = Codice, b.CodTasto = CodTasto, b.Descrizione = Descrizione, b.Prezzo = Prezzo, b.ScontoVal = ScontoVal,
+        b.GGConservazione = GGConservazione, b.CodLayout = CodLayout, b.Tara = Tara, b.Etichetta1 = Etichetta1,
+        b.Etichetta2 = Etichetta2, b.Etichetta3 = Etichetta3, b.Etichetta4 = Etichetta4, b.Etichetta5 = Etichetta5,
+        b.Etichetta6 = Etichetta6, b.Etichetta7 = Etichetta7, b.Etichetta8 = Etichetta8, b.Etichetta9 = Etichetta9,
+        b.Etichetta10 = Etichetta10, b.FLTracciabilita = FLTracciabilita, b.Varieta = Varieta, b.Origine = Origine,
+        b.Categoria = Categoria, b.Calibro = Calibro, b.Nota = Nota, b.TimeStampCol = TimeStampCol
+    WHERE b.IDArtCodBilancia = IDArtCodBilancia;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelArtCodBilancia(IN IDArtCodBilancia INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE vStato TINYINT UNSIGNED;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT b.TimeStampCol, b.CodStato INTO vVersione, vStato FROM Articolo_CodiciBilancia b
+    WHERE b.IDArtCodBilancia = IDArtCodBilancia FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_CodiciBilancia', CONCAT('IDArtCodBilancia ', IDArtCodBilancia), vVersione, TimeStampCol);
+    IF vStato = 4 THEN
+        DELETE FROM Articolo_CodiciBilancia WHERE Articolo_CodiciBilancia.IDArtCodBilancia = IDArtCodBilancia;
+    ELSE
+        UPDATE Articolo_CodiciBilancia b SET b.CodStato = 2, b.TimeStampCol = NEXT VALUE FOR seqTimeStampCol
+        WHERE b.IDArtCodBilancia = IDArtCodBilancia;
+    END IF;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspResetCodStatoArticoloCodiceBilancia(IN IDArtCodBilancia INT)
+BEGIN
+    DELETE FROM Articolo_CodiciBilancia
+    WHERE Articolo_CodiciBilancia.IDArtCodBilancia = IDArtCodBilancia AND Articolo_CodiciBilancia.CodStato = 2;
+    UPDATE Articolo_CodiciBilancia b SET b.CodStato = 0 WHERE b.IDArtCodBilancia = IDArtCodBilancia AND b.CodStato IN (1, 4, 98, 99);
+END//
+
+-- Insert-or-update of the price row of an article in a cluster.
+CREATE PROCEDURE uspInsArtPrzVendCluster(
+    IN IDClusterPrezzi INT, IN IDArt INT, IN PrezzoAcq DECIMAL(18,4),
+    IN PrezzoVend DECIMAL(18,4), IN PrezzoVendIvato DECIMAL(18,4), IN PrezzoVend2 DECIMAL(18,4), IN PrezzoVendIvato2 DECIMAL(18,4),
+    IN PrezzoVend3 DECIMAL(18,4), IN PrezzoVendIvato3 DECIMAL(18,4), IN PrezzoVend4 DECIMAL(18,4), IN PrezzoVendIvato4 DECIMAL(18,4),
+    IN PrezzoVend5 DECIMAL(18,4), IN PrezzoVendIvato5 DECIMAL(18,4), IN CodStatoAssortimento SMALLINT,
+    IN PrezzoVendConsigliato DECIMAL(18,4), IN PrezzoVendConsigliatoData DATETIME, IN PrezzoVendConsigliatoCodApplicazione SMALLINT,
+    OUT TimeStampCol BIGINT, OUT IDArtPrezzoVendCluster INT)
+BEGIN
+    CALL uspRifiuta(IDClusterPrezzi = -1 OR IDArt = -1,
+                    CONCAT('Articolo_PrezzoVendCluster IDClusterPrezzi ', IDClusterPrezzi, ' IDArt ', IDArt, ': chiave non valida'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_PrezzoVendCluster (IDClusterPrezzi, IDArt, PrezzoAcq, PrezzoVend, PrezzoVendIvato, PrezzoVend2,
+        PrezzoVendIvato2, PrezzoVend3, PrezzoVendIvato3, PrezzoVend4, PrezzoVendIvato4, PrezzoVend5, PrezzoVendIvato5,
+        CodStatoAssortimento, PrezzoVendConsigliato, PrezzoVendConsigliatoData, PrezzoVendConsigliatoCodApplicazione,
+        DataInserimento, DataModifica, TimeStampCol)
+    VALUES (IDClusterPrezzi, IDArt, PrezzoAcq, PrezzoVend, PrezzoVendIvato, PrezzoVend2,
+        PrezzoVendIvato2, PrezzoVend3, PrezzoVendIvato3, PrezzoVend4, PrezzoVendIvato4, PrezzoVend5, PrezzoVendIvato5,
+        CodStatoAssortimento, PrezzoVendConsigliato, PrezzoVendConsigliatoData, PrezzoVendConsigliatoCodApplicazione,
+        NOW(), NOW(), TimeStampCol)
+    ON DUPLICATE KEY UPDATE PrezzoAcq = VALUES(PrezzoAcq), PrezzoVend = VALUES(PrezzoVend), PrezzoVendIvato = VALUES(PrezzoVendIvato),
+        PrezzoVend2 = VALUES(PrezzoVend2), PrezzoVendIvato2 = VALUES(PrezzoVendIvato2), PrezzoVend3 = VALUES(PrezzoVend3),
+        PrezzoVendIvato3 = VALUES(PrezzoVendIvato3), PrezzoVend4 = VALUES(PrezzoVend4), PrezzoVendIvato4 = VALUES(PrezzoVendIvato4),
+        PrezzoVend5 = VALUES(PrezzoVend5), PrezzoVendIvato5 = VALUES(PrezzoVendIvato5),
+        CodStatoAssortimento = VALUES(CodStatoAssortimento), PrezzoVendConsigliato = VALUES(PrezzoVendConsigliato),
+        PrezzoVendConsigliatoData = VALUES(PrezzoVendConsigliatoData),
+        PrezzoVendConsigliatoCodApplicazione = VALUES(PrezzoVendConsigliatoCodApplicazione),
+        DataModifica = NOW(), TimeStampCol = VALUES(TimeStampCol);
+    SELECT p.IDArtPrezzoVendCluster INTO IDArtPrezzoVendCluster FROM Articolo_PrezzoVendCluster p
+    WHERE p.IDClusterPrezzi = IDClusterPrezzi AND p.IDArt = IDArt;
+END//
+
+CREATE PROCEDURE uspUpdArtPrzVendCluster(
+    IN IDClusterPrezzi INT, IN IDArt INT, IN PrezzoAcq DECIMAL(18,4),
+    IN PrezzoVend DECIMAL(18,4), IN PrezzoVendIvato DECIMAL(18,4), IN PrezzoVend2 DECIMAL(18,4), IN PrezzoVendIvato2 DECIMAL(18,4),
+    IN PrezzoVend3 DECIMAL(18,4), IN PrezzoVendIvato3 DECIMAL(18,4), IN PrezzoVend4 DECIMAL(18,4), IN PrezzoVendIvato4 DECIMAL(18,4),
+    IN PrezzoVend5 DECIMAL(18,4), IN PrezzoVendIvato5 DECIMAL(18,4), IN CodStatoAssortimento SMALLINT,
+    IN PrezzoVendConsigliato DECIMAL(18,4), IN PrezzoVendConsigliatoData DATETIME, IN PrezzoVendConsigliatoCodApplicazione SMALLINT,
+    IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT p.TimeStampCol INTO vVersione FROM Articolo_PrezzoVendCluster p
+    WHERE p.IDClusterPrezzi = IDClusterPrezzi AND p.IDArt = IDArt FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_PrezzoVendCluster', CONCAT('IDClusterPrezzi ', IDClusterPrezzi, ' IDArt ', IDArt),
+                             vVersione, OriginalTimeStampCol);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_PrezzoVendCluster p SET p.PrezzoAcq = PrezzoAcq, p.PrezzoVend = PrezzoVend, p.PrezzoVendIvato = PrezzoVendIvato,
+        p.PrezzoVend2 = PrezzoVend2, p.PrezzoVendIvato2 = PrezzoVendIvato2, p.PrezzoVend3 = PrezzoVend3,
+        p.PrezzoVendIvato3 = PrezzoVendIvato3, p.PrezzoVend4 = PrezzoVend4, p.PrezzoVendIvato4 = PrezzoVendIvato4,
+        p.PrezzoVend5 = PrezzoVend5, p.PrezzoVendIvato5 = PrezzoVendIvato5, p.CodStatoAssortimento = CodStatoAssortimento,
+        p.PrezzoVendConsigliato = PrezzoVendConsigliato, p.PrezzoVendConsigliatoData = PrezzoVendConsigliatoData,
+        p.PrezzoVendConsigliatoCodApplicazione = PrezzoVendConsigliatoCodApplicazione, p.DataModifica = NOW(),
+        p.TimeStampCol = TimeStampCol
+    WHERE p.IDClusterPrezzi = IDClusterPrezzi AND p.IDArt = IDArt;
+    COMMIT;
+END//
+
+-- Price management after a purchase document: one row per listed article (CodTipo 1) and one per till
+-- code of those articles with its own price (CodTipo 2), typed for the caller's relations.
+CREATE PROCEDURE uspGetInfoGestionePrzVendArtDoc(IN IDClusterPrezzi INT, IN IDArts TEXT)
+BEGIN
+    DROP TEMPORARY TABLE IF EXISTS tmpInfoGestionePrzVend;
+    CREATE TEMPORARY TABLE tmpInfoGestionePrzVend (
+        IDArt INT NOT NULL, IDClusterPrezzi INT NOT NULL, CodTipo INT NOT NULL, IDArtCodCassa INT NOT NULL, NumPezzi INT NOT NULL,
+        Codice VARCHAR(20) NOT NULL, DescrArt VARCHAR(100) NOT NULL, DataUltimoAcqAssoluta DATETIME NOT NULL,
+        PrezzoAcq DECIMAL(18,4) NOT NULL, PrezzoVend DECIMAL(18,4) NOT NULL, PrezzoVendIvato DECIMAL(18,4) NOT NULL,
+        PercRicarico DECIMAL(18,4) NOT NULL, PercMargine DECIMAL(18,4) NOT NULL,
+        PrezzoVend2 DECIMAL(18,4) NOT NULL, PrezzoVend3 DECIMAL(18,4) NOT NULL, PrezzoVend4 DECIMAL(18,4) NOT NULL, PrezzoVend5 DECIMAL(18,4) NOT NULL,
+        PrezzoVendIvato2 DECIMAL(18,4) NOT NULL, PrezzoVendIvato3 DECIMAL(18,4) NOT NULL, PrezzoVendIvato4 DECIMAL(18,4) NOT NULL,
+        PrezzoVendIvato5 DECIMAL(18,4) NOT NULL,
+        PercRicarico2 DECIMAL(18,4) NOT NULL, PercRicarico3 DECIMAL(18,4) NOT NULL, PercRicarico4 DECIMAL(18,4) NOT NULL,
+        PercRicarico5 DECIMAL(18,4) NOT NULL,
+        PercMargine2 DECIMAL(18,4) NOT NULL, PercMargine3 DECIMAL(18,4) NOT NULL, PercMargine4 DECIMAL(18,4) NOT NULL,
+        PercMargine5 DECIMAL(18,4) NOT NULL,
+        AliquotaIVA DECIMAL(5,2) NOT NULL, NewPrezzoAcq DECIMAL(18,4) NOT NULL, PercDeltaPrezzoAcq DECIMAL(18,4) NOT NULL,
+        PrezzoVendIvatoNew DECIMAL(18,4) NOT NULL, CodForn VARCHAR(100) NOT NULL, DescrForn VARCHAR(100) NOT NULL,
+        CodArtForn VARCHAR(100) NOT NULL, InfoPrezzoAcq VARCHAR(500) NOT NULL);
+
+    INSERT INTO tmpInfoGestionePrzVend
+    SELECT a.IDArt, IDClusterPrezzi, 1, -1, 1, a.Codice, a.Descrizione,
+        COALESCE((SELECT MAX(s.Data) FROM Articolo_StoricoPrezziAcq s WHERE s.IDArt = a.IDArt), '1900-01-01'),
+        COALESCE(p.PrezzoAcq, 0), COALESCE(p.PrezzoVend, 0), COALESCE(p.PrezzoVendIvato, 0),
+        COALESCE(p.PercRicarico, 0), COALESCE(p.PercMargine, 0),
+        COALESCE(p.PrezzoVend2, 0), COALESCE(p.PrezzoVend3, 0), COALESCE(p.PrezzoVend4, 0), COALESCE(p.PrezzoVend5, 0),
+        COALESCE(p.PrezzoVendIvato2, 0), COALESCE(p.PrezzoVendIvato3, 0), COALESCE(p.PrezzoVendIvato4, 0), COALESCE(p.PrezzoVendIvato5, 0),
+        COALESCE(p.PercRicarico2, 0), COALESCE(p.PercRicarico3, 0), COALESCE(p.PercRicarico4, 0), COALESCE(p.PercRicarico5, 0),
+        COALESCE(p.PercMargine2, 0), COALESCE(p.PercMargine3, 0), COALESCE(p.PercMargine4, 0), COALESCE(p.PercMargine5, 0),
+        COALESCE(iva.Aliquota, 0), 0, 0, COALESCE(p.PrezzoVendIvato, 0), '', '', '',
+        ufnInfoPrezzoAcq(IDClusterPrezzi, a.IDArt)
+    FROM Articolo a
+    LEFT JOIN Articolo_PrezzoVendCluster p ON p.IDArt = a.IDArt AND p.IDClusterPrezzi = IDClusterPrezzi
+    LEFT JOIN AliquotaIVA iva ON iva.IDAliquotaIVA = a.IDAliquotaIVA
+    WHERE FIND_IN_SET(CAST(a.IDArt AS CHAR), REPLACE(IDArts, ' ', '')) > 0;
+
+    INSERT INTO tmpInfoGestionePrzVend
+    SELECT x.IDArt, IDClusterPrezzi, 2, x.IDArtCodCassa, x.NumPezzi, x.Codice, x.DescrArt, x.DataUltimoAcqAssoluta,
+        x.PrezzoAcq, x.PrezzoVend, x.PrezzoVendIvato,
+        IF(x.PrezzoAcq = 0 OR x.PrezzoVend = 0, 0, ROUND((x.PrezzoVend - x.PrezzoAcq) / x.PrezzoAcq * 100, 2)),
+        IF(x.PrezzoAcq = 0 OR x.PrezzoVend = 0, 0, ROUND((x.PrezzoVend - x.PrezzoAcq) / x.PrezzoVend * 100, 2)),
+        0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0,
+        x.AliquotaIVA, 0, 0, x.PrezzoVendIvato, '', '', '', ''
+    FROM (
+        SELECT t.IDArt, c.IDArtCodCassa, c.NumPezzi, c.Codice, t.DescrArt, t.DataUltimoAcqAssoluta, t.AliquotaIVA,
+            ROUND(t.PrezzoAcq * c.NumPezzi, 3) AS PrezzoAcq,
+            ROUND(c.Prezzo / (1 + t.AliquotaIVA / 100), 2) AS PrezzoVend,
+            c.Prezzo AS PrezzoVendIvato
+        FROM tmpInfoGestionePrzVend t
+        JOIN Articolo_CodiciCassa c ON c.IDArt = t.IDArt AND c.Prezzo <> 0) x;
+
+    SELECT t.* FROM tmpInfoGestionePrzVend t ORDER BY t.DescrArt, t.CodTipo, t.IDArtCodCassa;
+    DROP TEMPORARY TABLE tmpInfoGestionePrzVend;
+END//
+
+-- Queues the shelf label of an article (and of its till codes that print one) for the given reasons.
+CREATE PROCEDURE uspSetFlagStampaEtichetteScaffale(
+    IN IDArt INT, IN NumEtichette INT,
+    IN CodCausaleArtNuovo BOOL, IN CodCausaleArtVer BOOL, IN CodCausaleDescr BOOL, IN CodCausaleConfInfo BOOL,
+    IN CodCausaleVarPrzVendDec BOOL, IN CodCausaleVarPrzVendInc BOOL, IN CodCausaleAccodamento BOOL,
+    IN CodCausaleVarStatoAssortimento BOOL, IN CodTerminale VARCHAR(20))
+BEGIN
+    DECLARE vLayout INT;
+    IF EXISTS (SELECT 1 FROM Articolo a WHERE a.IDArt = IDArt)
+       AND (NumEtichette > 0 OR CodCausaleArtNuovo OR CodCausaleArtVer OR CodCausaleDescr OR CodCausaleConfInfo
+            OR CodCausaleVarPrzVendDec OR CodCausaleVarPrzVendInc OR CodCausaleAccodamento OR CodCausaleVarStatoAssortimento) THEN
+        SELECT CASE
+                   WHEN a.IDLayoutEtichettaStampare <> -1 THEN a.IDLayoutEtichettaStampare
+                   WHEN a.IDLayoutEtichettaOfferta <> -1 AND ufnIDOffertaDettaglioAttiva(a.IDArt) <> -1 THEN a.IDLayoutEtichettaOfferta
+                   WHEN a.IDLayoutEtichettaStandard <> -1 THEN a.IDLayoutEtichettaStandard
+                   ELSE ufnLayoutEtichettaDefault(1)
+               END INTO vLayout
+        FROM Articolo a WHERE a.IDArt = IDArt;
+
+        UPDATE Articolo a SET
+            a.CodCausaleEtichetteStampare = CONCAT(
+                IF(CodCausaleArtNuovo, '1', SUBSTRING(a.CodCausaleEtichetteStampare, 1, 1)),
+                IF(CodCausaleArtVer, '1', SUBSTRING(a.CodCausaleEtichetteStampare, 2, 1)),
+                IF(CodCausaleDescr, '1', SUBSTRING(a.CodCausaleEtichetteStampare, 3, 1)),
+                IF(CodCausaleConfInfo, '1', SUBSTRING(a.CodCausaleEtichetteStampare, 4, 1)),
+                IF(CodCausaleVarPrzVendDec, '1', SUBSTRING(a.CodCausaleEtichetteStampare, 5, 1)),
+                IF(CodCausaleVarPrzVendInc, '1', SUBSTRING(a.CodCausaleEtichetteStampare, 6, 1)),
+                IF(CodCausaleAccodamento, '1', SUBSTRING(a.CodCausaleEtichetteStampare, 7, 1)),
+                IF(CodCausaleVarStatoAssortimento, '1', SUBSTRING(a.CodCausaleEtichetteStampare, 8, 1)),
+                SUBSTRING(a.CodCausaleEtichetteStampare, 9, 12)),
+            a.NumEtichetteStampare = GREATEST(1, CASE WHEN NumEtichette > 0 THEN NumEtichette
+                                                      WHEN a.NumEtichetteStampare > 0 THEN a.NumEtichetteStampare
+                                                      ELSE a.NumEtichetteStandard END),
+            a.IDLayoutEtichettaStampare = vLayout
+        WHERE a.IDArt = IDArt;
+
+        IF COALESCE(CodTerminale, '') <> '' THEN
+            UPDATE Articolo a SET a.EtichetteCodTerm = CodTerminale,
+                a.OrdEtichetteFlussoTerm = 1 + (SELECT COALESCE(MAX(t.OrdEtichetteFlussoTerm), 0) FROM Articolo t
+                                                WHERE t.EtichetteCodTerm = CodTerminale)
+            WHERE a.IDArt = IDArt;
+        END IF;
+
+        UPDATE Articolo_CodiciCassa c SET
+            c.NumEtichetteStampare = GREATEST(1, CASE WHEN NumEtichette > 0 THEN NumEtichette
+                                                      WHEN c.NumEtichetteStampare > 0 THEN c.NumEtichetteStampare
+                                                      ELSE c.NumEtichetteStandard END),
+            c.IDLayoutEtichettaStampare = CASE WHEN c.IDLayoutEtichettaStampare <> -1 THEN c.IDLayoutEtichettaStampare
+                                               WHEN c.IDLayoutEtichettaStandard <> -1 THEN c.IDLayoutEtichettaStandard
+                                               ELSE vLayout END
+        WHERE c.IDArt = IDArt AND c.FLEtichettaScaffale = 1;
+    END IF;
+END//
+
+CREATE PROCEDURE uspSetFlagStampaEtichetteProdotto(IN IDArt INT, IN NumEtichette INT)
+BEGIN
+    UPDATE Articolo a SET a.NumEtichetteProdottoStampare = IF(NumEtichette > 0, NumEtichette, 1),
+        a.IDLayoutEtichettaProdottoStampare = IF(a.IDLayoutEtichettaProdotto <> -1, a.IDLayoutEtichettaProdotto, ufnLayoutEtichettaDefault(3)),
+        a.IDLottoEtichettaProdottoStampare = -1
+    WHERE a.IDArt = IDArt;
+END//
+
+CREATE PROCEDURE uspSetFlagStampaEtichetteProdottoLotto(IN IDArt INT, IN NumEtichette INT, IN IDLotto BIGINT)
+BEGIN
+    UPDATE Articolo a SET a.NumEtichetteProdottoStampare = IF(NumEtichette > 0, NumEtichette, 1),
+        a.IDLayoutEtichettaProdottoStampare = IF(a.IDLayoutEtichettaLotto <> -1, a.IDLayoutEtichettaLotto, ufnLayoutEtichettaDefault(4)),
+        a.IDLottoEtichettaProdottoStampare = IDLotto
+    WHERE a.IDArt = IDArt;
+END//
+
+-- The offer labels of the listed offers: one row per line and covered article.
+CREATE PROCEDURE uspRptStampaEtichetteOfferta(IN IDOffertaTestate TEXT)
+BEGIN
+    SELECT r.*, COALESCE(l.Codice, '') AS CodLayoutEtichettaStampare, COALESCE(l.Descrizione, '') AS DescrLayoutEtichettaStampare
+    FROM (
+        SELECT t.IDOffertaTestata, t.Codice AS CodOfferta, t.Descrizione AS DescrOfferta,
+            IF(d.DataInizio = '1900-01-01', t.DataInizio, d.DataInizio) AS DataInizio,
+            IF(d.DataInizio = '1900-01-01', t.DataFine, d.DataFine) AS DataFine,
+            d.IDOffertaDettaglio, d.CodTipo, ufnDecodifica('TipoOffertaDettaglio', d.CodTipo) AS DescrTipo,
+            a.IDArt, a.Codice, a.Descrizione, a.DescrEtichettaRiga1, a.DescrEtichettaRiga2,
+            IF(d.CodTipoEntitaAnag = 1, COALESCE((SELECT c.Codice FROM Articolo_CodiciCassa c WHERE c.IDArtCodCassa = d.IDEntitaAnag), ''),
+               a.UltimoCodiceCassa) AS CodiceCassa,
+            COALESCE(p.PrezzoVendIvato, 0) AS PrezzoVendIvato,
+            d.PrezzoVend AS PrezzoVendOfferta,
+            IF(a.IDLayoutEtichettaOfferta <> -1, a.IDLayoutEtichettaOfferta, ufnLayoutEtichettaDefault(2)) AS IDLayoutEtichettaStampare,
+            CAST(GREATEST(a.NumEtichetteOfferta, 1) AS INT) AS NumEtichetteStampare
+        FROM viewOffertaDettaglio_Articoli o
+        JOIN OffertaTestata t ON t.IDOffertaTestata = o.IDOffertaTestata
+        JOIN OffertaDettaglio d ON d.IDOffertaDettaglio = o.IDOffertaDettaglio
+        JOIN viewArticolo a ON a.IDArt = o.IDArt
+        LEFT JOIN Articolo_PrezzoVendCluster p ON p.IDArt = a.IDArt AND p.IDClusterPrezzi = t.IDClusterPrezzi
+        WHERE FIND_IN_SET(CAST(t.IDOffertaTestata AS CHAR), REPLACE(IDOffertaTestate, ' ', '')) > 0
+          AND d.CodStato NOT IN (2, 3)) r
+    LEFT JOIN LayoutEtichetta l ON l.IDLayoutEtichetta = r.IDLayoutEtichettaStampare
+    ORDER BY r.IDOffertaTestata, r.Descrizione;
+END//
+
 DELIMITER ;
