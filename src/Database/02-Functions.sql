@@ -97,4 +97,76 @@ BEGIN
                      ORDER BY s.Data DESC LIMIT 1), 0);
 END//
 
+-- A list with its empty items dropped and the others trimmed, joined again with the same separator.
+CREATE FUNCTION ufnPulisciLista(pLista VARCHAR(1000), pSeparatore CHAR(1)) RETURNS VARCHAR(1000)
+DETERMINISTIC
+BEGIN
+    DECLARE vResto VARCHAR(1000) DEFAULT COALESCE(pLista, '');
+    DECLARE vRisultato VARCHAR(1000) DEFAULT '';
+    DECLARE vElemento VARCHAR(1000);
+    WHILE vResto <> '' DO
+        SET vElemento = TRIM(SUBSTRING_INDEX(vResto, pSeparatore, 1));
+        SET vResto = IF(LOCATE(pSeparatore, vResto) > 0, SUBSTRING(vResto, LOCATE(pSeparatore, vResto) + 1), '');
+        IF vElemento <> '' THEN
+            SET vRisultato = IF(vRisultato = '', vElemento, CONCAT(vRisultato, pSeparatore, vElemento));
+        END IF;
+    END WHILE;
+    RETURN vRisultato;
+END//
+
+-- The effect of a store movement on the stock: + for 2, 9, 10; - for 1, 5, 7, 8; the signed quantity for
+-- 4 and 6; 0 for an inventory (3), which restarts the stock instead.
+CREATE FUNCTION ufnEffettoGiacenza(pCodTipo INT, pQuantita DECIMAL(18,4)) RETURNS DECIMAL(18,4)
+DETERMINISTIC
+BEGIN
+    RETURN CASE WHEN pCodTipo IN (2, 9, 10, 4, 6) THEN pQuantita WHEN pCodTipo IN (1, 5, 7, 8) THEN -pQuantita ELSE 0 END;
+END//
+
+-- Stock of an article in a store at the end of a day (pMisura 0: pieces, 1: weight/length/volume): the
+-- newest inventory up to that day plus the effect of the later movements up to the end of the day.
+CREATE FUNCTION ufnGiacenzaAllaData(pIDPV INT, pIDArt INT, pData DATE, pMisura BOOL) RETURNS DECIMAL(18,3)
+READS SQL DATA
+BEGIN
+    DECLARE vDataInventario DATETIME;
+    DECLARE vInventario DECIMAL(18,3) DEFAULT 0;
+    SELECT MAX(m.Data) INTO vDataInventario FROM Articolo_PuntoVendita_Movimenti m
+    WHERE m.IDPV = pIDPV AND m.IDArt = pIDArt AND m.CodTipo = 3 AND m.Data < pData + INTERVAL 1 DAY;
+    IF vDataInventario IS NOT NULL THEN
+        SELECT IF(pMisura, m.QtaMisura, m.Quantita) INTO vInventario FROM Articolo_PuntoVendita_Movimenti m
+        WHERE m.IDPV = pIDPV AND m.IDArt = pIDArt AND m.CodTipo = 3 AND m.Data = vDataInventario;
+    END IF;
+    RETURN vInventario + COALESCE((SELECT SUM(ufnEffettoGiacenza(m.CodTipo, IF(pMisura, m.QtaMisura, m.Quantita)))
+                                   FROM Articolo_PuntoVendita_Movimenti m
+                                   WHERE m.IDPV = pIDPV AND m.IDArt = pIDArt AND m.Data < pData + INTERVAL 1 DAY
+                                     AND (vDataInventario IS NULL OR m.Data > vDataInventario)), 0);
+END//
+
+-- The date is sent as ' yyyyMMdd' (with a leading blank).
+CREATE FUNCTION ufnComputeQtaGiacenzaArticolo(IDPV INT, IDArt INT, Data VARCHAR(20)) RETURNS INT
+READS SQL DATA
+BEGIN
+    RETURN ROUND(ufnGiacenzaAllaData(IDPV, IDArt, CAST(TRIM(Data) AS DATE), 0));
+END//
+
+CREATE FUNCTION ufnComputeQtaMisuraGiacenzaArticolo(IDPV INT, IDArt INT, Data VARCHAR(20)) RETURNS DECIMAL(18,3)
+READS SQL DATA
+BEGIN
+    RETURN ufnGiacenzaAllaData(IDPV, IDArt, CAST(TRIM(Data) AS DATE), 1);
+END//
+
+-- Stock counter of an article at the store with the given code; 0 for a blank or unknown store.
+CREATE FUNCTION ufnQtaGiacenzaPV(pCodPV VARCHAR(20), pIDArt INT) RETURNS INT
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT c.QtaGiacenza FROM Articolo_PuntoVendita_Contatori c JOIN PuntoVendita p ON p.IDPV = c.IDPV
+                     WHERE pCodPV <> '' AND p.Codice = pCodPV AND c.IDArt = pIDArt), 0);
+END//
+
+CREATE FUNCTION ufnQtaMisuraGiacenzaPV(pCodPV VARCHAR(20), pIDArt INT) RETURNS DECIMAL(18,3)
+READS SQL DATA
+BEGIN
+    RETURN COALESCE((SELECT c.QtaMisuraGiacenza FROM Articolo_PuntoVendita_Contatori c JOIN PuntoVendita p ON p.IDPV = c.IDPV
+                     WHERE pCodPV <> '' AND p.Codice = pCodPV AND c.IDArt = pIDArt), 0);
+END//
+
 DELIMITER ;

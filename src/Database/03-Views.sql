@@ -261,3 +261,105 @@ FROM (
     WHERE a.IDLayoutEtichettaProdottoStampare <> -1 AND a.NumEtichetteProdottoStampare <> 0
 ) q
 LEFT JOIN LayoutEtichetta l ON l.IDLayoutEtichetta = q.IDLayoutEtichettaStampare;
+
+-- ---------------------------------------------------------------------------------------------------
+-- Area 3: offers and per-store data
+-- ---------------------------------------------------------------------------------------------------
+
+CREATE VIEW viewOffertaTestata AS
+SELECT t.*,
+    ufnDecodifica('StatoOfferta', t.CodStato) AS DescrStato,
+    COALESCE(cl.Descrizione, '') AS DescrClusterPrezzi,
+    COALESCE(rf.Codice, '') AS CodRaccoltaFid, COALESCE(rf.Descrizione, '') AS DescrRaccoltaFid,
+    COALESCE(ct.Codice, '') AS CodCategoriaTessFid, COALESCE(ct.Descrizione, '') AS DescrCategoriaTessFid,
+    COALESCE(tp.Codice, '') AS CodTipoOfferta,
+    COALESCE(pr.Codice, '') AS CodPromozione
+FROM OffertaTestata t
+LEFT JOIN ClusterPrezzi cl ON cl.IDClusterPrezzi = t.IDClusterPrezzi
+LEFT JOIN RaccoltaFid rf ON rf.IDRaccoltaFid = t.IDRaccoltaFid
+LEFT JOIN CategoriaTessFid ct ON ct.IDCategoriaTessFid = t.IDCategoriaTessFid
+LEFT JOIN TipoOfferta tp ON tp.IDTipoOfferta = t.IDTipoOfferta
+LEFT JOIN Promozione pr ON pr.IDPromo = t.IDPromo;
+
+-- Offer lines with the entity they name (1 till code, 2 article, 3 article group, 4 till department).
+CREATE VIEW viewOffertaDettaglio AS
+SELECT d.*,
+    ufnDecodifica('TipoOffertaDettaglio', d.CodTipo) AS DescrTipo,
+    ufnDecodifica('StatoAnagrafica', d.CodStato) AS DescrStato,
+    ufnDecodifica('TipoValAtt', d.CodTipoValAtt) AS DescrTipoValAtt,
+    COALESCE(CASE d.CodTipoEntitaAnag
+        WHEN 1 THEN c.Codice WHEN 2 THEN a.Codice WHEN 3 THEN g.Codice WHEN 4 THEN r.Codice END, '') AS Codice,
+    COALESCE(CASE d.CodTipoEntitaAnag
+        WHEN 1 THEN IF(TRIM(c.Descrizione) <> '', c.Descrizione, ca.Descrizione) WHEN 2 THEN a.Descrizione
+        WHEN 3 THEN g.Descrizione WHEN 4 THEN r.Descrizione END, '') AS DescrEntitaAnag,
+    IF(d.CodTipoEntitaAnag = 1, d.IDEntitaAnag, -1) AS IDArtCodCassa,
+    CASE d.CodTipoEntitaAnag WHEN 1 THEN COALESCE(c.IDArt, -1) WHEN 2 THEN d.IDEntitaAnag ELSE -1 END AS IDArt,
+    IF(d.CodTipoEntitaAnag = 3, d.IDEntitaAnag, -1) AS IDGruppoArt,
+    IF(d.CodTipoEntitaAnag = 4, d.IDEntitaAnag, -1) AS IDRepartoCassa,
+    COALESCE(CASE d.CodTipoEntitaAnag WHEN 1 THEN c.Codice WHEN 2 THEN va.UltimoCodiceCassa END, '') AS CodiceCassa,
+    COALESCE(IF(d.CodTipoEntitaAnag IN (1, 2),
+        (SELECT f.CodArtForn FROM Fornitore_Articoli f
+         WHERE f.IDArt = IF(d.CodTipoEntitaAnag = 1, c.IDArt, d.IDEntitaAnag)
+         ORDER BY f.DataInserimento DESC, f.IDArtForn DESC LIMIT 1), ''), '') AS CodArtForn
+FROM OffertaDettaglio d
+LEFT JOIN Articolo_CodiciCassa c ON d.CodTipoEntitaAnag = 1 AND c.IDArtCodCassa = d.IDEntitaAnag
+LEFT JOIN Articolo ca ON ca.IDArt = c.IDArt
+LEFT JOIN Articolo a ON d.CodTipoEntitaAnag = 2 AND a.IDArt = d.IDEntitaAnag
+LEFT JOIN viewArticolo va ON d.CodTipoEntitaAnag = 2 AND va.IDArt = d.IDEntitaAnag
+LEFT JOIN GruppoArticoli g ON d.CodTipoEntitaAnag = 3 AND g.IDGruppoArt = d.IDEntitaAnag
+LEFT JOIN RepartoCassa r ON d.CodTipoEntitaAnag = 4 AND r.IDRepartoCassa = d.IDEntitaAnag;
+
+CREATE VIEW viewArticolo_PuntoVendita AS
+SELECT p.*,
+    COALESCE(fo.Codice, '') AS CodFornUltimoOrdine, COALESCE(fo.Descrizione, '') AS DescrFornUltimoOrdine,
+    COALESCE(fa.Codice, '') AS CodFornUltimoAcq, COALESCE(fa.Descrizione, '') AS DescrFornUltimoAcq,
+    COALESCE(pv.Codice, '') AS CodPV, COALESCE(pv.Descrizione, '') AS DescrPV,
+    COALESCE(pv.FLMagEsterno, ufnBool(0)) AS FLMagEsterno, COALESCE(pv.FLDeposito, ufnBool(0)) AS FLDeposito,
+    CAST(COALESCE(c.QtaGiacenza, 0) AS DECIMAL(18,3)) AS QtaGiacenza,
+    CAST(COALESCE(c.QtaMisuraGiacenza, 0) AS DECIMAL(18,3)) AS QtaMisuraGiacenza,
+    CAST(COALESCE(cd.QtaGiacenza, 0) AS DECIMAL(18,3)) AS QtaGiacenzaDeposito
+FROM Articolo_PuntoVendita p
+LEFT JOIN Fornitore fo ON fo.IDFornitore = p.IDFornUltimoOrdine
+LEFT JOIN Fornitore fa ON fa.IDFornitore = p.IDFornUltimoAcq
+LEFT JOIN PuntoVendita pv ON pv.IDPV = p.IDPV
+LEFT JOIN Articolo_PuntoVendita_Contatori c ON c.IDPV = p.IDPV AND c.IDArt = p.IDArt
+LEFT JOIN Articolo_PuntoVendita_Contatori cd ON cd.IDPV = pv.IDPVDeposito AND cd.IDArt = p.IDArt;
+
+CREATE VIEW viewArticolo_PuntoVendita_HoReCaArtComposto AS
+SELECT c.*,
+    COALESCE(ap.Codice, '') AS CodArtPadre,
+    COALESCE(IF(c.CodTipoEntitaAnag = 3, sc.Codice, ac.Codice), '') AS CodArt,
+    COALESCE(IF(c.CodTipoEntitaAnag = 3, sc.Descrizione, ac.Descrizione), '') AS DescrArt,
+    IF(c.CodTipoEntitaAnag = 2, COALESCE(ac.HoReCaCodiceVariante, 0), 0) AS CodVariante,
+    COALESCE(pv.Codice, '') AS CodPV,
+    IF(c.CodTipoEntitaAnag = 2,
+       CONCAT(ufnDecodifica('HoReCaTipoEntitaAnag', c.CodTipoEntitaAnag), ' - ',
+              ufnDecodifica('HoReCaTipoVar', COALESCE(ac.HoReCaCodTipoVariante, 0))),
+       ufnDecodifica('HoReCaTipoEntitaAnag', c.CodTipoEntitaAnag)) AS DescrTipoEntitaAnag
+FROM Articolo_PuntoVendita_HoReCaArtComposto c
+LEFT JOIN Articolo ap ON ap.IDArt = c.IDArt
+LEFT JOIN Articolo ac ON c.CodTipoEntitaAnag IN (1, 2) AND ac.IDArt = c.IDEntitaAnag
+LEFT JOIN ScalaCoperto sc ON c.CodTipoEntitaAnag = 3 AND sc.IDScalaCoperto = c.IDEntitaAnag
+LEFT JOIN PuntoVendita pv ON pv.IDPV = c.IDPV;
+
+CREATE VIEW viewArticolo_PuntoVendita_Contatori AS
+SELECT c.*,
+    COALESCE(pv.Codice, '') AS CodPV, COALESCE(pv.Descrizione, '') AS DescrPV,
+    COALESCE(pv.FLMagEsterno, ufnBool(0)) AS FLMagEsterno, COALESCE(pv.FLDeposito, ufnBool(0)) AS FLDeposito
+FROM Articolo_PuntoVendita_Contatori c
+LEFT JOIN PuntoVendita pv ON pv.IDPV = c.IDPV;
+
+CREATE VIEW viewArticolo_PuntoVendita_Movimenti AS
+SELECT m.*,
+    COALESCE(a.Codice, '') AS CodArt, COALESCE(a.Descrizione, '') AS DescrArt,
+    COALESCE(pv.Codice, '') AS CodPV, COALESCE(pv.Descrizione, '') AS DescrPV,
+    ufnDecodifica('TipoMovimento', m.CodTipo) AS DescrTipo,
+    COALESCE(um.Sigla, '') AS SiglaUMVend,
+    CAST(IF(IF(COALESCE(a.CodTipoVendArt, 1) = 1, m.Quantita, m.QtaMisura) = 0, 0,
+            m.ValAcq / IF(COALESCE(a.CodTipoVendArt, 1) = 1, m.Quantita, m.QtaMisura)) AS DECIMAL(18,4)) AS PrezzoAcq,
+    CAST(IF(IF(COALESCE(a.CodTipoVendArt, 1) = 1, m.Quantita, m.QtaMisura) = 0, 0,
+            m.ValVend / IF(COALESCE(a.CodTipoVendArt, 1) = 1, m.Quantita, m.QtaMisura)) AS DECIMAL(18,4)) AS PrezzoVendMedio
+FROM Articolo_PuntoVendita_Movimenti m
+LEFT JOIN Articolo a ON a.IDArt = m.IDArt
+LEFT JOIN PuntoVendita pv ON pv.IDPV = m.IDPV
+LEFT JOIN UnitaMisura um ON um.IDUnitaMisura = a.IDUnitaMisuraConf;

@@ -825,4 +825,373 @@ BEGIN
     ORDER BY r.IDOffertaTestata, r.Descrizione;
 END//
 
+-- ---------------------------------------------------------------------------------------------------
+-- Area 3: offers and per-store data
+-- ---------------------------------------------------------------------------------------------------
+
+CREATE PROCEDURE uspInsOffertaTestata(
+    IN IDClusterPrezzi INT, IN IDPVAttivazione VARCHAR(1000), IN Codice VARCHAR(20), IN CodStato SMALLINT,
+    IN Descrizione VARCHAR(100), IN IDCategoriaTessFid INT, IN IDRaccoltaFid INT, IN DataInizio DATETIME, IN DataFine DATETIME,
+    IN CodGGAttivazione TINYINT UNSIGNED, IN IDTipoOfferta INT, IN IDPromo INT, IN Nota TEXT,
+    OUT TimeStampCol BIGINT, OUT IDOffertaTestata INT)
+BEGIN
+    CALL uspRifiuta(TRIM(Codice) <> '' AND EXISTS (SELECT 1 FROM OffertaTestata t WHERE t.Codice = Codice),
+                    CONCAT('OffertaTestata Codice ', Codice, ': codice gia'' utilizzato'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO OffertaTestata (IDClusterPrezzi, IDPVAttivazione, Codice, CodStato, Descrizione, IDCategoriaTessFid, IDRaccoltaFid,
+        DataInizio, DataFine, CodGGAttivazione, IDTipoOfferta, IDPromo, Nota, TimeStampCol)
+    VALUES (IDClusterPrezzi, ufnPulisciLista(IDPVAttivazione, '|'), Codice, CodStato, Descrizione, IDCategoriaTessFid, IDRaccoltaFid,
+        DATE(DataInizio), DATE(DataFine), CodGGAttivazione, IDTipoOfferta, IDPromo, Nota, TimeStampCol);
+    SET IDOffertaTestata = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdOffertaTestata(
+    IN IDOffertaTestata INT,
+    IN IDClusterPrezzi INT, IN IDPVAttivazione VARCHAR(1000), IN Codice VARCHAR(20), IN CodStato SMALLINT,
+    IN Descrizione VARCHAR(100), IN IDCategoriaTessFid INT, IN IDRaccoltaFid INT, IN DataInizio DATETIME, IN DataFine DATETIME,
+    IN CodGGAttivazione TINYINT UNSIGNED, IN IDTipoOfferta INT, IN IDPromo INT, IN Nota TEXT,
+    IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT t.TimeStampCol INTO vVersione FROM OffertaTestata t WHERE t.IDOffertaTestata = IDOffertaTestata FOR UPDATE;
+    CALL uspVerificaVersione('OffertaTestata', CONCAT('IDOffertaTestata ', IDOffertaTestata), vVersione, OriginalTimeStampCol);
+    CALL uspRifiuta(TRIM(Codice) <> '' AND EXISTS (SELECT 1 FROM OffertaTestata t WHERE t.Codice = Codice
+                                                                                  AND t.IDOffertaTestata <> IDOffertaTestata),
+                    CONCAT('OffertaTestata Codice ', Codice, ': codice gia'' utilizzato'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE OffertaTestata t SET t.IDClusterPrezzi = IDClusterPrezzi, t.IDPVAttivazione = ufnPulisciLista(IDPVAttivazione, '|'),
+        t.Codice = Codice, t.CodStato = CodStato, t.Descrizione = Descrizione, t.IDCategoriaTessFid = IDCategoriaTessFid,
+        t.IDRaccoltaFid = IDRaccoltaFid, t.DataInizio = DATE(DataInizio), t.DataFine = DATE(DataFine),
+        t.CodGGAttivazione = CodGGAttivazione, t.IDTipoOfferta = IDTipoOfferta, t.IDPromo = IDPromo, t.Nota = Nota,
+        t.TimeStampCol = TimeStampCol
+    WHERE t.IDOffertaTestata = IDOffertaTestata;
+    COMMIT;
+END//
+
+-- A header not yet on the tills (0, 1, 98) goes with its lines; an active one (2, 3) is to be deactivated (4).
+CREATE PROCEDURE uspDelOffertaTestata(IN IDOffertaTestata INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE vStato SMALLINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT t.TimeStampCol, t.CodStato INTO vVersione, vStato FROM OffertaTestata t WHERE t.IDOffertaTestata = IDOffertaTestata FOR UPDATE;
+    CALL uspVerificaVersione('OffertaTestata', CONCAT('IDOffertaTestata ', IDOffertaTestata), vVersione, TimeStampCol);
+    IF vStato IN (0, 1, 98) THEN
+        DELETE FROM OffertaDettaglio WHERE OffertaDettaglio.IDOffertaTestata = IDOffertaTestata;
+        DELETE FROM OffertaTestata WHERE OffertaTestata.IDOffertaTestata = IDOffertaTestata;
+    ELSEIF vStato IN (2, 3) THEN
+        UPDATE OffertaTestata t SET t.CodStato = 4, t.TimeStampCol = NEXT VALUE FOR seqTimeStampCol
+        WHERE t.IDOffertaTestata = IDOffertaTestata;
+    END IF;
+    COMMIT;
+END//
+
+-- An active header whose lines change is sent again (2 becomes 3); its version is left as it is.
+CREATE PROCEDURE uspSegnalaVariazioneOfferta(pIDOffertaTestata INT)
+BEGIN
+    UPDATE OffertaTestata t SET t.CodStato = 3 WHERE t.IDOffertaTestata = pIDOffertaTestata AND t.CodStato = 2;
+END//
+
+CREATE PROCEDURE uspInsOffertaDettaglio(
+    IN IDOffertaTestata INT, IN CodTipo SMALLINT, IN CodStato SMALLINT, IN CodTipoEntitaAnag TINYINT UNSIGNED, IN IDEntitaAnag INT,
+    IN Descrizione VARCHAR(100), IN DataInizio DATETIME, IN DataFine DATETIME, IN PrezzoVend DECIMAL(18,4), IN CodTipoValAtt SMALLINT,
+    IN ValAtt DECIMAL(18,4), IN ValAttStep DECIMAL(18,4), IN SogliaAtt DECIMAL(18,4), IN SogliaSubtotale DECIMAL(18,4),
+    IN ValRicompensa DECIMAL(18,4), IN CodiceMIX INT, IN ValAtt2 DECIMAL(18,4), IN ValRicompensa2 DECIMAL(18,4),
+    IN ValAtt3 DECIMAL(18,4), IN ValRicompensa3 DECIMAL(18,4), IN ValAtt4 DECIMAL(18,4), IN ValRicompensa4 DECIMAL(18,4),
+    IN Nota TEXT, OUT TimeStampCol BIGINT, OUT IDOffertaDettaglio INT)
+BEGIN
+    DECLARE vCodOffertaCassa SMALLINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM OffertaDettaglio d WHERE d.IDOffertaTestata = IDOffertaTestata
+                                                             AND d.CodTipoEntitaAnag = CodTipoEntitaAnag AND d.IDEntitaAnag = IDEntitaAnag),
+                    CONCAT('OffertaDettaglio IDOffertaTestata ', IDOffertaTestata, ' CodTipoEntitaAnag ', CodTipoEntitaAnag,
+                           ' IDEntitaAnag ', IDEntitaAnag, ': riga gia'' presente'));
+    SELECT MIN(n.Numero) INTO vCodOffertaCassa FROM (
+        SELECT 1 AS Numero UNION ALL SELECT d.CodOffertaCassa + 1 FROM OffertaDettaglio d WHERE d.CodOffertaCassa > 0) n
+    WHERE NOT EXISTS (SELECT 1 FROM OffertaDettaglio d WHERE d.CodOffertaCassa = n.Numero);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO OffertaDettaglio (IDOffertaTestata, CodTipo, CodStato, CodTipoEntitaAnag, IDEntitaAnag, Descrizione, DataInizio, DataFine,
+        PrezzoVend, CodTipoValAtt, ValAtt, ValAttStep, SogliaAtt, SogliaSubtotale, ValRicompensa, CodOffertaCassa, CodiceMIX,
+        ValAtt2, ValRicompensa2, ValAtt3, ValRicompensa3, ValAtt4, ValRicompensa4, Nota, TimeStampCol)
+    VALUES (IDOffertaTestata, CodTipo, ufnCodStatoInserimento(CodStato), CodTipoEntitaAnag, IDEntitaAnag, Descrizione, DataInizio, DataFine,
+        PrezzoVend, CodTipoValAtt, ValAtt, ValAttStep, SogliaAtt, SogliaSubtotale, ValRicompensa, vCodOffertaCassa, CodiceMIX,
+        ValAtt2, ValRicompensa2, ValAtt3, ValRicompensa3, ValAtt4, ValRicompensa4, Nota, TimeStampCol);
+    SET IDOffertaDettaglio = LAST_INSERT_ID();
+    CALL uspSegnalaVariazioneOfferta(IDOffertaTestata);
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspUpdOffertaDettaglio(
+    IN IDOffertaDettaglio INT,
+    IN IDOffertaTestata INT, IN CodTipo SMALLINT, IN CodStato SMALLINT, IN CodTipoEntitaAnag TINYINT UNSIGNED, IN IDEntitaAnag INT,
+    IN Descrizione VARCHAR(100), IN DataInizio DATETIME, IN DataFine DATETIME, IN PrezzoVend DECIMAL(18,4), IN CodTipoValAtt SMALLINT,
+    IN ValAtt DECIMAL(18,4), IN ValAttStep DECIMAL(18,4), IN SogliaAtt DECIMAL(18,4), IN SogliaSubtotale DECIMAL(18,4),
+    IN ValRicompensa DECIMAL(18,4), IN CodiceMIX INT, IN ValAtt2 DECIMAL(18,4), IN ValRicompensa2 DECIMAL(18,4),
+    IN ValAtt3 DECIMAL(18,4), IN ValRicompensa3 DECIMAL(18,4), IN ValAtt4 DECIMAL(18,4), IN ValRicompensa4 DECIMAL(18,4),
+    IN Nota TEXT, IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE vStato SMALLINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT d.TimeStampCol, d.CodStato INTO vVersione, vStato FROM OffertaDettaglio d WHERE d.IDOffertaDettaglio = IDOffertaDettaglio FOR UPDATE;
+    CALL uspVerificaVersione('OffertaDettaglio', CONCAT('IDOffertaDettaglio ', IDOffertaDettaglio), vVersione, OriginalTimeStampCol);
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM OffertaDettaglio d WHERE d.IDOffertaTestata = IDOffertaTestata
+                                                             AND d.CodTipoEntitaAnag = CodTipoEntitaAnag AND d.IDEntitaAnag = IDEntitaAnag
+                                                             AND d.IDOffertaDettaglio <> IDOffertaDettaglio),
+                    CONCAT('OffertaDettaglio IDOffertaTestata ', IDOffertaTestata, ' CodTipoEntitaAnag ', CodTipoEntitaAnag,
+                           ' IDEntitaAnag ', IDEntitaAnag, ': riga gia'' presente'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE OffertaDettaglio d SET d.IDOffertaTestata = IDOffertaTestata, d.CodTipo = CodTipo,
+        d.CodStato = ufnCodStatoAggiornamento(CodStato, vStato), d.CodTipoEntitaAnag = CodTipoEntitaAnag,
+        d.IDEntitaAnag = IDEntitaAnag, d.Descrizione = Descrizione, d.DataInizio = DataInizio, d.DataFine = DataFine,
+        d.PrezzoVend = PrezzoVend, d.CodTipoValAtt = CodTipoValAtt, d.ValAtt = ValAtt, d.ValAttStep = ValAttStep,
+        d.SogliaAtt = SogliaAtt, d.SogliaSubtotale = SogliaSubtotale, d.ValRicompensa = ValRicompensa, d.CodiceMIX = CodiceMIX,
+        d.ValAtt2 = ValAtt2, d.ValRicompensa2 = ValRicompensa2, d.ValAtt3 = ValAtt3, d.ValRicompensa3 = ValRicompensa3,
+        d.ValAtt4 = ValAtt4, d.ValRicompensa4 = ValRicompensa4, d.Nota = Nota, d.TimeStampCol = TimeStampCol
+    WHERE d.IDOffertaDettaglio = IDOffertaDettaglio;
+    CALL uspSegnalaVariazioneOfferta(IDOffertaTestata);
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelOffertaDettaglio(IN IDOffertaDettaglio INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE vStato SMALLINT;
+    DECLARE vTestata INT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT d.TimeStampCol, d.CodStato, d.IDOffertaTestata INTO vVersione, vStato, vTestata
+    FROM OffertaDettaglio d WHERE d.IDOffertaDettaglio = IDOffertaDettaglio FOR UPDATE;
+    CALL uspVerificaVersione('OffertaDettaglio', CONCAT('IDOffertaDettaglio ', IDOffertaDettaglio), vVersione, TimeStampCol);
+    IF vStato = 4 THEN
+        DELETE FROM OffertaDettaglio WHERE OffertaDettaglio.IDOffertaDettaglio = IDOffertaDettaglio;
+    ELSE
+        UPDATE OffertaDettaglio d SET d.CodStato = 2, d.TimeStampCol = NEXT VALUE FOR seqTimeStampCol
+        WHERE d.IDOffertaDettaglio = IDOffertaDettaglio;
+    END IF;
+    CALL uspSegnalaVariazioneOfferta(vTestata);
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspResetCodStatoOffertaDettaglio(IN IDOffertaDettaglio INT)
+BEGIN
+    DELETE FROM OffertaDettaglio WHERE OffertaDettaglio.IDOffertaDettaglio = IDOffertaDettaglio AND OffertaDettaglio.CodStato = 2;
+    UPDATE OffertaDettaglio d SET d.CodStato = 0 WHERE d.IDOffertaDettaglio = IDOffertaDettaglio AND d.CodStato IN (1, 4, 98, 99);
+END//
+
+-- Insert-or-update of an article's settings in a store.
+CREATE PROCEDURE uspInsArtPV(IN IDArt INT, IN IDPV INT, IN ScortaMin DECIMAL(18,3), IN ScortaMax DECIMAL(18,3),
+                             IN DataInventario DATETIME, OUT TimeStampCol BIGINT, OUT IDArtPV INT)
+BEGIN
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_PuntoVendita (IDArt, IDPV, ScortaMin, ScortaMax, DataInventario, TimeStampCol)
+    VALUES (IDArt, IDPV, ScortaMin, ScortaMax, DataInventario, TimeStampCol)
+    ON DUPLICATE KEY UPDATE ScortaMin = VALUES(ScortaMin), ScortaMax = VALUES(ScortaMax),
+        DataInventario = VALUES(DataInventario), TimeStampCol = VALUES(TimeStampCol);
+    SELECT p.IDArtPV INTO IDArtPV FROM Articolo_PuntoVendita p WHERE p.IDArt = IDArt AND p.IDPV = IDPV;
+END//
+
+CREATE PROCEDURE uspUpdArtPV(IN IDArtPV INT, IN IDArt INT, IN IDPV INT, IN ScortaMin DECIMAL(18,3), IN ScortaMax DECIMAL(18,3),
+                             IN DataInventario DATETIME, IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT p.TimeStampCol INTO vVersione FROM Articolo_PuntoVendita p WHERE p.IDArtPV = IDArtPV FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_PuntoVendita', CONCAT('IDArtPV ', IDArtPV), vVersione, OriginalTimeStampCol);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_PuntoVendita p SET p.ScortaMin = ScortaMin, p.ScortaMax = ScortaMax, p.DataInventario = DataInventario,
+        p.TimeStampCol = TimeStampCol
+    WHERE p.IDArtPV = IDArtPV;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelArtPV(IN IDArtPV INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT p.TimeStampCol INTO vVersione FROM Articolo_PuntoVendita p WHERE p.IDArtPV = IDArtPV FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_PuntoVendita', CONCAT('IDArtPV ', IDArtPV), vVersione, TimeStampCol);
+    DELETE FROM Articolo_PuntoVendita WHERE Articolo_PuntoVendita.IDArtPV = IDArtPV;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspInsArtPVHoReCa(
+    IN IDPV INT, IN IDArt INT, IN FLAttivo BOOL, IN FLAbilitaGestGiacenze BOOL, IN FLTastoColoriPersonalizzati BOOL,
+    IN TastoColoreSfondo INT, IN TastoColoreCarattere INT, IN FLPreferitiBAR BOOL, IN FLPreferitiTavoli BOOL,
+    IN FLPreferitiPalmari BOOL, IN IDHoReCaCentroPrep INT, IN IDHoReCaCentroPrep2 INT, IN IDHoReCaReparto INT,
+    IN CodTipoCalcoloPrezzoArtCombinazione SMALLINT, IN MaxGustiArtCombinazione TINYINT UNSIGNED,
+    OUT TimeStampCol BIGINT, OUT IDArtPVHoReCa INT)
+BEGIN
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Articolo_PuntoVendita_HoReCa h WHERE h.IDPV = IDPV AND h.IDArt = IDArt),
+                    CONCAT('Articolo_PuntoVendita_HoReCa IDPV ', IDPV, ' IDArt ', IDArt, ': riga gia'' presente'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_PuntoVendita_HoReCa (IDPV, IDArt, FLAttivo, FLAbilitaGestGiacenze, FLTastoColoriPersonalizzati,
+        TastoColoreSfondo, TastoColoreCarattere, FLPreferitiBAR, FLPreferitiTavoli, FLPreferitiPalmari, IDHoReCaCentroPrep,
+        IDHoReCaCentroPrep2, IDHoReCaReparto, CodTipoCalcoloPrezzoArtCombinazione, MaxGustiArtCombinazione, TimeStampCol)
+    VALUES (IDPV, IDArt, FLAttivo, FLAbilitaGestGiacenze, FLTastoColoriPersonalizzati,
+        TastoColoreSfondo, TastoColoreCarattere, FLPreferitiBAR, FLPreferitiTavoli, FLPreferitiPalmari, IDHoReCaCentroPrep,
+        IDHoReCaCentroPrep2, IDHoReCaReparto, CodTipoCalcoloPrezzoArtCombinazione, MaxGustiArtCombinazione, TimeStampCol);
+    SET IDArtPVHoReCa = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdArtPVHoReCa(
+    IN IDArtPVHoReCa INT, IN IDPV INT, IN IDArt INT, IN FLAttivo BOOL, IN FLAbilitaGestGiacenze BOOL,
+    IN FLTastoColoriPersonalizzati BOOL, IN TastoColoreSfondo INT, IN TastoColoreCarattere INT, IN FLPreferitiBAR BOOL,
+    IN FLPreferitiTavoli BOOL, IN FLPreferitiPalmari BOOL, IN IDHoReCaCentroPrep INT, IN IDHoReCaCentroPrep2 INT,
+    IN IDHoReCaReparto INT, IN CodTipoCalcoloPrezzoArtCombinazione SMALLINT, IN MaxGustiArtCombinazione TINYINT UNSIGNED,
+    IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT h.TimeStampCol INTO vVersione FROM Articolo_PuntoVendita_HoReCa h WHERE h.IDArtPVHoReCa = IDArtPVHoReCa FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_PuntoVendita_HoReCa', CONCAT('IDArtPVHoReCa ', IDArtPVHoReCa), vVersione, OriginalTimeStampCol);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_PuntoVendita_HoReCa h SET h.IDPV = IDPV, h.IDArt = IDArt, h.FLAttivo = FLAttivo,
+        h.FLAbilitaGestGiacenze = FLAbilitaGestGiacenze, h.FLTastoColoriPersonalizzati = FLTastoColoriPersonalizzati,
+        h.TastoColoreSfondo = TastoColoreSfondo, h.TastoColoreCarattere = TastoColoreCarattere, h.FLPreferitiBAR = FLPreferitiBAR,
+        h.FLPreferitiTavoli = FLPreferitiTavoli, h.FLPreferitiPalmari = FLPreferitiPalmari, h.IDHoReCaCentroPrep = IDHoReCaCentroPrep,
+        h.IDHoReCaCentroPrep2 = IDHoReCaCentroPrep2, h.IDHoReCaReparto = IDHoReCaReparto,
+        h.CodTipoCalcoloPrezzoArtCombinazione = CodTipoCalcoloPrezzoArtCombinazione,
+        h.MaxGustiArtCombinazione = MaxGustiArtCombinazione, h.TimeStampCol = TimeStampCol
+    WHERE h.IDArtPVHoReCa = IDArtPVHoReCa;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelArtPVHoReCa(IN IDArtPVHoReCa INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE vIDPV INT;
+    DECLARE vIDArt INT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT h.TimeStampCol, h.IDPV, h.IDArt INTO vVersione, vIDPV, vIDArt
+    FROM Articolo_PuntoVendita_HoReCa h WHERE h.IDArtPVHoReCa = IDArtPVHoReCa FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_PuntoVendita_HoReCa', CONCAT('IDArtPVHoReCa ', IDArtPVHoReCa), vVersione, TimeStampCol);
+    DELETE FROM Articolo_PuntoVendita_HoReCaArtComposto WHERE IDPV = vIDPV AND IDArt = vIDArt;
+    DELETE FROM Articolo_PuntoVendita_HoReCa WHERE Articolo_PuntoVendita_HoReCa.IDArtPVHoReCa = IDArtPVHoReCa;
+    COMMIT;
+END//
+
+-- A row of a HoReCa menu, replacing the one with the same key.
+CREATE PROCEDURE uspInsArtPVHoReCaArtComposto(IN IDPV INT, IN IDArt INT, IN NumRiga INT, IN CodTipoEntitaAnag SMALLINT,
+                                              IN IDEntitaAnag INT, IN CodSottoMenu TINYINT UNSIGNED, OUT TimeStampCol BIGINT)
+BEGIN
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    REPLACE INTO Articolo_PuntoVendita_HoReCaArtComposto (IDPV, IDArt, CodSottoMenu, NumRiga, CodTipoEntitaAnag, IDEntitaAnag, TimeStampCol)
+    VALUES (IDPV, IDArt, CodSottoMenu, NumRiga, CodTipoEntitaAnag, IDEntitaAnag, TimeStampCol);
+END//
+
+-- Stock of the listed articles at up to six stores, given by code.
+CREATE PROCEDURE uspArticoliGiacenzePuntiVendita(IN CodPV1 VARCHAR(20), IN CodPV2 VARCHAR(20), IN CodPV3 VARCHAR(20),
+                                                 IN CodPV4 VARCHAR(20), IN CodPV5 VARCHAR(20), IN CodPV6 VARCHAR(20), IN IDsArt TEXT)
+BEGIN
+    SELECT a.IDArt, a.Codice, a.Descrizione, COALESCE(um.Sigla, '') AS SiglaUnitaMisura,
+        ufnQtaGiacenzaPV(CodPV1, a.IDArt) AS QtaGiacenza1, ufnQtaGiacenzaPV(CodPV2, a.IDArt) AS QtaGiacenza2,
+        ufnQtaGiacenzaPV(CodPV3, a.IDArt) AS QtaGiacenza3, ufnQtaGiacenzaPV(CodPV4, a.IDArt) AS QtaGiacenza4,
+        ufnQtaGiacenzaPV(CodPV5, a.IDArt) AS QtaGiacenza5, ufnQtaGiacenzaPV(CodPV6, a.IDArt) AS QtaGiacenza6,
+        ufnQtaMisuraGiacenzaPV(CodPV1, a.IDArt) AS QtaMisuraGiacenza1, ufnQtaMisuraGiacenzaPV(CodPV2, a.IDArt) AS QtaMisuraGiacenza2,
+        ufnQtaMisuraGiacenzaPV(CodPV3, a.IDArt) AS QtaMisuraGiacenza3, ufnQtaMisuraGiacenzaPV(CodPV4, a.IDArt) AS QtaMisuraGiacenza4,
+        ufnQtaMisuraGiacenzaPV(CodPV5, a.IDArt) AS QtaMisuraGiacenza5, ufnQtaMisuraGiacenzaPV(CodPV6, a.IDArt) AS QtaMisuraGiacenza6
+    FROM Articolo a
+    LEFT JOIN UnitaMisura um ON um.IDUnitaMisura = a.IDUnitaMisuraConf
+    WHERE FIND_IN_SET(CAST(a.IDArt AS CHAR), REPLACE(IDsArt, ' ', '')) > 0
+    ORDER BY a.Codice;
+END//
+
+-- Rebuilds the stock counters of an article in a store from all its movements: the newest inventory (3)
+-- sets the initial stock, the later movements add their effect; purchases (2) and sales (1, 5, less
+-- returns 10) are totalled after it.
+CREATE PROCEDURE uspRicalcolaContatori(pIDPV INT, pIDArt INT)
+BEGIN
+    DECLARE vDataInventario DATETIME;
+    DECLARE vQta, vMisura, vVal DECIMAL(18,4) DEFAULT 0;
+    SELECT MAX(m.Data) INTO vDataInventario FROM Articolo_PuntoVendita_Movimenti m
+    WHERE m.IDPV = pIDPV AND m.IDArt = pIDArt AND m.CodTipo = 3;
+    IF vDataInventario IS NOT NULL THEN
+        SELECT m.Quantita, m.QtaMisura, m.ValAcq INTO vQta, vMisura, vVal FROM Articolo_PuntoVendita_Movimenti m
+        WHERE m.IDPV = pIDPV AND m.IDArt = pIDArt AND m.CodTipo = 3 AND m.Data = vDataInventario;
+    END IF;
+    INSERT INTO Articolo_PuntoVendita_Contatori (IDPV, IDArt, QtaGiacenzaIniziale, QtaMisuraGiacenzaIniziale, ValGiacenzaIniziale,
+        QtaAcquistato, QtaMisuraAcquistato, ValAcquistato, QtaVenduto, QtaMisuraVenduto, ValVenduto,
+        QtaGiacenza, QtaMisuraGiacenza, ValGiacenza)
+    SELECT pIDPV, pIDArt, ROUND(vQta), vMisura, vVal,
+        ROUND(x.QtaAcq), x.MisuraAcq, x.ValAcq, ROUND(x.QtaVend), x.MisuraVend, x.ValVend,
+        ROUND(vQta + x.Qta), vMisura + x.Misura, vVal + x.Val
+    FROM (
+        SELECT COALESCE(SUM(IF(m.CodTipo = 2, m.Quantita, 0)), 0) AS QtaAcq,
+            COALESCE(SUM(IF(m.CodTipo = 2, m.QtaMisura, 0)), 0) AS MisuraAcq,
+            COALESCE(SUM(IF(m.CodTipo = 2, m.ValAcq, 0)), 0) AS ValAcq,
+            COALESCE(SUM(CASE WHEN m.CodTipo IN (1, 5) THEN m.Quantita WHEN m.CodTipo = 10 THEN -m.Quantita ELSE 0 END), 0) AS QtaVend,
+            COALESCE(SUM(CASE WHEN m.CodTipo IN (1, 5) THEN m.QtaMisura WHEN m.CodTipo = 10 THEN -m.QtaMisura ELSE 0 END), 0) AS MisuraVend,
+            COALESCE(SUM(CASE WHEN m.CodTipo IN (1, 5) THEN m.ValVend WHEN m.CodTipo = 10 THEN -m.ValVend ELSE 0 END), 0) AS ValVend,
+            COALESCE(SUM(ufnEffettoGiacenza(m.CodTipo, m.Quantita)), 0) AS Qta,
+            COALESCE(SUM(ufnEffettoGiacenza(m.CodTipo, m.QtaMisura)), 0) AS Misura,
+            COALESCE(SUM(ufnEffettoGiacenza(m.CodTipo, m.ValAcq)), 0) AS Val
+        FROM Articolo_PuntoVendita_Movimenti m
+        WHERE m.IDPV = pIDPV AND m.IDArt = pIDArt AND (vDataInventario IS NULL OR m.Data > vDataInventario)) x
+    ON DUPLICATE KEY UPDATE QtaGiacenzaIniziale = VALUES(QtaGiacenzaIniziale),
+        QtaMisuraGiacenzaIniziale = VALUES(QtaMisuraGiacenzaIniziale), ValGiacenzaIniziale = VALUES(ValGiacenzaIniziale),
+        QtaAcquistato = VALUES(QtaAcquistato), QtaMisuraAcquistato = VALUES(QtaMisuraAcquistato), ValAcquistato = VALUES(ValAcquistato),
+        QtaVenduto = VALUES(QtaVenduto), QtaMisuraVenduto = VALUES(QtaMisuraVenduto), ValVenduto = VALUES(ValVenduto),
+        QtaGiacenza = VALUES(QtaGiacenza), QtaMisuraGiacenza = VALUES(QtaMisuraGiacenza), ValGiacenza = VALUES(ValGiacenza);
+END//
+
+-- A purchase not older than the last one recorded becomes the article's last purchase in the store.
+CREATE PROCEDURE uspAggiornaUltimoAcquisto(pIDPV INT, pIDArt INT, pCodTipo INT, pData DATETIME)
+BEGIN
+    IF pCodTipo = 2 THEN
+        UPDATE Articolo_PuntoVendita p JOIN Articolo_PuntoVendita_Movimenti m
+            ON m.IDPV = p.IDPV AND m.IDArt = p.IDArt AND m.CodTipo = 2 AND m.Data = pData
+        SET p.DataUltimoAcq = m.Data, p.QtaUltimoAcq = m.Quantita, p.ValUltimoAcq = m.ValAcq
+        WHERE p.IDPV = pIDPV AND p.IDArt = pIDArt AND p.DataUltimoAcq <= pData;
+    END IF;
+END//
+
+CREATE PROCEDURE uspInsArtPVMov(IN IDArt INT, IN IDPV INT, IN CodTipo SMALLINT, IN Data DATETIME, IN Quantita DECIMAL(18,3),
+                                IN QtaMisura DECIMAL(18,3), IN ValAcq DECIMAL(18,4), IN ValVend DECIMAL(18,4), OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    -- A movement already recorded with the same key accumulates, except an inventory (3), whose values replace.
+    INSERT INTO Articolo_PuntoVendita_Movimenti (IDPV, IDArt, CodTipo, Data, Quantita, QtaMisura, ValAcq, ValVend, TimeStampCol)
+    VALUES (IDPV, IDArt, CodTipo, Data, Quantita, QtaMisura, ValAcq, ValVend, TimeStampCol)
+    ON DUPLICATE KEY UPDATE
+        Quantita = IF(CodTipo = 3, Quantita, Articolo_PuntoVendita_Movimenti.Quantita + Quantita),
+        QtaMisura = IF(CodTipo = 3, QtaMisura, Articolo_PuntoVendita_Movimenti.QtaMisura + QtaMisura),
+        ValAcq = IF(CodTipo = 3, ValAcq, Articolo_PuntoVendita_Movimenti.ValAcq + ValAcq),
+        ValVend = IF(CodTipo = 3, ValVend, Articolo_PuntoVendita_Movimenti.ValVend + ValVend),
+        TimeStampCol = VALUES(TimeStampCol);
+    CALL uspRicalcolaContatori(IDPV, IDArt);
+    CALL uspAggiornaUltimoAcquisto(IDPV, IDArt, CodTipo, Data);
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspUpdArtPVMov(IN IDArt INT, IN IDPV INT, IN CodTipo SMALLINT, IN Data DATETIME, IN Quantita DECIMAL(18,3),
+                                IN QtaMisura DECIMAL(18,3), IN ValAcq DECIMAL(18,4), IN ValVend DECIMAL(18,4), INOUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT m.TimeStampCol INTO vVersione FROM Articolo_PuntoVendita_Movimenti m
+    WHERE m.IDPV = IDPV AND m.IDArt = IDArt AND m.CodTipo = CodTipo AND m.Data = Data FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_PuntoVendita_Movimenti', CONCAT('IDPV ', IDPV, ' IDArt ', IDArt, ' CodTipo ', CodTipo, ' Data ', Data),
+                             vVersione, TimeStampCol);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_PuntoVendita_Movimenti m SET m.Quantita = Quantita, m.QtaMisura = QtaMisura, m.ValAcq = ValAcq, m.ValVend = ValVend,
+        m.TimeStampCol = TimeStampCol
+    WHERE m.IDPV = IDPV AND m.IDArt = IDArt AND m.CodTipo = CodTipo AND m.Data = Data;
+    CALL uspRicalcolaContatori(IDPV, IDArt);
+    CALL uspAggiornaUltimoAcquisto(IDPV, IDArt, CodTipo, Data);
+    COMMIT;
+END//
+
 DELIMITER ;
