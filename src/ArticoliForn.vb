@@ -524,7 +524,7 @@ Public Class ArticoliForn
 		ItemRow(TableField_FLAttivo) = Item.Attivo
 		ItemRow(TableField_FLEsportato) = False
 		ItemRow(TableField_Nota) = Item.Nota
-		ItemRow(TableField_TimeStampCol) = Nothing
+		ItemRow(TableField_TimeStampCol) = DBNull.Value
 		ItemRow(TableField_CodForn) = Item.CodForn
 		ItemRow(TableField_DescrForn) = Item.DescrForn
 		ItemRow(TableField_CodArt) = Item.CodArt

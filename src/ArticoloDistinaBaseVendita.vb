@@ -307,7 +307,7 @@ Public Class ArticoloDistinaBaseVendita
         ItemRow(TableField_Nota) = Item.Nota
         ' The timestamp is not carried into the row, and DataRow2Item does not read it either,
         ' so an item rebuilt from a row has TimeStamp = Nothing.
-        ItemRow(TableField_TimeStampCol) = Nothing
+        ItemRow(TableField_TimeStampCol) = DBNull.Value
         ItemRow("Codice") = Item.Codice
         ItemRow("Descrizione") = Item.Descrizione
         ItemRow(TableField_SiglaUM) = Item.SiglaUM

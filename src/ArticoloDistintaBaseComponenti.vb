@@ -422,7 +422,7 @@ Public Class ArticoloDistintaBaseComponenti
         ItemRow(TableField_Nota) = Item.Nota
         ' The timestamp is not carried into the row, and DataRow2Item does not read it, so a
         ' rebuilt item has TimeStamp = Nothing.
-        ItemRow(TableField_TimeStampCol) = Nothing
+        ItemRow(TableField_TimeStampCol) = DBNull.Value
         ItemRow(TableField_Descrizione) = Item.Descrizione
         ItemRow(TableField_CodTipo) = Item.CodTipo
         ItemRow(TableField_DescrTipo) = Item.DescrTipo

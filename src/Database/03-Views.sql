@@ -363,3 +363,90 @@ FROM Articolo_PuntoVendita_Movimenti m
 LEFT JOIN Articolo a ON a.IDArt = m.IDArt
 LEFT JOIN PuntoVendita pv ON pv.IDPV = m.IDPV
 LEFT JOIN UnitaMisura um ON um.IDUnitaMisura = a.IDUnitaMisuraConf;
+
+-- ---------------------------------------------------------------------------------------------------
+-- Area 4: suppliers, bills of materials, lots, price histories
+-- ---------------------------------------------------------------------------------------------------
+
+CREATE VIEW viewFornitore_Articoli AS
+SELECT f.*,
+    COALESCE(fo.Codice, '') AS CodForn, COALESCE(fo.Descrizione, '') AS DescrForn,
+    COALESCE(a.Codice, '') AS CodArt, COALESCE(a.Descrizione, '') AS DescrArt, COALESCE(a.CodStato, 0) AS CodStatoArt
+FROM Fornitore_Articoli f
+LEFT JOIN Fornitore fo ON fo.IDFornitore = f.IDFornitore
+LEFT JOIN Articolo a ON a.IDArt = f.IDArt;
+
+CREATE VIEW viewFornitore_PuntoVendita_Articoli AS
+SELECT fp.*,
+    COALESCE(f.IDArt, -1) AS IDArt, COALESCE(f.IDFornitore, -1) AS IDFornitore, COALESCE(f.CodArtForn, '') AS CodArtForn,
+    COALESCE(a.Codice, '') AS CodArt, COALESCE(a.Descrizione, '') AS DescrArt,
+    COALESCE(fo.Codice, '') AS CodForn, COALESCE(fo.Descrizione, '') AS DescrForn,
+    COALESCE(pv.Codice, '') AS CodPV, COALESCE(pv.Descrizione, '') AS DescrPV,
+    COALESCE(dp.Codice, '') AS CodDepositoForn, COALESCE(dp.Descrizione, '') AS DescrDepositoForn,
+    IF(fp.DataNPO = '1900-01-01', '', DATE_FORMAT(fp.DataNPO, '%d/%m/%Y')) AS DataNPOTesto
+FROM Fornitore_PuntoVendita_Articoli fp
+LEFT JOIN Fornitore_Articoli f ON f.IDArtForn = fp.IDArtForn
+LEFT JOIN Articolo a ON a.IDArt = f.IDArt
+LEFT JOIN Fornitore fo ON fo.IDFornitore = f.IDFornitore
+LEFT JOIN PuntoVendita pv ON pv.IDPV = fp.IDPV
+LEFT JOIN DepositoForn dp ON dp.IDDepositoForn = fp.IDDepositoForn;
+
+CREATE VIEW viewArticolo_DistintaBase AS
+SELECT d.*,
+    COALESCE(a.Codice, '') AS CodArt, COALESCE(a.Descrizione, '') AS DescrArt, COALESCE(um.Sigla, '') AS SiglaUM,
+    CONCAT(d.Codice, ' - ', d.Descrizione) AS DescrEstesa
+FROM Articolo_DistintaBase d
+LEFT JOIN Articolo a ON a.IDArt = d.IDArt
+LEFT JOIN UnitaMisura um ON um.IDUnitaMisura = a.IDUnitaMisuraConf;
+
+CREATE VIEW viewArticolo_DistintaBase_Componenti AS
+SELECT c.*,
+    COALESCE(k.Descrizione, '') AS Descrizione, COALESCE(k.CodTipo, 1) AS CodTipo,
+    COALESCE(k.PercScarto, 0) AS PercScarto, COALESCE(k.IDUnitaMisuraRif, -1) AS IDUnitaMisuraRif,
+    ufnDecodifica('TipoComponenteDiBa', COALESCE(k.CodTipo, 1)) AS DescrTipo,
+    COALESCE(um.Sigla, '') AS SiglaUM
+FROM Articolo_DistintaBase_Componenti c
+LEFT JOIN Componenti_DistintaBase k ON k.IDCompDistintaBase = c.IDCompDistintaBase
+LEFT JOIN UnitaMisura um ON um.IDUnitaMisura = c.IDUnitaMisura;
+
+CREATE VIEW viewArticolo_DistintaBaseVend AS
+SELECT v.*,
+    COALESCE(ac.Codice, '') AS Codice, COALESCE(ac.Descrizione, '') AS Descrizione, COALESCE(um.Sigla, '') AS SiglaUM,
+    COALESCE(ak.Codice, '') AS CodArt, COALESCE(ak.CodStato, 0) AS CodStatoArt
+FROM Articolo_DistintaBaseVend v
+LEFT JOIN Articolo ac ON ac.IDArt = v.IDArtComponente
+LEFT JOIN UnitaMisura um ON um.IDUnitaMisura = v.IDUnitaMisura
+LEFT JOIN Articolo ak ON ak.IDArt = v.IDArt;
+
+CREATE VIEW viewArticolo_StoricoLotti AS
+SELECT l.*,
+    COALESCE(a.Codice, '') AS CodArt, COALESCE(a.Descrizione, '') AS DescrArt, COALESCE(a.Descrizione, '') AS Descrizione,
+    ufnDecodifica('TipoLotto', l.CodTipo) AS DescrTipo,
+    COALESCE(d.DocCodPV, '') AS DocCodPV, COALESCE(d.DocCodPV2, '') AS DocCodPV2, COALESCE(d.DocCodForn, '') AS DocCodForn,
+    COALESCE(d.DocCodRepartoProd, '') AS DocCodRepartoProd, COALESCE(d.DocCodMagazzinoProd, '') AS DocCodMagazzinoProd,
+    COALESCE(d.DocCodOperatoreProd, '') AS DocCodOperatoreProd, COALESCE(d.DocNumero, '') AS DocNumero,
+    COALESCE(d.InfoDocAcq, '') AS InfoDocAcq, COALESCE(d.DocCodTipoDocAcq, -1) AS DocCodTipoDocAcq,
+    COALESCE(d.DocData, CAST('1900-01-01' AS DATETIME)) AS DocData
+FROM Articolo_StoricoLotti l
+LEFT JOIN Articolo a ON a.IDArt = l.IDArt
+LEFT JOIN DocTestata d ON d.CodTipoDoc = l.CodTipoDoc AND d.IDDoc = l.IDDoc;
+
+CREATE VIEW viewDocTrasfMerciRighe AS
+SELECT r.IDDocTrasfMerciTestata, r.IDArt, r.Lotto, r.IDLotto
+FROM DocTrasfMerciRighe r;
+
+CREATE VIEW viewArticolo_StoricoPrezziAcq AS
+SELECT s.*,
+    ufnDecodifica('CausaleStoricoPrzAcq', s.CodCausale) AS DescrCausale,
+    COALESCE(cl.Descrizione, '') AS DescrClusterPrezzi,
+    COALESCE(fo.Descrizione, '') AS DescrForn
+FROM Articolo_StoricoPrezziAcq s
+LEFT JOIN ClusterPrezzi cl ON cl.IDClusterPrezzi = s.IDClusterPrezzi
+LEFT JOIN Fornitore fo ON fo.IDFornitore = s.IDFornitore;
+
+CREATE VIEW viewArticolo_StoricoPrezziVend AS
+SELECT s.*,
+    ufnDecodifica('CausaleStoricoPrzVend', s.CodCausale) AS DescrCausale,
+    COALESCE(cl.Descrizione, '') AS DescrClusterPrezzi
+FROM Articolo_StoricoPrezziVend s
+LEFT JOIN ClusterPrezzi cl ON cl.IDClusterPrezzi = s.IDClusterPrezzi;

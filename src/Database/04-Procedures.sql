@@ -1194,4 +1194,348 @@ BEGIN
     COMMIT;
 END//
 
+-- ---------------------------------------------------------------------------------------------------
+-- Area 4: suppliers, bills of materials, lots, price histories
+-- ---------------------------------------------------------------------------------------------------
+
+-- The newest active code of the article for the supplier (any supplier with -1) that the store may order.
+CREATE PROCEDURE uspGetLastIDArtForn(IN IDPV INT, IN IDFornitore INT, IN IDArt INT, OUT IDArtForn INT)
+BEGIN
+    SET IDArtForn = COALESCE((
+        SELECT f.IDArtForn FROM Fornitore_Articoli f
+        WHERE f.IDArt = IDArt AND f.FLAttivo = 1 AND (IDFornitore = -1 OR f.IDFornitore = IDFornitore)
+          AND NOT EXISTS (SELECT 1 FROM Fornitore_PuntoVendita_Articoli fp
+                          WHERE fp.IDArtForn = f.IDArtForn AND fp.IDPV = IDPV
+                            AND (fp.FLOrdinabile = 0 OR (fp.DataNPO <> '1900-01-01' AND fp.DataNPO < CURDATE())))
+        ORDER BY f.DataInserimento DESC, f.IDArtForn DESC LIMIT 1), -1);
+END//
+
+CREATE PROCEDURE uspInsFornArt(
+    IN IDFornitore INT, IN IDArt INT, IN CodArtForn VARCHAR(30), IN Descrizione VARCHAR(100), IN NumRigaListino INT,
+    IN PezziCartone INT, IN PalletNumImballiStrato SMALLINT, IN PalletNumImballi SMALLINT, IN PalletNumStrati SMALLINT,
+    IN FLAttivo BOOL, IN Nota TEXT, OUT TimeStampCol BIGINT, OUT IDArtForn INT)
+BEGIN
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Fornitore_Articoli f WHERE f.IDFornitore = IDFornitore AND f.CodArtForn = CodArtForn),
+                    CONCAT('Fornitore_Articoli IDFornitore ', IDFornitore, ' CodArtForn ', CodArtForn, ': codice gia'' utilizzato'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Fornitore_Articoli (IDFornitore, IDArt, CodArtForn, Descrizione, NumRigaListino, PezziCartone, PalletNumImballiStrato,
+        PalletNumImballi, PalletNumStrati, FLAttivo, FLEsportato, Nota, DataInserimento, TimeStampCol)
+    VALUES (IDFornitore, IDArt, CodArtForn, Descrizione, NumRigaListino, PezziCartone, PalletNumImballiStrato,
+        PalletNumImballi, PalletNumStrati, FLAttivo, 0, Nota, NOW(3), TimeStampCol);
+    SET IDArtForn = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdFornArt(
+    IN IDArtForn INT, IN IDFornitore INT, IN IDArt INT, IN CodArtForn VARCHAR(30), IN Descrizione VARCHAR(100), IN NumRigaListino INT,
+    IN PezziCartone INT, IN PalletNumImballiStrato SMALLINT, IN PalletNumImballi SMALLINT, IN PalletNumStrati SMALLINT,
+    IN FLAttivo BOOL, IN Nota TEXT, IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT f.TimeStampCol INTO vVersione FROM Fornitore_Articoli f WHERE f.IDArtForn = IDArtForn FOR UPDATE;
+    CALL uspVerificaVersione('Fornitore_Articoli', CONCAT('IDArtForn ', IDArtForn), vVersione, OriginalTimeStampCol);
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Fornitore_Articoli f WHERE f.IDFornitore = IDFornitore AND f.CodArtForn = CodArtForn
+                                                                 AND f.IDArtForn <> IDArtForn),
+                    CONCAT('Fornitore_Articoli IDFornitore ', IDFornitore, ' CodArtForn ', CodArtForn, ': codice gia'' utilizzato'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    -- An edited code is exported again; a list row of 0 keeps the stored one.
+    UPDATE Fornitore_Articoli f SET f.IDFornitore = IDFornitore, f.IDArt = IDArt, f.CodArtForn = CodArtForn, f.Descrizione = Descrizione,
+        f.NumRigaListino = IF(NumRigaListino = 0, f.NumRigaListino, NumRigaListino), f.PezziCartone = PezziCartone,
+        f.PalletNumImballiStrato = PalletNumImballiStrato, f.PalletNumImballi = PalletNumImballi, f.PalletNumStrati = PalletNumStrati,
+        f.FLAttivo = FLAttivo, f.FLEsportato = 0, f.Nota = Nota, f.TimeStampCol = TimeStampCol
+    WHERE f.IDArtForn = IDArtForn;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelFornArt(IN IDArtForn INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT f.TimeStampCol INTO vVersione FROM Fornitore_Articoli f WHERE f.IDArtForn = IDArtForn FOR UPDATE;
+    CALL uspVerificaVersione('Fornitore_Articoli', CONCAT('IDArtForn ', IDArtForn), vVersione, TimeStampCol);
+    DELETE FROM Fornitore_PuntoVendita_Articoli WHERE Fornitore_PuntoVendita_Articoli.IDArtForn = IDArtForn;
+    DELETE FROM Fornitore_Articoli WHERE Fornitore_Articoli.IDArtForn = IDArtForn;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspInsArtFornPV(IN IDArtForn INT, IN IDPV INT, IN FLOrdinabile BOOL, IN DataNPO DATETIME, IN IDDepositoForn INT,
+                                 OUT TimeStampCol BIGINT, OUT IDArtFornPV INT)
+BEGIN
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Fornitore_PuntoVendita_Articoli fp WHERE fp.IDArtForn = IDArtForn AND fp.IDPV = IDPV),
+                    CONCAT('Fornitore_PuntoVendita_Articoli IDArtForn ', IDArtForn, ' IDPV ', IDPV, ': riga gia'' presente'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Fornitore_PuntoVendita_Articoli (IDArtForn, IDPV, FLOrdinabile, DataNPO, IDDepositoForn, TimeStampCol)
+    VALUES (IDArtForn, IDPV, FLOrdinabile, DataNPO, IDDepositoForn, TimeStampCol);
+    SET IDArtFornPV = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdArtFornPV(IN IDArtFornPV INT, IN IDArtForn INT, IN IDPV INT, IN FLOrdinabile BOOL, IN DataNPO DATETIME,
+                                 IN IDDepositoForn INT, IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT fp.TimeStampCol INTO vVersione FROM Fornitore_PuntoVendita_Articoli fp WHERE fp.IDArtFornPV = IDArtFornPV FOR UPDATE;
+    CALL uspVerificaVersione('Fornitore_PuntoVendita_Articoli', CONCAT('IDArtFornPV ', IDArtFornPV), vVersione, OriginalTimeStampCol);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Fornitore_PuntoVendita_Articoli fp SET fp.IDArtForn = IDArtForn, fp.IDPV = IDPV, fp.FLOrdinabile = FLOrdinabile,
+        fp.DataNPO = DataNPO, fp.IDDepositoForn = IDDepositoForn, fp.TimeStampCol = TimeStampCol
+    WHERE fp.IDArtFornPV = IDArtFornPV;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspSetInfoOrdiniabilitaArtForn(IN IDArtForn INT, IN IDPV INT, IN FLOrdinabile BOOL, IN DataNPO DATETIME)
+BEGIN
+    INSERT INTO Fornitore_PuntoVendita_Articoli (IDArtForn, IDPV, FLOrdinabile, DataNPO, IDDepositoForn, TimeStampCol)
+    VALUES (IDArtForn, IDPV, FLOrdinabile, DataNPO, -1, NEXT VALUE FOR seqTimeStampCol)
+    ON DUPLICATE KEY UPDATE FLOrdinabile = VALUES(FLOrdinabile), DataNPO = VALUES(DataNPO), TimeStampCol = VALUES(TimeStampCol);
+END//
+
+CREATE PROCEDURE uspInsArtDistintaBase(IN IDArt INT, IN Codice VARCHAR(20), IN Descrizione VARCHAR(100), IN Quantita DECIMAL(18,3),
+                                       IN Tempo INT, IN Nota TEXT, OUT TimeStampCol BIGINT, OUT IDArtDistintaBase INT)
+BEGIN
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_DistintaBase (IDArt, Codice, Descrizione, Quantita, Tempo, Nota, TimeStampCol)
+    VALUES (IDArt, Codice, Descrizione, Quantita, Tempo, Nota, TimeStampCol);
+    SET IDArtDistintaBase = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdArtDistintaBase(IN IDArtDistintaBase INT, IN IDArt INT, IN Codice VARCHAR(20), IN Descrizione VARCHAR(100),
+                                       IN Quantita DECIMAL(18,3), IN Tempo INT, IN Nota TEXT, IN OriginalTimeStampCol BIGINT,
+                                       OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT d.TimeStampCol INTO vVersione FROM Articolo_DistintaBase d WHERE d.IDArtDistintaBase = IDArtDistintaBase FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_DistintaBase', CONCAT('IDArtDistintaBase ', IDArtDistintaBase), vVersione, OriginalTimeStampCol);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_DistintaBase d SET d.IDArt = IDArt, d.Codice = Codice, d.Descrizione = Descrizione, d.Quantita = Quantita,
+        d.Tempo = Tempo, d.Nota = Nota, d.TimeStampCol = TimeStampCol
+    WHERE d.IDArtDistintaBase = IDArtDistintaBase;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelArtDistintaBase(IN IDArtDistintaBase INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT d.TimeStampCol INTO vVersione FROM Articolo_DistintaBase d WHERE d.IDArtDistintaBase = IDArtDistintaBase FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_DistintaBase', CONCAT('IDArtDistintaBase ', IDArtDistintaBase), vVersione, TimeStampCol);
+    DELETE FROM Articolo_DistintaBase_Componenti WHERE Articolo_DistintaBase_Componenti.IDArtDistintaBase = IDArtDistintaBase;
+    DELETE FROM Articolo_DistintaBase WHERE Articolo_DistintaBase.IDArtDistintaBase = IDArtDistintaBase;
+    COMMIT;
+END//
+
+-- A line number of 0 or less becomes the next one of the bill of materials; a missing note is stored empty.
+CREATE PROCEDURE uspInsArtDistintaBaseComp(IN IDArtDistintaBase INT, IN IDCompDistintaBase INT, IN NumRiga INT, IN IDUnitaMisura INT,
+                                           IN Quantita DECIMAL(18,3), IN Costo DECIMAL(18,4), IN FLFisso BOOL, IN Nota TEXT,
+                                           OUT TimeStampCol BIGINT, OUT IDArtDistintaBaseComp INT)
+BEGIN
+    DECLARE vNumRiga INT DEFAULT NumRiga;
+    IF vNumRiga <= 0 THEN
+        SET vNumRiga = 1 + COALESCE((SELECT MAX(c.NumRiga) FROM Articolo_DistintaBase_Componenti c
+                                     WHERE c.IDArtDistintaBase = IDArtDistintaBase), 0);
+    END IF;
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Articolo_DistintaBase_Componenti c WHERE c.IDArtDistintaBase = IDArtDistintaBase
+                                                                              AND c.NumRiga = vNumRiga),
+                    CONCAT('Articolo_DistintaBase_Componenti IDArtDistintaBase ', IDArtDistintaBase, ' NumRiga ', vNumRiga, ': riga gia'' presente'));
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_DistintaBase_Componenti (IDArtDistintaBase, IDCompDistintaBase, NumRiga, IDUnitaMisura, Quantita, Costo, FLFisso,
+        Nota, TimeStampCol)
+    VALUES (IDArtDistintaBase, IDCompDistintaBase, vNumRiga, IDUnitaMisura, Quantita, Costo, FLFisso, COALESCE(Nota, ''), TimeStampCol);
+    SET IDArtDistintaBaseComp = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdArtDistintaBaseComp(IN IDArtDistintaBaseComp INT, IN IDArtDistintaBase INT, IN IDCompDistintaBase INT,
+                                           IN NumRiga INT, IN IDUnitaMisura INT, IN Quantita DECIMAL(18,3), IN Costo DECIMAL(18,4),
+                                           IN FLFisso BOOL, IN Nota TEXT, IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT c.TimeStampCol INTO vVersione FROM Articolo_DistintaBase_Componenti c WHERE c.IDArtDistinaBaseComp = IDArtDistintaBaseComp FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_DistintaBase_Componenti', CONCAT('IDArtDistinaBaseComp ', IDArtDistintaBaseComp),
+                             vVersione, OriginalTimeStampCol);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_DistintaBase_Componenti c SET c.IDArtDistintaBase = IDArtDistintaBase, c.IDCompDistintaBase = IDCompDistintaBase,
+        c.NumRiga = NumRiga, c.IDUnitaMisura = IDUnitaMisura, c.Quantita = Quantita, c.Costo = Costo, c.FLFisso = FLFisso,
+        c.Nota = COALESCE(Nota, ''), c.TimeStampCol = TimeStampCol
+    WHERE c.IDArtDistinaBaseComp = IDArtDistintaBaseComp;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelArtDistintaBaseComp(IN IDArtDistintaBaseComp INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT c.TimeStampCol INTO vVersione FROM Articolo_DistintaBase_Componenti c WHERE c.IDArtDistinaBaseComp = IDArtDistintaBaseComp FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_DistintaBase_Componenti', CONCAT('IDArtDistinaBaseComp ', IDArtDistintaBaseComp), vVersione, TimeStampCol);
+    DELETE FROM Articolo_DistintaBase_Componenti WHERE Articolo_DistintaBase_Componenti.IDArtDistinaBaseComp = IDArtDistintaBaseComp;
+    COMMIT;
+END//
+
+-- Refuses a line number the kit already has, and a kit among its own components.
+CREATE PROCEDURE uspVerificaDiBaVend(pID INT, pIDArt INT, pIDArtComponente INT, pNumRiga INT)
+BEGIN
+    CALL uspRifiuta(pIDArt = pIDArtComponente, CONCAT('Articolo_DistintaBaseVend IDArt ', pIDArt, ': l''articolo non puo'' comporre se stesso'));
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Articolo_DistintaBaseVend v WHERE v.IDArt = pIDArt AND v.NumRiga = pNumRiga
+                                                                       AND v.IDArtDistintaBaseVend <> pID),
+                    CONCAT('Articolo_DistintaBaseVend IDArt ', pIDArt, ' NumRiga ', pNumRiga, ': riga gia'' presente'));
+END//
+
+CREATE PROCEDURE uspInsDiBaVend(IN IDArt INT, IN IDArtComponente INT, IN NumRiga INT, IN IDUnitaMisura INT, IN Quantita DECIMAL(18,3),
+                                IN Nota TEXT, OUT TimeStampCol BIGINT, OUT IDArtDistintaBaseVend INT)
+BEGIN
+    CALL uspVerificaDiBaVend(-1, IDArt, IDArtComponente, NumRiga);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_DistintaBaseVend (IDArt, IDArtComponente, NumRiga, IDUnitaMisura, Quantita, Nota, TimeStampCol)
+    VALUES (IDArt, IDArtComponente, NumRiga, IDUnitaMisura, Quantita, Nota, TimeStampCol);
+    SET IDArtDistintaBaseVend = LAST_INSERT_ID();
+END//
+
+CREATE PROCEDURE uspUpdDiBaVend(IN IDArtDistintaBaseVend INT, IN IDArt INT, IN IDArtComponente INT, IN NumRiga INT, IN IDUnitaMisura INT,
+                                IN Quantita DECIMAL(18,3), IN Nota TEXT, IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT v.TimeStampCol INTO vVersione FROM Articolo_DistintaBaseVend v WHERE v.IDArtDistintaBaseVend = IDArtDistintaBaseVend FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_DistintaBaseVend', CONCAT('IDArtDistintaBaseVend ', IDArtDistintaBaseVend), vVersione, OriginalTimeStampCol);
+    CALL uspVerificaDiBaVend(IDArtDistintaBaseVend, IDArt, IDArtComponente, NumRiga);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_DistintaBaseVend v SET v.IDArt = IDArt, v.IDArtComponente = IDArtComponente, v.NumRiga = NumRiga,
+        v.IDUnitaMisura = IDUnitaMisura, v.Quantita = Quantita, v.Nota = Nota, v.TimeStampCol = TimeStampCol
+    WHERE v.IDArtDistintaBaseVend = IDArtDistintaBaseVend;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelDiBaVend(IN IDArtDistintaBaseVend INT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT v.TimeStampCol INTO vVersione FROM Articolo_DistintaBaseVend v WHERE v.IDArtDistintaBaseVend = IDArtDistintaBaseVend FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_DistintaBaseVend', CONCAT('IDArtDistintaBaseVend ', IDArtDistintaBaseVend), vVersione, TimeStampCol);
+    DELETE FROM Articolo_DistintaBaseVend WHERE Articolo_DistintaBaseVend.IDArtDistintaBaseVend = IDArtDistintaBaseVend;
+    COMMIT;
+END//
+
+-- Refuses a lot key (article, document type, document, code) another lot already has.
+CREATE PROCEDURE uspVerificaLotto(pIDLotto BIGINT, pIDArt INT, pCodTipoDoc SMALLINT, pIDDoc BIGINT, pCodice VARCHAR(30))
+BEGIN
+    CALL uspRifiuta(EXISTS (SELECT 1 FROM Articolo_StoricoLotti l WHERE l.IDArt = pIDArt AND l.CodTipoDoc = pCodTipoDoc
+                                                                  AND l.IDDoc = pIDDoc AND l.Codice = pCodice AND l.IDLotto <> pIDLotto),
+                    CONCAT('Articolo_StoricoLotti IDArt ', pIDArt, ' Codice ', pCodice, ': lotto gia'' presente'));
+END//
+
+-- A blank code of an article with automatic lots becomes its prefix and the new ID; an expiry of 1900-01-01
+-- becomes the lot date plus the article's keeping days.
+CREATE PROCEDURE uspInsLottoArt(IN IDArt INT, IN CodTipoDoc SMALLINT, IN IDDoc BIGINT, IN Codice VARCHAR(30), IN CodTipo SMALLINT,
+                                IN Data DATETIME, IN DataScadenza DATETIME, IN CodBilancia VARCHAR(20), IN FLConservazioneATM BOOL,
+                                IN Nota TEXT, OUT TimeStampCol BIGINT, OUT IDLotto BIGINT)
+BEGIN
+    DECLARE vAutoGen BOOL DEFAULT 0;
+    DECLARE vPrefisso VARCHAR(10) DEFAULT '';
+    DECLARE vGiorni SMALLINT DEFAULT 0;
+    DECLARE vScadenza DATETIME DEFAULT DataScadenza;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    SELECT a.FLAutoGenLotto, a.PrefissoLotti, IF(FLConservazioneATM, a.GGScadenzaLottoATM, a.GGScadenzaLotto)
+    INTO vAutoGen, vPrefisso, vGiorni FROM Articolo a WHERE a.IDArt = IDArt;
+    CALL uspRifiuta(TRIM(Codice) = '' AND NOT vAutoGen, CONCAT('Articolo_StoricoLotti IDArt ', IDArt, ': codice del lotto obbligatorio'));
+    IF vScadenza = '1900-01-01' AND vGiorni > 0 THEN
+        SET vScadenza = Data + INTERVAL vGiorni DAY;
+    END IF;
+    START TRANSACTION;
+    IF TRIM(Codice) <> '' THEN
+        CALL uspVerificaLotto(-1, IDArt, CodTipoDoc, IDDoc, Codice);
+    END IF;
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_StoricoLotti (IDArt, CodTipoDoc, IDDoc, Codice, CodTipo, Data, DataScadenza, CodBilancia, FLConservazioneATM,
+        Nota, TimeStampCol)
+    VALUES (IDArt, CodTipoDoc, IDDoc, IF(TRIM(Codice) = '', CONCAT('#', CONNECTION_ID()), Codice), CodTipo, Data, vScadenza, CodBilancia,
+        FLConservazioneATM, Nota, TimeStampCol);
+    SET IDLotto = LAST_INSERT_ID();
+    IF TRIM(Codice) = '' THEN
+        UPDATE Articolo_StoricoLotti l SET l.Codice = CONCAT(vPrefisso, IDLotto) WHERE l.IDLotto = IDLotto;
+    END IF;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspUpdLottoArt(IN IDLotto BIGINT, IN IDArt INT, IN CodTipoDoc SMALLINT, IN IDDoc BIGINT, IN Codice VARCHAR(30),
+                                IN CodTipo SMALLINT, IN Data DATETIME, IN DataScadenza DATETIME, IN CodBilancia VARCHAR(20),
+                                IN FLConservazioneATM BOOL, IN Nota TEXT, IN OriginalTimeStampCol BIGINT, OUT TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT l.TimeStampCol INTO vVersione FROM Articolo_StoricoLotti l WHERE l.IDLotto = IDLotto FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_StoricoLotti', CONCAT('IDLotto ', IDLotto), vVersione, OriginalTimeStampCol);
+    CALL uspVerificaLotto(IDLotto, IDArt, CodTipoDoc, IDDoc, Codice);
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    UPDATE Articolo_StoricoLotti l SET l.IDArt = IDArt, l.CodTipoDoc = CodTipoDoc, l.IDDoc = IDDoc, l.Codice = Codice, l.CodTipo = CodTipo,
+        l.Data = Data, l.DataScadenza = DataScadenza, l.CodBilancia = CodBilancia, l.FLConservazioneATM = FLConservazioneATM,
+        l.Nota = Nota, l.TimeStampCol = TimeStampCol
+    WHERE l.IDLotto = IDLotto;
+    COMMIT;
+END//
+
+CREATE PROCEDURE uspDelLottoArt(IN IDLotto BIGINT, IN TimeStampCol BIGINT)
+BEGIN
+    DECLARE vVersione BIGINT;
+    DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
+    START TRANSACTION;
+    SELECT l.TimeStampCol INTO vVersione FROM Articolo_StoricoLotti l WHERE l.IDLotto = IDLotto FOR UPDATE;
+    CALL uspVerificaVersione('Articolo_StoricoLotti', CONCAT('IDLotto ', IDLotto), vVersione, TimeStampCol);
+    DELETE FROM Articolo_StoricoLotti WHERE Articolo_StoricoLotti.IDLotto = IDLotto;
+    COMMIT;
+END//
+
+-- Insert-or-update of a purchase-price history row, keyed on cluster, article and moment.
+CREATE PROCEDURE uspInsArtStoricoPrzAcq(IN IDClusterPrezzi INT, IN IDArt INT, IN Data DATETIME(3), IN IDFornitore INT,
+                                        IN CodArtForn VARCHAR(30), IN CodCausale SMALLINT, IN PrezzoAcq DECIMAL(18,4),
+                                        IN CostoAggVal DECIMAL(18,4), IN CostoAggPerc DECIMAL(18,4), IN ScontoVal DECIMAL(18,4),
+                                        IN ScontoPerc VARCHAR(30), IN ScontoMerce VARCHAR(30), IN Ventilazioni DECIMAL(18,4),
+                                        IN PrezzoAcqNetto DECIMAL(18,4), OUT TimeStampCol BIGINT)
+BEGIN
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_StoricoPrezziAcq (IDClusterPrezzi, IDArt, Data, IDFornitore, CodArtForn, CodCausale, PrezzoAcq, CostoAggVal,
+        CostoAggPerc, ScontoVal, ScontoPerc, ScontoMerce, Ventilazioni, PrezzoAcqNetto, TimeStampCol)
+    VALUES (IDClusterPrezzi, IDArt, Data, IDFornitore, CodArtForn, CodCausale, PrezzoAcq, CostoAggVal,
+        CostoAggPerc, ScontoVal, ScontoPerc, ScontoMerce, Ventilazioni, PrezzoAcqNetto, TimeStampCol)
+    ON DUPLICATE KEY UPDATE IDFornitore = VALUES(IDFornitore), CodArtForn = VALUES(CodArtForn), CodCausale = VALUES(CodCausale),
+        PrezzoAcq = VALUES(PrezzoAcq), CostoAggVal = VALUES(CostoAggVal), CostoAggPerc = VALUES(CostoAggPerc),
+        ScontoVal = VALUES(ScontoVal), ScontoPerc = VALUES(ScontoPerc), ScontoMerce = VALUES(ScontoMerce),
+        Ventilazioni = VALUES(Ventilazioni), PrezzoAcqNetto = VALUES(PrezzoAcqNetto), TimeStampCol = VALUES(TimeStampCol);
+END//
+
+CREATE PROCEDURE uspUpdArtStoricoPrzAcq(IN IDClusterPrezzi INT, IN IDArt INT, IN Data DATETIME(3), IN IDFornitore INT,
+                                        IN CodArtForn VARCHAR(30), IN CodCausale SMALLINT, IN PrezzoAcq DECIMAL(18,4),
+                                        IN CostoAggVal DECIMAL(18,4), IN CostoAggPerc DECIMAL(18,4), IN ScontoVal DECIMAL(18,4),
+                                        IN ScontoPerc VARCHAR(30), IN ScontoMerce VARCHAR(30), IN Ventilazioni DECIMAL(18,4),
+                                        IN PrezzoAcqNetto DECIMAL(18,4), OUT TimeStampCol BIGINT)
+BEGIN
+    CALL uspInsArtStoricoPrzAcq(IDClusterPrezzi, IDArt, Data, IDFornitore, CodArtForn, CodCausale, PrezzoAcq, CostoAggVal,
+        CostoAggPerc, ScontoVal, ScontoPerc, ScontoMerce, Ventilazioni, PrezzoAcqNetto, TimeStampCol);
+END//
+
+-- Insert-or-update of a sale-price history row; the caller's version (UpdItem) is not compared.
+CREATE PROCEDURE uspInsArtStoricoPrzVend(IN IDClusterPrezzi INT, IN IDArt INT, IN Data DATETIME(3), IN CodCausale SMALLINT,
+                                         IN PrezzoVendIvato DECIMAL(18,4), IN PrezzoVendIvato2 DECIMAL(18,4), IN PrezzoVendIvato3 DECIMAL(18,4),
+                                         IN PrezzoVendIvato4 DECIMAL(18,4), IN PrezzoVendIvato5 DECIMAL(18,4), INOUT TimeStampCol BIGINT)
+BEGIN
+    SET TimeStampCol = NEXT VALUE FOR seqTimeStampCol;
+    INSERT INTO Articolo_StoricoPrezziVend (IDClusterPrezzi, IDArt, Data, CodCausale, PrezzoVendIvato, PrezzoVendIvato2, PrezzoVendIvato3,
+        PrezzoVendIvato4, PrezzoVendIvato5, TimeStampCol)
+    VALUES (IDClusterPrezzi, IDArt, Data, CodCausale, PrezzoVendIvato, PrezzoVendIvato2, PrezzoVendIvato3,
+        PrezzoVendIvato4, PrezzoVendIvato5, TimeStampCol)
+    ON DUPLICATE KEY UPDATE CodCausale = VALUES(CodCausale), PrezzoVendIvato = VALUES(PrezzoVendIvato),
+        PrezzoVendIvato2 = VALUES(PrezzoVendIvato2), PrezzoVendIvato3 = VALUES(PrezzoVendIvato3),
+        PrezzoVendIvato4 = VALUES(PrezzoVendIvato4), PrezzoVendIvato5 = VALUES(PrezzoVendIvato5), TimeStampCol = VALUES(TimeStampCol);
+END//
+
 DELIMITER ;
