@@ -1538,4 +1538,39 @@ BEGIN
         PrezzoVendIvato4 = VALUES(PrezzoVendIvato4), PrezzoVendIvato5 = VALUES(PrezzoVendIvato5), TimeStampCol = VALUES(TimeStampCol);
 END//
 
+-- ---------------------------------------------------------------------------------------------------
+-- Area 5: price management logic
+-- ---------------------------------------------------------------------------------------------------
+
+-- The newest purchase price recorded in the cluster for each article still in use.
+CREATE PROCEDURE uspGetPrzAcqGestPolitaPrzVendArt(IN IDClusterPrezzi INT)
+BEGIN
+    SELECT s.IDArt, s.PrezzoAcqNetto AS PrezzoAcq, COALESCE(iva.Aliquota, CAST(0 AS DECIMAL(5,2))) AS AliquotaIVA,
+        COALESCE(fo.Codice, '') AS CodForn, COALESCE(fo.Descrizione, '') AS DescrForn, s.CodArtForn, a.Descrizione
+    FROM Articolo_StoricoPrezziAcq s
+    JOIN Articolo a ON a.IDArt = s.IDArt AND a.CodStato NOT IN (2, 3)
+    LEFT JOIN AliquotaIVA iva ON iva.IDAliquotaIVA = a.IDAliquotaIVA
+    LEFT JOIN Fornitore fo ON fo.IDFornitore = s.IDFornitore
+    WHERE s.IDClusterPrezzi = IDClusterPrezzi
+      AND s.Data = (SELECT MAX(x.Data) FROM Articolo_StoricoPrezziAcq x WHERE x.IDClusterPrezzi = s.IDClusterPrezzi AND x.IDArt = s.IDArt);
+END//
+
+-- The supplier's list price valid at a date, for each article still in use with an active code of that
+-- supplier (the most recently inserted one).
+CREATE PROCEDURE uspGetPrzListinoGestPolitaPrzVendArt(IN IDClusterPrezzi INT, IN IDFornitore INT, IN Data DATETIME)
+BEGIN
+    SELECT a.IDArt, l.PrezzoAcq, COALESCE(iva.Aliquota, CAST(0 AS DECIMAL(5,2))) AS AliquotaIVA,
+        COALESCE(fo.Codice, '') AS CodForn, COALESCE(fo.Descrizione, '') AS DescrForn, f.CodArtForn, a.Descrizione
+    FROM Fornitore_Articoli f
+    JOIN Articolo a ON a.IDArt = f.IDArt AND a.CodStato NOT IN (2, 3)
+    JOIN Fornitore_Articoli_Listino l ON l.IDArtForn = f.IDArtForn
+        AND l.DataInizio = (SELECT MAX(x.DataInizio) FROM Fornitore_Articoli_Listino x WHERE x.IDArtForn = f.IDArtForn AND x.DataInizio <= Data)
+    LEFT JOIN AliquotaIVA iva ON iva.IDAliquotaIVA = a.IDAliquotaIVA
+    LEFT JOIN Fornitore fo ON fo.IDFornitore = f.IDFornitore
+    WHERE f.IDFornitore = IDFornitore AND f.FLAttivo = 1
+      AND f.IDArtForn = (SELECT y.IDArtForn FROM Fornitore_Articoli y WHERE y.IDArt = f.IDArt AND y.IDFornitore = f.IDFornitore
+                         AND y.FLAttivo = 1 ORDER BY y.DataInserimento DESC, y.IDArtForn DESC LIMIT 1)
+      AND EXISTS (SELECT 1 FROM Articolo_PrezzoVendCluster p WHERE p.IDArt = a.IDArt AND p.IDClusterPrezzi = IDClusterPrezzi);
+END//
+
 DELIMITER ;
