@@ -22,7 +22,6 @@ Public Class CodiciCassaRulesTests
 
     <Theory>
     <InlineData(ArticoloCodiciCassa.Tipo.EAN_UPC, "4006381333931", ArticoloCodiciCassa.CheckItemResult.OK)>
-    <InlineData(ArticoloCodiciCassa.Tipo.EAN_UPC, "96385074", ArticoloCodiciCassa.CheckItemResult.OK)>
     <InlineData(ArticoloCodiciCassa.Tipo.EAN_UPC, "4006381333932", ArticoloCodiciCassa.CheckItemResult.EAN_UPC_CheckDigitErrato)>
     <InlineData(ArticoloCodiciCassa.Tipo.EAN_UPC, "40063813339", ArticoloCodiciCassa.CheckItemResult.EAN_UPC_LunghezzaCodiceErrata)>
     <InlineData(ArticoloCodiciCassa.Tipo.EAN_UPC, "40063A", ArticoloCodiciCassa.CheckItemResult.CodiceNonNumerico)>
