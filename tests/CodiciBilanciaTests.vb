@@ -57,7 +57,7 @@ Public Class CodiciBilanciaTests
             db.AddItem(b)
             Dim schema = db.ItemListSchema()
             Dim row = schema.NewRow()
-            Dim banchi = New TPCommonDB.MSSqlServer().GetDataTable("SELECT * FROM BancoBilancia", New TPCommonDB.MSSqlServer().OpenDBConn(Params()), "IDBancoBilancia")
+            Dim banchi = Table("SELECT * FROM BancoBilancia", "IDBancoBilancia")
             db.Item2DataRow(db.GetItem(b.ID), row, LookupTable("TipoCodiceBilancia"), LookupTable("StatoAnagrafica"), banchi)
             Assert.Equal("3 - Gastronomia", row("DescrBancoBilancia"))
             Assert.Equal("Vendita a peso", row("DescrTipo"))

@@ -20,6 +20,12 @@ Public Class LogicaGestArtTests
         Return a
     End Function
 
+    ''' <summary>A new price cluster, whose trigger gives every article a zero price row.</summary>
+    Private Shared Function AddEmptyCluster() As Integer
+        Sql(String.Format("INSERT INTO ClusterPrezzi (Codice, Descrizione) VALUES ('{0}', 'Vuoto')", NewCode("CL")))
+        Return CInt(Sql("SELECT MAX(IDClusterPrezzi) FROM ClusterPrezzi"))
+    End Function
+
     Private Shared Function Price(ByVal IDArt As Integer, Optional ByVal IDClusterPrezzi As Integer = 0) As ArtPrezziVendCluster.ArtPrezzoVendCluster
         Using db As New ArtPrezziVendCluster(Params())
             Return db.GetItem(IDArt, If(IDClusterPrezzi = 0, DefaultCluster(), IDClusterPrezzi))
@@ -39,7 +45,7 @@ Public Class LogicaGestArtTests
             Dim edited = old.Copy()
             edited.Rows.Find({cluster, a.ID})("PrezzoVendIvato") = 2.5D
             Dim history = dbS.ItemListSchema()
-            Dim clusters = New TPCommonDB.MSSqlServer().GetDataTable("SELECT * FROM ClusterPrezzi", New TPCommonDB.MSSqlServer().OpenDBConn(Params()), "IDClusterPrezzi")
+            Dim clusters = Table("SELECT * FROM ClusterPrezzi", "IDClusterPrezzi")
 
             logic.UpdStoricoPrzVend(edited, old, ArticoloStoricoPrezziVend.Causale.ModificaManualeArticolo, history, LookupTable("CausaleStoricoPrzVend"), clusters)
 
@@ -119,8 +125,7 @@ Public Class LogicaGestArtTests
         Dim a = AcceptedArticle(group), member = AcceptedArticle(group), cluster = DefaultCluster()
         Dim pv = Lookup("PuntoVendita", "IDPV", ", IDClusterPrezzi", ", " & cluster)
         Dim forn = Lookup("Fornitore", "IDFornitore")
-        Sql(String.Format("INSERT INTO ClusterPrezzi (Codice, Descrizione) VALUES ('{0}', 'Vuoto')", NewCode("CL")))
-        Dim emptyCluster = CInt(Sql("SELECT MAX(IDClusterPrezzi) FROM ClusterPrezzi"))
+        Dim emptyCluster = AddEmptyCluster()
         SetPrices(a.ID, "PrezzoAcq = 8, PrezzoVend = 10, PrezzoVendIvato = 12.2", cluster)
         Sql(String.Format("INSERT INTO Articolo_StoricoPrezziAcq (IDClusterPrezzi, IDArt, Data, IDFornitore, CodArtForn, PrezzoAcq, PrezzoAcqNetto) VALUES ({0}, {1}, '2026-02-01', {2}, 'K9', 9.5, 9)", cluster, a.ID, forn))
         Dim till = AddCodiceCassa(a.ID)
@@ -279,8 +284,7 @@ Public Class LogicaGestArtTests
     Public Sub SalvaPrezziVendArt_GridSaveFillsEmptyClustersAndQueuesTheLabel()
         Dim a = AcceptedArticle(), cluster = DefaultCluster()
         Dim pv = Lookup("PuntoVendita", "IDPV", ", IDClusterPrezzi", ", " & cluster)
-        Sql(String.Format("INSERT INTO ClusterPrezzi (Codice, Descrizione) VALUES ('{0}', 'Vuoto')", NewCode("CL")))
-        Dim emptyCluster = CInt(Sql("SELECT MAX(IDClusterPrezzi) FROM ClusterPrezzi"))
+        Dim emptyCluster = AddEmptyCluster()
         SetPrices(a.ID, "PrezzoVend = 5, PrezzoVendIvato = 6.1", cluster)
         Using dbP As New ArtPrezziVendCluster(Params())
             Dim grid = dbP.ItemList(Nothing, String.Format("IDArt = {0} AND IDClusterPrezzi = {1}", a.ID, cluster))

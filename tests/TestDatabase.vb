@@ -79,8 +79,13 @@ Public Module TestData2
 
     ''' <summary>Codes and descriptions of a domain of Decodifica, as callers load their lookup tables.</summary>
     Public Function LookupTable(ByVal Dominio As String) As DataTable
+        Return Table("SELECT Codice, Descrizione FROM Decodifica WHERE Dominio = '" & Dominio & "'", "Codice")
+    End Function
+
+    ''' <summary>The rows of a query, keyed on one column, as a caller loads a lookup table.</summary>
+    Public Function Table(ByVal Text As String, ByVal Key As String) As DataTable
         Using conn As SqlConnection = New TPCommonDB.MSSqlServer().OpenDBConn(Params())
-            Return New TPCommonDB.MSSqlServer().GetDataTable("SELECT Codice, Descrizione FROM Decodifica WHERE Dominio = '" & Dominio & "'", conn, "Codice")
+            Return New TPCommonDB.MSSqlServer().GetDataTable(Text, conn, Key)
         End Using
     End Function
 
