@@ -154,18 +154,13 @@ BEGIN
     RETURN ufnGiacenzaAllaData(IDPV, IDArt, CAST(TRIM(Data) AS DATE), 1);
 END//
 
--- Stock counter of an article at the store with the given code; 0 for a blank or unknown store.
-CREATE FUNCTION ufnQtaGiacenzaPV(pCodPV VARCHAR(20), pIDArt INT) RETURNS INT
+-- Stock counter of an article at the store with the given code (pMisura 0: pieces, 1: weight/length/volume);
+-- 0 for a blank or unknown store.
+CREATE FUNCTION ufnGiacenzaPV(pCodPV VARCHAR(20), pIDArt INT, pMisura BOOL) RETURNS DECIMAL(18,3)
 READS SQL DATA
 BEGIN
-    RETURN COALESCE((SELECT c.QtaGiacenza FROM Articolo_PuntoVendita_Contatori c JOIN PuntoVendita p ON p.IDPV = c.IDPV
-                     WHERE pCodPV <> '' AND p.Codice = pCodPV AND c.IDArt = pIDArt), 0);
-END//
-
-CREATE FUNCTION ufnQtaMisuraGiacenzaPV(pCodPV VARCHAR(20), pIDArt INT) RETURNS DECIMAL(18,3)
-READS SQL DATA
-BEGIN
-    RETURN COALESCE((SELECT c.QtaMisuraGiacenza FROM Articolo_PuntoVendita_Contatori c JOIN PuntoVendita p ON p.IDPV = c.IDPV
+    RETURN COALESCE((SELECT IF(pMisura, c.QtaMisuraGiacenza, c.QtaGiacenza) FROM Articolo_PuntoVendita_Contatori c
+                     JOIN PuntoVendita p ON p.IDPV = c.IDPV
                      WHERE pCodPV <> '' AND p.Codice = pCodPV AND c.IDArt = pIDArt), 0);
 END//
 

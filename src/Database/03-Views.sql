@@ -241,11 +241,11 @@ FROM (
         c.IDLayoutEtichettaStampare, CAST(c.NumEtichetteStampare AS INT),
         c.Codice, IF(TRIM(c.Descrizione) <> '', c.Descrizione, a.Descrizione), ufnBool(1), ufnBool(0),
         -1,
-        CAST(IF(c.Prezzo <> 0, c.Prezzo, ufnPrezzoVendIvatoDefault(c.IDArt) * c.NumPezzi) AS DECIMAL(18,4)),
+        c.PrezzoVendPVLocale,
         a.CodCategoria, a.DescrCategoria, a.CodClasse, a.DescrClasse, a.CodSottoClasse, a.DescrSottoClasse,
         a.CodRepartoCassa, a.DescrRepartoCassa, a.CodCausaleEtichetteStampare, a.EtichetteCodTerm, a.OrdEtichetteFlussoTerm,
         ufnDescrCausaleEtichetta(a.CodCausaleEtichetteStampare)
-    FROM Articolo_CodiciCassa c
+    FROM viewArticolo_CodiciCassa c
     JOIN viewArticolo a ON a.IDArt = c.IDArt
     WHERE c.IDLayoutEtichettaStampare <> -1 AND c.NumEtichetteStampare <> 0
     UNION ALL

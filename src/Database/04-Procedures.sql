@@ -63,6 +63,16 @@ BEGIN
     DELETE FROM Articolo WHERE IDArt = pIDArt;
 END//
 
+-- Delete rule: an article never sent to the tills (state 4) goes at once; any other gets state 2.
+CREATE PROCEDURE uspApplicaCancellazioneArticolo(pIDArt INT)
+BEGIN
+    IF EXISTS (SELECT 1 FROM Articolo a WHERE a.IDArt = pIDArt AND a.CodStato = 4) THEN
+        CALL uspEliminaArticolo(pIDArt);
+    ELSE
+        UPDATE Articolo a SET a.CodStato = 2, a.TimeStampCol = NEXT VALUE FOR seqTimeStampCol WHERE a.IDArt = pIDArt;
+    END IF;
+END//
+
 CREATE PROCEDURE uspInsArt(
     IN Codice VARCHAR(20), IN CodStato SMALLINT, IN Descrizione VARCHAR(100), IN DescrBreve VARCHAR(40),
     IN CodTipoVendArt SMALLINT, IN IDGruppoArt INT, IN IDCategoria INT, IN IDClasse INT,
@@ -235,20 +245,14 @@ BEGIN
     COMMIT;
 END//
 
--- Delete rule: an article never sent to the tills (state 4) goes at once; any other gets state 2.
 CREATE PROCEDURE uspDelArt(IN IDArt INT, IN TimeStampCol BIGINT)
 BEGIN
     DECLARE vVersione BIGINT;
-    DECLARE vStato SMALLINT;
     DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
     START TRANSACTION;
-    SELECT a.TimeStampCol, a.CodStato INTO vVersione, vStato FROM Articolo a WHERE a.IDArt = IDArt FOR UPDATE;
+    SELECT a.TimeStampCol INTO vVersione FROM Articolo a WHERE a.IDArt = IDArt FOR UPDATE;
     CALL uspVerificaVersione('Articolo', CONCAT('IDArt ', IDArt), vVersione, TimeStampCol);
-    IF vStato = 4 THEN
-        CALL uspEliminaArticolo(IDArt);
-    ELSE
-        UPDATE Articolo a SET a.CodStato = 2, a.TimeStampCol = NEXT VALUE FOR seqTimeStampCol WHERE a.IDArt = IDArt;
-    END IF;
+    CALL uspApplicaCancellazioneArticolo(IDArt);
     COMMIT;
 END//
 
@@ -314,7 +318,6 @@ END//
 CREATE PROCEDURE uspUnisciArticolo(IN IDArtSorgente INT, IN IDArtDestinazione INT, IN EreditaPrezziAcq BOOL,
                                    IN EreditaPrezziVend BOOL)
 BEGIN
-    DECLARE vStato SMALLINT;
     DECLARE EXIT HANDLER FOR SQLEXCEPTION BEGIN ROLLBACK; RESIGNAL; END;
     CALL uspRifiuta(IDArtSorgente = IDArtDestinazione, 'Articolo: sorgente e destinazione coincidono');
     CALL uspRifiuta(NOT EXISTS (SELECT 1 FROM Articolo a WHERE a.IDArt = IDArtSorgente)
@@ -376,12 +379,7 @@ BEGIN
     DELETE FROM Articolo_DistintaBaseVend WHERE IDArt = IDArtSorgente;
     DELETE FROM OffertaDettaglio WHERE CodTipoEntitaAnag = 2 AND IDEntitaAnag = IDArtSorgente;
 
-    SELECT a.CodStato INTO vStato FROM Articolo a WHERE a.IDArt = IDArtSorgente FOR UPDATE;
-    IF vStato = 4 THEN
-        CALL uspEliminaArticolo(IDArtSorgente);
-    ELSE
-        UPDATE Articolo a SET a.CodStato = 2, a.TimeStampCol = NEXT VALUE FOR seqTimeStampCol WHERE a.IDArt = IDArtSorgente;
-    END IF;
+    CALL uspApplicaCancellazioneArticolo(IDArtSorgente);
     UPDATE Articolo a SET a.CodStato = 1, a.TimeStampCol = NEXT VALUE FOR seqTimeStampCol
     WHERE a.IDArt = IDArtDestinazione AND a.CodStato = 0;
     COMMIT;
@@ -1094,12 +1092,12 @@ CREATE PROCEDURE uspArticoliGiacenzePuntiVendita(IN CodPV1 VARCHAR(20), IN CodPV
                                                  IN CodPV4 VARCHAR(20), IN CodPV5 VARCHAR(20), IN CodPV6 VARCHAR(20), IN IDsArt TEXT)
 BEGIN
     SELECT a.IDArt, a.Codice, a.Descrizione, COALESCE(um.Sigla, '') AS SiglaUnitaMisura,
-        ufnQtaGiacenzaPV(CodPV1, a.IDArt) AS QtaGiacenza1, ufnQtaGiacenzaPV(CodPV2, a.IDArt) AS QtaGiacenza2,
-        ufnQtaGiacenzaPV(CodPV3, a.IDArt) AS QtaGiacenza3, ufnQtaGiacenzaPV(CodPV4, a.IDArt) AS QtaGiacenza4,
-        ufnQtaGiacenzaPV(CodPV5, a.IDArt) AS QtaGiacenza5, ufnQtaGiacenzaPV(CodPV6, a.IDArt) AS QtaGiacenza6,
-        ufnQtaMisuraGiacenzaPV(CodPV1, a.IDArt) AS QtaMisuraGiacenza1, ufnQtaMisuraGiacenzaPV(CodPV2, a.IDArt) AS QtaMisuraGiacenza2,
-        ufnQtaMisuraGiacenzaPV(CodPV3, a.IDArt) AS QtaMisuraGiacenza3, ufnQtaMisuraGiacenzaPV(CodPV4, a.IDArt) AS QtaMisuraGiacenza4,
-        ufnQtaMisuraGiacenzaPV(CodPV5, a.IDArt) AS QtaMisuraGiacenza5, ufnQtaMisuraGiacenzaPV(CodPV6, a.IDArt) AS QtaMisuraGiacenza6
+        CAST(ufnGiacenzaPV(CodPV1, a.IDArt, 0) AS INT) AS QtaGiacenza1, CAST(ufnGiacenzaPV(CodPV2, a.IDArt, 0) AS INT) AS QtaGiacenza2,
+        CAST(ufnGiacenzaPV(CodPV3, a.IDArt, 0) AS INT) AS QtaGiacenza3, CAST(ufnGiacenzaPV(CodPV4, a.IDArt, 0) AS INT) AS QtaGiacenza4,
+        CAST(ufnGiacenzaPV(CodPV5, a.IDArt, 0) AS INT) AS QtaGiacenza5, CAST(ufnGiacenzaPV(CodPV6, a.IDArt, 0) AS INT) AS QtaGiacenza6,
+        ufnGiacenzaPV(CodPV1, a.IDArt, 1) AS QtaMisuraGiacenza1, ufnGiacenzaPV(CodPV2, a.IDArt, 1) AS QtaMisuraGiacenza2,
+        ufnGiacenzaPV(CodPV3, a.IDArt, 1) AS QtaMisuraGiacenza3, ufnGiacenzaPV(CodPV4, a.IDArt, 1) AS QtaMisuraGiacenza4,
+        ufnGiacenzaPV(CodPV5, a.IDArt, 1) AS QtaMisuraGiacenza5, ufnGiacenzaPV(CodPV6, a.IDArt, 1) AS QtaMisuraGiacenza6
     FROM Articolo a
     LEFT JOIN UnitaMisura um ON um.IDUnitaMisura = a.IDUnitaMisuraConf
     WHERE FIND_IN_SET(CAST(a.IDArt AS CHAR), REPLACE(IDsArt, ' ', '')) > 0
