@@ -10,17 +10,12 @@ Public Class TdsType
     Public Const DecimalN As Byte = &H6A
     Public Const NumericN As Byte = &H6C
     Public Const FloatN As Byte = &H6D
-    Public Const MoneyN As Byte = &H6E
     Public Const DateTimeN As Byte = &H6F
     Public Const DateN As Byte = &H28
     Public Const DateTime2N As Byte = &H2A
-    Public Const GuidN As Byte = &H24
     Public Const NVarChar As Byte = &HE7
-    Public Const NChar As Byte = &HEF
     Public Const BigVarChar As Byte = &HA7
-    Public Const BigChar As Byte = &HAF
     Public Const BigVarBinary As Byte = &HA5
-    Public Const BigBinary As Byte = &HAD
 
     ' SQL_Latin1_General_CP1_CI_AS
     Public Shared ReadOnly DefaultCollation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
@@ -43,14 +38,14 @@ Public Class TdsType
 
     Private Function IsVariableLength() As Boolean
         Select Case Id
-            Case NVarChar, NChar, BigVarChar, BigChar, BigVarBinary, BigBinary : Return True
+            Case NVarChar, BigVarChar, BigVarBinary : Return True
         End Select
         Return False
     End Function
 
     Private Function HasCollation() As Boolean
         Select Case Id
-            Case NVarChar, NChar, BigVarChar, BigChar : Return True
+            Case NVarChar, BigVarChar : Return True
         End Select
         Return False
     End Function
@@ -83,16 +78,16 @@ Public Class TdsType
         Dim t As New TdsType()
         t.Id = r.ReadByte()
         Select Case t.Id
-            Case IntN, BitN, FloatN, MoneyN, DateTimeN, GuidN
+            Case IntN, BitN, FloatN, DateTimeN
                 t.Length = r.ReadByte()
             Case DecimalN, NumericN
                 t.Length = r.ReadByte() : t.Precision = r.ReadByte() : t.Scale = r.ReadByte()
-            Case DateTime2N, &H29, &H2B
+            Case DateTime2N
                 t.Scale = r.ReadByte()
             Case DateN
-            Case NVarChar, NChar, BigVarChar, BigChar
+            Case NVarChar, BigVarChar
                 t.Length = r.ReadUInt16() : t.Collation = r.ReadBytes(5)
-            Case BigVarBinary, BigBinary
+            Case BigVarBinary
                 t.Length = r.ReadUInt16()
             Case Else
                 Throw New NotSupportedException(String.Format("TDS type 0x{0:X2} is not supported", t.Id))
@@ -103,11 +98,11 @@ Public Class TdsType
     Public Sub WriteTypeInfo(ByVal w As BinaryWriter)
         w.Write(Id)
         Select Case Id
-            Case IntN, BitN, FloatN, MoneyN, DateTimeN, GuidN
+            Case IntN, BitN, FloatN, DateTimeN
                 w.Write(CByte(Length))
             Case DecimalN, NumericN
                 w.Write(CByte(Length)) : w.Write(Precision) : w.Write(Scale)
-            Case DateTime2N, &H29, &H2B
+            Case DateTime2N
                 w.Write(Scale)
             Case DateN
             Case Else
@@ -127,8 +122,8 @@ Public Class TdsType
             End If
             If data Is Nothing Then Return DBNull.Value
             Select Case Id
-                Case NVarChar, NChar : Return Encoding.Unicode.GetString(data)
-                Case BigVarChar, BigChar : Return Encoding.GetEncoding(1252).GetString(data)
+                Case NVarChar : Return Encoding.Unicode.GetString(data)
+                Case BigVarChar : Return Encoding.GetEncoding(1252).GetString(data)
                 Case Else : Return data
             End Select
         End If
@@ -145,11 +140,6 @@ Public Class TdsType
                 End Select
             Case BitN : Return r.ReadByte() <> 0
             Case FloatN : Return If(n = 4, CDbl(r.ReadSingle()), r.ReadDouble())
-            Case MoneyN
-                If n = 4 Then Return r.ReadInt32() / 10000D
-                Dim high As Long = r.ReadInt32()
-                Dim low As Long = r.ReadUInt32()
-                Return ((high << 32) Or low) / 10000D
             Case DecimalN, NumericN
                 Dim positive As Boolean = r.ReadByte() = 1
                 Dim magnitude As New BigInteger(r.ReadBytes(n - 1).Concat(New Byte() {0}).ToArray())
@@ -166,11 +156,8 @@ Public Class TdsType
                 Dim timeBytes As Byte() = r.ReadBytes(n - 3)
                 Dim time As Long = New BigInteger(timeBytes.Concat(New Byte() {0}).ToArray())
                 Return Date.MinValue.AddDays(ReadUInt24(r)).AddTicks(time * CLng(Math.Pow(10, 7 - Scale)))
-            Case GuidN : Return New Guid(r.ReadBytes(16))
-            Case Else
-                r.ReadBytes(n)
-                Return DBNull.Value
         End Select
+        Return DBNull.Value
     End Function
 
     Private Shared Function ReadUInt24(ByVal r As BinaryReader) As Integer
@@ -198,7 +185,7 @@ Public Class TdsType
             If Not isNull Then
                 If HasCollation() Then
                     data = Encoding.Unicode.GetBytes(If(TypeOf value Is Date, CDate(value).ToString("yyyy-MM-dd HH:mm:ss.fff"), Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)))
-                    If Id = BigVarChar OrElse Id = BigChar Then data = Encoding.GetEncoding(1252).GetBytes(Encoding.Unicode.GetString(data))
+                    If Id = BigVarChar Then data = Encoding.GetEncoding(1252).GetBytes(Encoding.Unicode.GetString(data))
                 Else
                     data = CType(value, Byte())
                 End If
@@ -238,9 +225,6 @@ Public Class TdsType
             Case FloatN
                 w.Write(CByte(Length))
                 If Length = 4 Then w.Write(Convert.ToSingle(value)) Else w.Write(Convert.ToDouble(value))
-            Case MoneyN
-                Dim units As Long = CLng(Math.Round(Convert.ToDecimal(value) * 10000D))
-                w.Write(CByte(8)) : w.Write(CInt(units >> 32)) : w.Write(CUInt(units And &HFFFFFFFFL))
             Case DecimalN, NumericN
                 Dim d As Decimal = Math.Round(Convert.ToDecimal(value), Scale, MidpointRounding.AwayFromZero)
                 Dim bits As Integer() = Decimal.GetBits(d)
@@ -265,8 +249,6 @@ Public Class TdsType
                 w.Write(CByte(timeLength + 3))
                 w.Write(BitConverter.GetBytes(time), 0, timeLength)
                 WriteUInt24(w, CInt((dt.Date - Date.MinValue).TotalDays))
-            Case GuidN
-                w.Write(CByte(16)) : w.Write(CType(value, Guid).ToByteArray())
         End Select
     End Sub
 
