@@ -204,19 +204,17 @@ Public Class TdsSession
                         cmd.CommandTimeout = 0
                         Using reader As MySqlDataReader = cmd.ExecuteReader()
                             Dim sent As Boolean = False
-                            Do
+                            Dim more As Boolean = True
+                            While more
                                 If reader.FieldCount > 0 Then
                                     Dim rows As Long = WriteResultSet(w, reader)
+                                    more = reader.NextResult()
+                                    WriteDone(w, TokenDone, If(more, DoneCount Or DoneMore, DoneCount), rows, True)
                                     sent = True
-                                    If reader.NextResult() Then
-                                        WriteDone(w, TokenDone, DoneCount Or DoneMore, rows, True)
-                                        Continue Do
-                                    End If
-                                    WriteDone(w, TokenDone, DoneCount, rows, True)
-                                    Exit Do
+                                Else
+                                    more = reader.NextResult()
                                 End If
-                                If Not reader.NextResult() Then Exit Do
-                            Loop
+                            End While
                             If Not sent Then WriteDone(w, TokenDone, DoneCount, Math.Max(0, reader.RecordsAffected))
                         End Using
                     End Using
