@@ -365,6 +365,7 @@ Public Class ArtPrezziVendCluster
         dtTmp.Columns.Add("ValDeltaPrezzoVend", GetType(Decimal), "PrezzoVendIvatoNew - PrezzoVendIvato")
         ' The name is used to find this table when building the relation below.
         dtTmp.TableName = "Principale"
+        dtTmp.PrimaryKey = New DataColumn() {dtTmp.Columns(TableField_IDArt), dtTmp.Columns("CodTipo"), dtTmp.Columns("IDArtCodCassa")}
 
         Dim dsRet As New DataSet
         dsRet.Tables.Add(dtTmp)

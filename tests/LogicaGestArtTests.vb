@@ -259,12 +259,7 @@ Public Class LogicaGestArtTests
         Dim a = AddArticle(), cluster = DefaultCluster()
         Sql(String.Format("INSERT INTO Articolo_StoricoPrezziAcq (IDClusterPrezzi, IDArt, Data, PrezzoAcqNetto) VALUES ({0}, {1}, '2026-03-01', 2)", cluster, a.ID))
         Dim logic As New LogicaGestArt(Params())
-        Dim Load = Function()
-                       Dim ds = logic.GetInfoGestPrzVendArt(cluster, -1, Now, False, True, 1)
-                       Dim main = ds.Tables("Principale")
-                       main.PrimaryKey = {main.Columns("IDArt"), main.Columns("CodTipo"), main.Columns("IDArtCodCassa")}
-                       Return ds
-                   End Function
+        Dim Load = Function() logic.GetInfoGestPrzVendArt(cluster, -1, Now, False, True, 1)
         Dim edited = Load()
         Dim row = edited.Tables("Principale").Rows.Find({a.ID, 1, -1})
         row("PrezzoVendIvatoNew") = 3.05D
