@@ -225,7 +225,7 @@ Public Class ArticoliTests
     Public Sub ECRInitialLoad_ResendsTheActiveOffersOfTheStores()
         Dim pv = Lookup("PuntoVendita", "IDPV"), otherPv = Lookup("PuntoVendita", "IDPV")
         Sql(String.Format("INSERT INTO OffertaTestata (Codice, CodStato, IDPVAttivazione) VALUES ('{0}', 2, '{1}|{2}'), ('{3}', 2, '{2}')", NewCode("O"), otherPv, pv, NewCode("O")))
-        Dim ids = Sql(String.Format("SELECT GROUP_CONCAT(IDOffertaTestata ORDER BY IDOffertaTestata) FROM OffertaTestata WHERE IDPVAttivazione LIKE '%{0}%'", otherPv)).ToString()
+        Dim ids = Sql(String.Format("SELECT GROUP_CONCAT(IDOffertaTestata ORDER BY IDOffertaTestata) FROM OffertaTestata WHERE CONCAT('|', IDPVAttivazione, '|') LIKE '%|{0}|%'", otherPv)).ToString()
         Using db As New Articoli(Params())
             db.SetAllArticleStatusForECRInitialLoad({otherPv.ToString()})
         End Using
