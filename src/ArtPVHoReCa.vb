@@ -441,7 +441,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn IsNot Nothing AndAlso _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -231,43 +231,45 @@ Public Class ArtPrezziVendCluster
         Dim Item As ArtPrezzoVendCluster = Nothing
         ' Defaults come first so a missing row returns ID -1 and StatoAssortimento 1.
         Item.SetDefault()
-        If objRead.Read Then
-            Item.ID = objRead(TableField_ID)
-            Item.IDClusterPrezzi = objRead(TableField_IDClusterPrezzi)
-            Item.IDArt = objRead(TableField_IDArt)
-            Item.PrezzoAcq = objRead(TableField_PrezzoAcq)
-            Item.PercRicarico = objRead(TableField_PercRicarico)
-            Item.PercMargine = objRead(TableField_PercMargine)
-            Item.PrezzoVend = objRead(TableField_PrezzoVend)
-            Item.PrezzoVendIvato = objRead(TableField_PrezzoVendIvato)
-            Item.PercRicarico2 = objRead(TableField_PercRicarico2)
-            Item.PercMargine2 = objRead(TableField_PercMargine2)
-            Item.PrezzoVend2 = objRead(TableField_PrezzoVend2)
-            Item.PrezzoVendIvato2 = objRead(TableField_PrezzoVendIvato2)
-            Item.PercRicarico3 = objRead(TableField_PercRicarico3)
-            Item.PercMargine3 = objRead(TableField_PercMargine3)
-            Item.PrezzoVend3 = objRead(TableField_PrezzoVend3)
-            Item.PrezzoVendIvato3 = objRead(TableField_PrezzoVendIvato3)
-            Item.PercRicarico4 = objRead(TableField_PercRicarico4)
-            Item.PercMargine4 = objRead(TableField_PercMargine4)
-            Item.PrezzoVend4 = objRead(TableField_PrezzoVend4)
-            Item.PrezzoVendIvato4 = objRead(TableField_PrezzoVendIvato4)
-            Item.PercRicarico5 = objRead(TableField_PercRicarico5)
-            Item.PercMargine5 = objRead(TableField_PercMargine5)
-            Item.PrezzoVend5 = objRead(TableField_PrezzoVend5)
-            Item.PrezzoVendIvato5 = objRead(TableField_PrezzoVendIvato5)
-            Item.StatoAssortimento = objRead(TableField_CodStatoAssortimento)
+        Using objRead
+            If objRead.Read Then
+                Item.ID = objRead(TableField_ID)
+                Item.IDClusterPrezzi = objRead(TableField_IDClusterPrezzi)
+                Item.IDArt = objRead(TableField_IDArt)
+                Item.PrezzoAcq = objRead(TableField_PrezzoAcq)
+                Item.PercRicarico = objRead(TableField_PercRicarico)
+                Item.PercMargine = objRead(TableField_PercMargine)
+                Item.PrezzoVend = objRead(TableField_PrezzoVend)
+                Item.PrezzoVendIvato = objRead(TableField_PrezzoVendIvato)
+                Item.PercRicarico2 = objRead(TableField_PercRicarico2)
+                Item.PercMargine2 = objRead(TableField_PercMargine2)
+                Item.PrezzoVend2 = objRead(TableField_PrezzoVend2)
+                Item.PrezzoVendIvato2 = objRead(TableField_PrezzoVendIvato2)
+                Item.PercRicarico3 = objRead(TableField_PercRicarico3)
+                Item.PercMargine3 = objRead(TableField_PercMargine3)
+                Item.PrezzoVend3 = objRead(TableField_PrezzoVend3)
+                Item.PrezzoVendIvato3 = objRead(TableField_PrezzoVendIvato3)
+                Item.PercRicarico4 = objRead(TableField_PercRicarico4)
+                Item.PercMargine4 = objRead(TableField_PercMargine4)
+                Item.PrezzoVend4 = objRead(TableField_PrezzoVend4)
+                Item.PrezzoVendIvato4 = objRead(TableField_PrezzoVendIvato4)
+                Item.PercRicarico5 = objRead(TableField_PercRicarico5)
+                Item.PercMargine5 = objRead(TableField_PercMargine5)
+                Item.PrezzoVend5 = objRead(TableField_PrezzoVend5)
+                Item.PrezzoVendIvato5 = objRead(TableField_PrezzoVendIvato5)
+                Item.StatoAssortimento = objRead(TableField_CodStatoAssortimento)
 
-            Item.PrezzoVendConsigliato = objRead(TableField_PrezzoVendConsigliato)
-            Item.PrezzoVendConsigliatoData = objRead(TableField_PrezzoVendConsigliatoData)
-            Item.PrezzoVendConsigliatoCodApplicazione = CType(objRead(TableField_PrezzoVendConsigliatoCodApplicazione), PrezzoVendConsigliatoCodApplicazione)
+                Item.PrezzoVendConsigliato = objRead(TableField_PrezzoVendConsigliato)
+                Item.PrezzoVendConsigliatoData = objRead(TableField_PrezzoVendConsigliatoData)
+                Item.PrezzoVendConsigliatoCodApplicazione = CType(objRead(TableField_PrezzoVendConsigliatoCodApplicazione), PrezzoVendConsigliatoCodApplicazione)
 
-            Item.TimeStamp = objRead(TableField_TimeStampCol)
-            Item.AliquotaIVA = objRead(TableField_AliquotaIVA)
-        End If
-        ' Close before returning. The same connection serves the next call, and without MARS
-        ' an open reader blocks further commands on it.
-        objRead.Close()
+                Item.TimeStamp = objRead(TableField_TimeStampCol)
+                Item.AliquotaIVA = objRead(TableField_AliquotaIVA)
+            End If
+            ' Close before returning. The same connection serves the next call, and without MARS
+            ' an open reader blocks further commands on it.
+            objRead.Close()
+        End Using
 
         Return Item
     End Function
@@ -651,7 +653,7 @@ Public Class ArtPrezziVendCluster
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If Me._DBConn.State = ConnectionState.Open Then
+                If Me._DBConn IsNot Nothing Then
                     Me._DBConn.Close()
                     Me._DBConn.Dispose()
                     Me._DBConn = Nothing

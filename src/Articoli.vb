@@ -541,7 +541,7 @@ Public Class Articoli
 
         Risultato = SQLServer.ExecuteScalar(SQLString, _DBConn)
 
-        Return Risultato.ToString().Trim()
+        Return Convert.ToString(Risultato).Trim()
     End Function
 
     ''' <summary>
@@ -1769,7 +1769,7 @@ Public Class Articoli
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -243,7 +243,7 @@ Public Class ArticoliForn
 		Dim DBData As New MSSqlServer
 		Dim ResCod As Object = DBData.ExecuteScalar(SQL, _DBConn)
 
-		Return (ResCod.ToString)
+		Return (Convert.ToString(ResCod))
 	End Function
 
 	''' <summary>
@@ -261,27 +261,29 @@ Public Class ArticoliForn
 
 		Item.SetDefault()
 
-		If DRItem.Read() Then
+		Using DRItem
+			If DRItem.Read() Then
 
-			Item.ID = CLng(DRItem(TableField_ID))
-			Item.IDFornitore = CInt(DRItem(TableField_IDFornitore))
-			Item.IDArt = CInt(DRItem(TableField_IDArt))
-			Item.CodArtForn = (DRItem(TableField_CodArtForn).ToString)
-			Item.Descrizione = (DRItem(TableField_Descrizione).ToString)
-			Item.PezziCartone = CInt(DRItem(TableField_PezziCartone))
-			Item.PalletNumImballiStrato = CShort(DRItem(TableField_PalletNumImballiStrato))
-			Item.PalletNumImballi = CShort(DRItem(TableField_PalletNumImballi))
-			Item.PalletNumStrati = CShort(DRItem(TableField_PalletNumStrati))
-			Item.Attivo = CBool(DRItem(TableField_FLAttivo))
-			Item.Nota = (DRItem(TableField_Nota).ToString)
-			Item.TimeStamp = DRItem(TableField_TimeStampCol)
-			Item.CodForn = (DRItem(TableField_CodForn).ToString)
-			Item.DescrForn = (DRItem(TableField_DescrForn).ToString)
-			Item.CodArt = (DRItem(TableField_CodArt).ToString)
-			Item.DescrArt = (DRItem(TableField_DescrArt).ToString)
+				Item.ID = CLng(DRItem(TableField_ID))
+				Item.IDFornitore = CInt(DRItem(TableField_IDFornitore))
+				Item.IDArt = CInt(DRItem(TableField_IDArt))
+				Item.CodArtForn = (DRItem(TableField_CodArtForn).ToString)
+				Item.Descrizione = (DRItem(TableField_Descrizione).ToString)
+				Item.PezziCartone = CInt(DRItem(TableField_PezziCartone))
+				Item.PalletNumImballiStrato = CShort(DRItem(TableField_PalletNumImballiStrato))
+				Item.PalletNumImballi = CShort(DRItem(TableField_PalletNumImballi))
+				Item.PalletNumStrati = CShort(DRItem(TableField_PalletNumStrati))
+				Item.Attivo = CBool(DRItem(TableField_FLAttivo))
+				Item.Nota = (DRItem(TableField_Nota).ToString)
+				Item.TimeStamp = DRItem(TableField_TimeStampCol)
+				Item.CodForn = (DRItem(TableField_CodForn).ToString)
+				Item.DescrForn = (DRItem(TableField_DescrForn).ToString)
+				Item.CodArt = (DRItem(TableField_CodArt).ToString)
+				Item.DescrArt = (DRItem(TableField_DescrArt).ToString)
 
-		End If
-		DRItem.Close()
+			End If
+			DRItem.Close()
+		End Using
 
 		Return Item
 	End Function
@@ -584,8 +586,7 @@ Public Class ArticoliForn
 	Protected Overridable Sub Dispose(disposing As Boolean)
 		If Not Me.disposedValue Then
 			If disposing Then
-				If _DBConn IsNot Nothing AndAlso
-				   _DBConn.State = ConnectionState.Open Then
+				If _DBConn IsNot Nothing Then
 					_DBConn.Close()
 					_DBConn.Dispose()
 					_DBConn = Nothing

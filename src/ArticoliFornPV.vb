@@ -255,7 +255,7 @@ Public Class ArticoliFornPV
                 ' Rilascio delle componenti e Chiusura di eventuali
                 ' connessioni al database
 
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

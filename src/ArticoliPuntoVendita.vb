@@ -276,7 +276,7 @@ Public Class ArticoliPuntoVendita
   Protected Overridable Sub Dispose(disposing As Boolean)
     If Not Me.disposedValue Then
       If disposing Then
-        If _DBConn.State = ConnectionState.Open Then
+        If _DBConn IsNot Nothing Then
           _DBConn.Close()
           _DBConn.Dispose()
           _DBConn = Nothing

@@ -242,11 +242,11 @@ Public Class ArticoliPuntoVenditaContatori
 
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
-            ' Only an open connection is closed and released. disposedValue is set even when
-            ' nothing was closed, so later calls do nothing.
+            ' The connection is closed and released whatever its state. disposedValue is set
+            ' either way, so later calls do nothing.
             If disposing Then
-                ' Se la connessione è ancora aperta allora la chiudo
-                If _DBConn.State = ConnectionState.Open Then
+                ' Chiudo la connessione, anche se interrotta
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

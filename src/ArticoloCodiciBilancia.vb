@@ -235,47 +235,49 @@ Public Class ArticoloCodiciBilancia
         ' than Nothing.
         GetItem = New ArticoloCodiceBilancia
         GetItem.SetDefault()
-        If DBReader.Read Then
-            With GetItem
-                .ID = CInt(DBReader(TableField_ID))
-                .IDArt = CInt(DBReader(TableField_IDArt))
-                .IDArtCodCassa = CInt(DBReader(TableField_IDArtCodCassa))
-                ' The integer is converted to the enum without checking that it is a defined
-                ' member.
-                .CodStato = CInt(DBReader(TableField_CodStato))
-                .IDBancoBilancia = CInt(DBReader(TableField_IDBancoBilancia))
-                .CodTipo = CInt(DBReader(TableField_CodTipo))
-                .Codice = DBReader(TableField_Codice).ToString
-                .CodTasto = CShort(DBReader(TableField_CodTasto))
-                .Descrizione = DBReader(TableField_Descrizione).ToString
-                .Prezzo = CDec(DBReader(TableField_Prezzo))
-                .ScontoVal = CDec(DBReader(TableField_ScontoVal))
-                .GGConservazione = CShort(DBReader(TableField_GGConservazione))
-                .CodLayout = CShort(DBReader(TableField_CodLayout))
-                .Tara = CDec(DBReader(TableField_Tara))
-                .Etichetta1 = DBReader(TableField_Etichetta1).ToString
-                .Etichetta2 = DBReader(TableField_Etichetta2).ToString
-                .Etichetta3 = DBReader(TableField_Etichetta3).ToString
-                .Etichetta4 = DBReader(TableField_Etichetta4).ToString
-                .Etichetta5 = DBReader(TableField_Etichetta5).ToString
-                .Etichetta6 = DBReader(TableField_Etichetta6).ToString
-                .Etichetta7 = DBReader(TableField_Etichetta7).ToString
-                .Etichetta8 = DBReader(TableField_Etichetta8).ToString
-                .Etichetta9 = DBReader(TableField_Etichetta9).ToString
-                .Etichetta10 = DBReader(TableField_Etichetta10).ToString
-                .FLTracciabilita = CBool(DBReader(TableField_FLTracciabilita))
-                .Varieta = DBReader(TableField_Varieta).ToString
-                .Origine = DBReader(TableField_Origine).ToString
-                .Categoria = DBReader(TableField_Categoria).ToString
-                .Calibro = DBReader(TableField_Calibro).ToString
-                .Nota = DBReader(TableField_Nota).ToString
-                ' The timestamp is kept as returned and passed back unchanged by UpdItem and
-                ' DelItem.
-                .TimeStamp = DBReader(TableField_TimeStampCol)
-            End With
+        Using DBReader
+            If DBReader.Read Then
+                With GetItem
+                    .ID = CInt(DBReader(TableField_ID))
+                    .IDArt = CInt(DBReader(TableField_IDArt))
+                    .IDArtCodCassa = CInt(DBReader(TableField_IDArtCodCassa))
+                    ' The integer is converted to the enum without checking that it is a defined
+                    ' member.
+                    .CodStato = CInt(DBReader(TableField_CodStato))
+                    .IDBancoBilancia = CInt(DBReader(TableField_IDBancoBilancia))
+                    .CodTipo = CInt(DBReader(TableField_CodTipo))
+                    .Codice = DBReader(TableField_Codice).ToString
+                    .CodTasto = CShort(DBReader(TableField_CodTasto))
+                    .Descrizione = DBReader(TableField_Descrizione).ToString
+                    .Prezzo = CDec(DBReader(TableField_Prezzo))
+                    .ScontoVal = CDec(DBReader(TableField_ScontoVal))
+                    .GGConservazione = CShort(DBReader(TableField_GGConservazione))
+                    .CodLayout = CShort(DBReader(TableField_CodLayout))
+                    .Tara = CDec(DBReader(TableField_Tara))
+                    .Etichetta1 = DBReader(TableField_Etichetta1).ToString
+                    .Etichetta2 = DBReader(TableField_Etichetta2).ToString
+                    .Etichetta3 = DBReader(TableField_Etichetta3).ToString
+                    .Etichetta4 = DBReader(TableField_Etichetta4).ToString
+                    .Etichetta5 = DBReader(TableField_Etichetta5).ToString
+                    .Etichetta6 = DBReader(TableField_Etichetta6).ToString
+                    .Etichetta7 = DBReader(TableField_Etichetta7).ToString
+                    .Etichetta8 = DBReader(TableField_Etichetta8).ToString
+                    .Etichetta9 = DBReader(TableField_Etichetta9).ToString
+                    .Etichetta10 = DBReader(TableField_Etichetta10).ToString
+                    .FLTracciabilita = CBool(DBReader(TableField_FLTracciabilita))
+                    .Varieta = DBReader(TableField_Varieta).ToString
+                    .Origine = DBReader(TableField_Origine).ToString
+                    .Categoria = DBReader(TableField_Categoria).ToString
+                    .Calibro = DBReader(TableField_Calibro).ToString
+                    .Nota = DBReader(TableField_Nota).ToString
+                    ' The timestamp is kept as returned and passed back unchanged by UpdItem and
+                    ' DelItem.
+                    .TimeStamp = DBReader(TableField_TimeStampCol)
+                End With
 
-        End If
-        DBReader.Close()
+            End If
+            DBReader.Close()
+        End Using
     End Function
 
     Public Sub AddItem(ByRef Item As ArticoloCodiceBilancia)
@@ -578,10 +580,10 @@ Public Class ArticoloCodiciBilancia
 
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        ' Only an open connection is closed and released. Any later Dispose call does nothing.
+        ' The connection is closed and released whatever its state. Any later Dispose call does nothing.
         If Not Me.disposedValue Then
             If disposing Then
-                If _DBConn IsNot Nothing AndAlso _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -811,7 +811,7 @@ Public Class ArticoloCodiciCassa
 
           Case Tipo.PLU_BREVE
 
-            If Item.Codice.Length > 5 Then Return CheckItemResult.PLU_BREVE_LunghezzaCodiceErrata
+            If Item.Codice.Length > 6 Then Return CheckItemResult.PLU_BREVE_LunghezzaCodiceErrata
 
           Case Tipo.PREMIO_FIDELITY
 
@@ -1086,7 +1086,7 @@ Public Class ArticoloCodiciCassa
     If Not Me.disposedValue Then
       If disposing Then
 
-        If _DBConn IsNot Nothing AndAlso _DBConn.State = ConnectionState.Open Then
+        If _DBConn IsNot Nothing Then
           _DBConn.Close()
           _DBConn.Dispose()
           _DBConn = Nothing

@@ -356,13 +356,13 @@ Public Class ArticoloDistinaBaseVendita
     Private disposedValue As Boolean ' Per rilevare chiamate ridondanti
 
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        ' The connection is closed and released only when it is still open. disposedValue is
-        ' set in every case, so later calls do nothing.
+        ' The connection is closed and released whatever its state. disposedValue is set in
+        ' every case, so later calls do nothing.
         If Not Me.disposedValue Then
             If disposing Then
 
                 ' Chiude le connessioni col database
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

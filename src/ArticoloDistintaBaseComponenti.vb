@@ -514,7 +514,7 @@ Public Class ArticoloDistintaBaseComponenti
             If disposing Then
 
                 ' Chiude le connessioni col database
-                If _DBConn IsNot Nothing AndAlso _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

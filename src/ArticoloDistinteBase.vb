@@ -54,7 +54,7 @@ Public Class ArticoloDistinteBase
         Dim SQLScalar
         SQLScalar = DM.ExecuteScalar(SQLQuery, _DBConn)
 
-        Dim Result As String = SQLScalar.ToString.Trim
+        Dim Result As String = Convert.ToString(SQLScalar).Trim
 
         Return Result
 
@@ -244,7 +244,7 @@ Public Class ArticoloDistinteBase
                 ' Rilascio delle componenti e Chiusura di eventuali
                 ' connessioni al database
 
-                If (_DBConn IsNot Nothing) AndAlso (_DBConn.State = ConnectionState.Open) Then
+                If (_DBConn IsNot Nothing) Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

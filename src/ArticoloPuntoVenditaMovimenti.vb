@@ -149,22 +149,22 @@ Public Class ArticoloPuntoVenditaMovimenti
     '********************************************************************************
     ' Aggiunge le colonne per le quantità Entrata / Uscita
     '********************************************************************************
-    Expression = String.Format("IIF({0} IN (1,5,7) OR ({0} = 6 AND {1} < 0) OR ({0} = 4 AND {1} < 0), {1}, 0)",
+    Expression = String.Format("IIF({0} IN (1,5,7,8) OR ({0} = 6 AND {1} < 0) OR ({0} = 4 AND {1} < 0), {1}, 0)",
                                TableField_CodTipo, TableField_Quantita)
     NewColumn = New DataColumn(TableField_QtaUscita, GetType(Decimal), Expression)
     Items.Columns.Add(NewColumn)
 
-    Expression = String.Format("IIF({0} IN (1,5,7) OR ({0} = 6 AND {1} < 0) OR ({0} = 4 AND {1} < 0), {1}, 0)",
+    Expression = String.Format("IIF({0} IN (1,5,7,8) OR ({0} = 6 AND {1} < 0) OR ({0} = 4 AND {1} < 0), {1}, 0)",
                                TableField_CodTipo, TableField_QtaMisura)
     NewColumn = New DataColumn(TableField_QtaMisuraUscita, GetType(Decimal), Expression)
     Items.Columns.Add(NewColumn)
 
-    Expression = String.Format("IIF({0} IN (2) OR ({0} = 6 AND {1} > 0) OR ({0} = 4 AND {1} > 0), {1}, 0)",
+    Expression = String.Format("IIF({0} IN (2,9,10) OR ({0} = 6 AND {1} > 0) OR ({0} = 4 AND {1} > 0), {1}, 0)",
                                TableField_CodTipo, TableField_Quantita)
     NewColumn = New DataColumn(TableField_QtaEntrata, GetType(Decimal), Expression)
     Items.Columns.Add(NewColumn)
 
-    Expression = String.Format("IIF({0} IN (2) OR ({0} = 6 AND {1} > 0) OR ({0} = 4 AND {1} > 0), {1}, 0)",
+    Expression = String.Format("IIF({0} IN (2,9,10) OR ({0} = 6 AND {1} > 0) OR ({0} = 4 AND {1} > 0), {1}, 0)",
                                TableField_CodTipo, TableField_QtaMisura)
     NewColumn = New DataColumn(TableField_QtaMisuraEntrata, GetType(Decimal), Expression)
     Items.Columns.Add(NewColumn)
@@ -203,7 +203,7 @@ Public Class ArticoloPuntoVenditaMovimenti
   Protected Overridable Sub Dispose(disposing As Boolean)
     If Not Me.disposedValue Then
       If disposing Then
-        If _DBConn.State = ConnectionState.Open Then
+        If _DBConn IsNot Nothing Then
           _DBConn.Close()
           _DBConn.Dispose()
           _DBConn = Nothing

@@ -289,39 +289,41 @@ Public Class ArticoloStoricoLotti
 
         rItem.SetDefault()
 
-        If dr.Read Then
-            ' Numeric, date and flag columns are assigned without a DBNull check, so they must
-            ' be non-null in the view for every lot read.
-            rItem.ID = dr.Item(TableField_ID)
-            rItem.IDArt = dr.Item(TableField_IDArt)
-            rItem.CodTipoDoc = dr.Item(TableField_CodTipoDoc)
-            rItem.IDDoc = dr.Item(TableField_IDDoc)
-            ' Codice, CodBilancia and Nota are trimmed; the read-only codes below are
-            ' converted but not trimmed. ToString turns a DBNull into an empty string.
-            rItem.Codice = dr.Item("Codice").ToString.Trim
-            rItem.CodTipo = dr.Item(TableField_CodTipo)
-            rItem.Data = dr.Item("Data")
-            rItem.DataScadenza = dr.Item(TableField_DataScadenza)
-            rItem.CodBilancia = dr.Item(TableField_CodBilancia).ToString.Trim
-            rItem.ConservazioneATM = dr.Item(TableField_FLConservazioneATM)
-            rItem.Nota = dr.Item(TableField_Nota).ToString.Trim
-            rItem.TimeStamp = dr.Item(TableField_TimeStampCol)
+        Using dr
+            If dr.Read Then
+                ' Numeric, date and flag columns are assigned without a DBNull check, so they must
+                ' be non-null in the view for every lot read.
+                rItem.ID = dr.Item(TableField_ID)
+                rItem.IDArt = dr.Item(TableField_IDArt)
+                rItem.CodTipoDoc = dr.Item(TableField_CodTipoDoc)
+                rItem.IDDoc = dr.Item(TableField_IDDoc)
+                ' Codice, CodBilancia and Nota are trimmed; the read-only codes below are
+                ' converted but not trimmed. ToString turns a DBNull into an empty string.
+                rItem.Codice = dr.Item("Codice").ToString.Trim
+                rItem.CodTipo = dr.Item(TableField_CodTipo)
+                rItem.Data = dr.Item("Data")
+                rItem.DataScadenza = dr.Item(TableField_DataScadenza)
+                rItem.CodBilancia = dr.Item(TableField_CodBilancia).ToString.Trim
+                rItem.ConservazioneATM = dr.Item(TableField_FLConservazioneATM)
+                rItem.Nota = dr.Item(TableField_Nota).ToString.Trim
+                rItem.TimeStamp = dr.Item(TableField_TimeStampCol)
 
-            ' ATTENZIONE: [SOLTANTO LA LETTURA]
-            rItem.CodArt = dr.Item(TableField_CodArt).ToString
-            rItem.DocCodPV = dr.Item(TableField_DocCodPV).ToString
-            rItem.DocCodPV2 = dr.Item(TableField_DocCodPV2).ToString
-            rItem.DocCodForn = dr.Item(TableField_DocCodForn).ToString
-            rItem.DocCodTipoDocAcq = dr.Item(TableField_DocCodTipoDocAcq)
-            rItem.DocCodRepartoProd = dr.Item(TableField_DocCodRepartoProd).ToString
-            rItem.DocCodMagazzinoProd = dr.Item(TableField_DocCodMagazzinoProd).ToString
-            rItem.DocCodOperatoreProd = dr.Item(TableField_DocCodOperatoreProd).ToString
-            ' DocData is assigned directly too, so it must be non-null.
-            rItem.DocData = dr.Item(TableField_DocData)
-            rItem.DocNumero = dr.Item(TableField_DocNumero).ToString
-        End If
+                ' ATTENZIONE: [SOLTANTO LA LETTURA]
+                rItem.CodArt = dr.Item(TableField_CodArt).ToString
+                rItem.DocCodPV = dr.Item(TableField_DocCodPV).ToString
+                rItem.DocCodPV2 = dr.Item(TableField_DocCodPV2).ToString
+                rItem.DocCodForn = dr.Item(TableField_DocCodForn).ToString
+                rItem.DocCodTipoDocAcq = dr.Item(TableField_DocCodTipoDocAcq)
+                rItem.DocCodRepartoProd = dr.Item(TableField_DocCodRepartoProd).ToString
+                rItem.DocCodMagazzinoProd = dr.Item(TableField_DocCodMagazzinoProd).ToString
+                rItem.DocCodOperatoreProd = dr.Item(TableField_DocCodOperatoreProd).ToString
+                ' DocData is assigned directly too, so it must be non-null.
+                rItem.DocData = dr.Item(TableField_DocData)
+                rItem.DocNumero = dr.Item(TableField_DocNumero).ToString
+            End If
 
-        dr.Close()
+            dr.Close()
+        End Using
 
         Return rItem
 
@@ -380,11 +382,11 @@ Public Class ArticoloStoricoLotti
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
-            ' Only an open connection is closed and released. disposedValue is set even when
-            ' nothing was closed, so later calls do nothing.
+            ' The connection is closed and released whatever its state. disposedValue is set
+            ' either way, so later calls do nothing.
             If disposing Then
-                ' Se la connessione è ancora aperta allora la chiudo
-                If _DBConn.State = ConnectionState.Open Then
+                ' Chiudo la connessione, anche se interrotta
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

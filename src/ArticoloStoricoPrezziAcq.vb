@@ -98,6 +98,7 @@ Public Class ArticoloStoricoPrezziAcq
             ScontoPerc = String.Empty
             ScontoMerce = String.Empty
             Ventilazioni = Decimal.Zero
+            PrezzoAcqNetto = Decimal.Zero
             TimeStamp = Nothing
         End Sub
     End Structure
@@ -276,6 +277,7 @@ Public Class ArticoloStoricoPrezziAcq
         ItemRow(TableField_IDArt) = Item.IDArt
         ItemRow(TableField_Data) = Item.Data
         ItemRow(TableField_IDFornitore) = Item.IDFornitore
+        ItemRow(TableField_CodArtForn) = Item.CodArtForn
         ItemRow(TableField_CodCausale) = Item.CodCausale
         ItemRow(TableField_PrezzoAcq) = Item.PrezzoAcq
         ItemRow(TableField_CostoAggVal) = Item.CostoAggVal
@@ -313,7 +315,7 @@ Public Class ArticoloStoricoPrezziAcq
     '*ATTENZIONE*: vedere MSDN "Metodo completo Dispose" per dettagli
     Private disposedValue As Boolean
     ''' <summary>
-    ''' The connection is closed and released only when its state is Open.
+    ''' The connection is closed and released whatever its state.
     ''' </summary>
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
 
@@ -321,7 +323,7 @@ Public Class ArticoloStoricoPrezziAcq
             If disposing Then
                 'Rilasciamo le risorse gestite chiamate in modo esplicito
 
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -242,7 +242,7 @@ Public Class ArticoloStoricoPrezziVend
     '*ATTENZIONE*: vedere MSDN "Metodo completo Dispose" per dettagli
     Private disposedValue As Boolean
     ''' <summary>
-    ''' Closes and releases the connection only if it is Open. A second call finds disposedValue
+    ''' Closes and releases the connection whatever its state. A second call finds disposedValue
     ''' set and does nothing.
     ''' </summary>
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
@@ -251,7 +251,7 @@ Public Class ArticoloStoricoPrezziVend
             If disposing Then
                 'Rilasciamo le risorse gestite chiamate in modo esplicito
 
-                If _DBConn.State = ConnectionState.Open Then
+                If _DBConn IsNot Nothing Then
                     _DBConn.Close()
                     _DBConn.Dispose()
                     _DBConn = Nothing

@@ -306,10 +306,12 @@ Public Class LogicaGestArt
                     ' Aggiorna Articolo_PrezzoVendCluster
                     Art = dbAnag.GetItem(IDArt)
 
-                    ' The base tier is copied as it is. Tiers 2 to 5 are copied only when
-                    ' non-zero, so a zero in the schedule keeps the current price.
-                    PrzVendClu.PrezzoVendIvato = ArrPrzStorico(0)
-                    PrzVendClu.PrezzoVend = MenoIVA(ArrPrzStorico(0), Art.AliquotaIVA, 2)
+                    ' Each tier is copied only when non-zero, so a zero in the schedule keeps
+                    ' the current price.
+                    If Not ArrPrzStorico(0) = Decimal.Zero Then
+                        PrzVendClu.PrezzoVendIvato = ArrPrzStorico(0)
+                        PrzVendClu.PrezzoVend = MenoIVA(ArrPrzStorico(0), Art.AliquotaIVA, 2)
+                    End If
 
                     If Not ArrPrzStorico(1) = Decimal.Zero Then
                         PrzVendClu.PrezzoVendIvato2 = ArrPrzStorico(1)
@@ -801,8 +803,8 @@ Public Class LogicaGestArt
     ''' <summary>
     ''' Saves every "Principale" row. CodTipo 1 rows update the article's cluster price record,
     ''' purchase history, article state, shelf label and group. CodTipo 2 rows update a till-code
-    ''' price. Other CodTipo values are ignored. With SalvaSoloPrezzoAcq only the purchase price and
-    ''' its history are written for CodTipo 1, and CodTipo 2 rows are skipped.
+    ''' price. Other CodTipo values are ignored. With SalvaSoloPrezzoAcq only the purchase price, its
+    ''' history and the group are written for CodTipo 1, and CodTipo 2 rows are skipped.
     ''' </summary>
     Public Sub SalvaPrezziVendArt(ByVal Data As DateTime, ByVal InfoGestPrzVendArt As DataSet, ByVal IDPVLocale As Integer, ByVal IDClusterPrezziLocale As Integer,
                                   Optional ByVal SalvaSoloPrezzoAcq As Boolean = False, Optional ByVal PropagaPrezziVenditaTraCluster As Boolean = False)
@@ -977,8 +979,8 @@ Public Class LogicaGestArt
 
                             ' Aggiornamento Stato Articolo
                             ' Nel caso di salvataggio solo del prezzo di acquisto i prezzi di vendita rimangono invariati. Quindi non c'è bisogno di verificare
+                            Art = dbAnag.GetItem(ArtPrzVendClu.IDArt)
                             If Not SalvaSoloPrezzoAcq Then
-                                Art = dbAnag.GetItem(ArtPrzVendClu.IDArt)
                                 If Art.CodStato = Articoli.CodStato.Nessuno AndAlso Not ArtPrzVendClu.PrezzoVendIvato = ArtPrzVendCluOld.PrezzoVendIvato Then
                                     Art.CodStato = Articoli.CodStato.Variato
                                     dbAnag.UpdItem(Art)
@@ -1018,7 +1020,8 @@ Public Class LogicaGestArt
                                     ArtCodCassa.ScontoVal = Decimal.Zero
                                     ArtCodCassa.ScontoPerc = Decimal.Zero
 
-                                    ' A price of zero or below is never written to the till code.
+                                    ' A price of zero or below is never written to the till code, and
+                                    ' it queues no label and marks no article.
                                     If ArtCodCassa.Prezzo > Decimal.Zero Then
                                         dbArtCodiciCassa.UpdItem(ArtCodCassa)
                                     End If
@@ -1026,13 +1029,13 @@ Public Class LogicaGestArt
                                     ' Unlike cluster prices, the till-code label flag does not
                                     ' depend on the price cluster. It needs only a local store
                                     ' (IDPVLocale not -1).
-                                    If Not IDPVLocale.Equals(-1) AndAlso
+                                    If Not IDPVLocale.Equals(-1) AndAlso ArtCodCassa.Prezzo > Decimal.Zero AndAlso
                                         Not ArtCodCassa.Prezzo = ArtPrzVendCluOld.PrezzoVendIvato Then
                                         dbEtichetteCodaStampa.SetFlagEtichettaScaffale(Art.ID, 0, False, False, False, False, (ArtPrzVendCluOld.PrezzoVendIvato > ArtCodCassa.Prezzo), ArtPrzVendCluOld.PrezzoVendIvato < ArtCodCassa.Prezzo, False, Nothing, False)
                                     End If
 
                                     ' Aggiornamento Stato Articolo
-                                    If Art.CodStato = Articoli.CodStato.Nessuno AndAlso
+                                    If Art.CodStato = Articoli.CodStato.Nessuno AndAlso ArtCodCassa.Prezzo > Decimal.Zero AndAlso
                                         Not ArtCodCassa.Prezzo = ArtPrzVendCluOld.PrezzoVendIvato Then
 
                                         Art.CodStato = Articoli.CodStato.Variato

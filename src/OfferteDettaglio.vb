@@ -491,7 +491,7 @@ Public Class OfferteDettaglio
         If Not Me.disposedValue Then
             If disposing Then
                 If _DBConn IsNot Nothing Then
-                    If _DBConn.State = ConnectionState.Open Then
+                    If _DBConn IsNot Nothing Then
                         _DBConn.Close()
                         _DBConn.Dispose()
                         _DBConn = Nothing

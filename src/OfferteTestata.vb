@@ -447,7 +447,7 @@ Public Class OfferteTestata
     Dim commandCode As String = String.Format("SELECT TOP 1 Codice FROM OffertaTestata WHERE IDOffertaTestata = {0}", _
                                               IDOffertaTestata)
 
-    Return New MSSqlServer().ExecuteScalar(commandCode, _DBConn).ToString.Trim
+    Return Convert.ToString(New MSSqlServer().ExecuteScalar(commandCode, _DBConn)).Trim
   End Function
 
   ''' <summary>
@@ -455,9 +455,10 @@ Public Class OfferteTestata
   ''' </summary>
   ''' <param name="IDOffertaTestata">ID offerta per la quale impostare la data stampa etichette anticipata</param>
   Public Sub SetDataStampaAnticipataEtichette(ByVal IDOffertaTestata As Long)
-    ' The time comes from this machine's clock, with seconds dropped. The yyyyMMdd HH:mm text is a
-    ' form SQL Server reads the same way whatever the session's date settings.
-    Dim sqlCmd As String = String.Format("UPDATE OffertaTestata SET DataStampaAnticipataEtichette = '{0:yyyyMMdd HH:mm}' WHERE IDOffertaTestata = {1}", _
+    ' The time comes from this machine's clock, with seconds dropped. The yyyyMMdd HH:mm text, with
+    ' a colon whatever the culture's time separator, is a form SQL Server reads the same way
+    ' whatever the session's date settings.
+    Dim sqlCmd As String = String.Format("UPDATE OffertaTestata SET DataStampaAnticipataEtichette = '{0:yyyyMMdd HH\:mm}' WHERE IDOffertaTestata = {1}", _
                                          Now, _
                                          IDOffertaTestata)
 
@@ -483,9 +484,8 @@ Public Class OfferteTestata
   Protected Overridable Sub Dispose(ByVal disposing As Boolean)
     If Not Me.disposedValue Then
       If disposing Then
-        ' Only an open connection is closed and disposed. A connection in any other state is left
-        ' as it is.
-        If _DBConn.State = ConnectionState.Open Then
+        ' The connection is closed and disposed whatever its state, a broken one included.
+        If _DBConn IsNot Nothing Then
           _DBConn.Close()
           _DBConn.Dispose()
           _DBConn = Nothing

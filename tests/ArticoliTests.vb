@@ -101,6 +101,7 @@ Public Class ArticoliTests
             Assert.Equal(a.ID, db.GetItemID(a.Codice))
             Assert.Equal(-1, db.GetItemID(NewCode()))
             Assert.Equal(a.Codice, db.GetItemCode(a.ID))
+            Assert.Equal("", db.GetItemCode(-5))
             Assert.Equal(0S, db.GetItemHoReCaCodeVariante(a.ID))
             Assert.Equal(a.IDRepartoCassa, db.GetItemIDRepartoCassa(a.ID))
             Assert.Equal(-1, db.GetItemIDRepartoCassa(-5))

@@ -29,7 +29,8 @@ Public Class CodiciCassaRulesTests
     <InlineData(ArticoloCodiciCassa.Tipo.EAN_CARTONE, "10012345678903", ArticoloCodiciCassa.CheckItemResult.EAN_UPC_CheckDigitErrato)>
     <InlineData(ArticoloCodiciCassa.Tipo.EAN_BILANCIA, "312345", ArticoloCodiciCassa.CheckItemResult.EAN_BILANCIA_CifraInizialeErrata)>
     <InlineData(ArticoloCodiciCassa.Tipo.EAN_BILANCIA, "21234", ArticoloCodiciCassa.CheckItemResult.EAN_BILANCIA_LunghezzaCodiceErrata)>
-    <InlineData(ArticoloCodiciCassa.Tipo.PLU_BREVE, "123456", ArticoloCodiciCassa.CheckItemResult.PLU_BREVE_LunghezzaCodiceErrata)>
+    <InlineData(ArticoloCodiciCassa.Tipo.PLU_BREVE, "123456", ArticoloCodiciCassa.CheckItemResult.OK)>
+    <InlineData(ArticoloCodiciCassa.Tipo.PLU_BREVE, "1234567", ArticoloCodiciCassa.CheckItemResult.PLU_BREVE_LunghezzaCodiceErrata)>
     <InlineData(ArticoloCodiciCassa.Tipo.ALFANUM, " ", ArticoloCodiciCassa.CheckItemResult.CodiceObbligatorio)>
     <InlineData(ArticoloCodiciCassa.Tipo.ALFANUM, "AB-12", ArticoloCodiciCassa.CheckItemResult.OK)>
     Public Sub CheckItem_AppliesTheRulesOfEachCodeType(ByVal Tipo As ArticoloCodiciCassa.Tipo, ByVal Code As String, ByVal Expected As ArticoloCodiciCassa.CheckItemResult)

@@ -44,6 +44,7 @@ Public Class FornitoriTests
             Assert.True(CBool(db.ItemList(Nothing, "IDArtForn = " & f.ID).Rows(0)("FLEsportato")))
             db.DelItem(db.GetItem(f.ID))
             Assert.Equal(-1L, db.GetItemID(forn, f.CodArtForn))
+            Assert.Equal("", db.GetItemCode(f.ID))
         End Using
     End Sub
 

@@ -83,6 +83,7 @@ Public Class LogicaGestArtTests
     Public Sub CheckApplicazionePrezziVendFuturi_AppliesTodaysScheduledPrices()
         Dim baseChange = AcceptedArticle(), tierChange = AcceptedArticle(), cluster = DefaultCluster()
         Sql(String.Format("INSERT INTO Articolo_StoricoPrezziVend (IDClusterPrezzi, IDArt, Data, CodCausale, PrezzoVendIvato, PrezzoVendIvato2) VALUES ({0}, {1}, CURDATE(), 3, 12.2, 0), ({0}, {2}, CURDATE(), 3, 0, 5)", cluster, baseChange.ID, tierChange.ID))
+        SetPrices(tierChange.ID, "PrezzoVend = 3, PrezzoVendIvato = 3.66")
 
         Call New LogicaGestArt(Params()).CheckApplicazionePrezziVendFuturi(cluster)
 
@@ -91,7 +92,7 @@ Public Class LogicaGestArtTests
         Assert.Equal(10D, p.PrezzoVend)
         Assert.Equal(0, CInt(ArticleState(baseChange.ID)))
         Assert.Equal("00000100", ShelfLabelMask(baseChange.ID).Substring(0, 8))
-        Assert.Equal(5D, Price(tierChange.ID).PrezzoVendIvato2)
+        Assert.Equal({3.66D, 5D}, {Price(tierChange.ID).PrezzoVendIvato, Price(tierChange.ID).PrezzoVendIvato2})
         Assert.Equal(1, CInt(ArticleState(tierChange.ID)))
         Assert.Equal("", ShelfLabelMask(tierChange.ID))
     End Sub
@@ -161,6 +162,10 @@ Public Class LogicaGestArtTests
         Assert.Equal(1, CInt(ArticleState(member.ID)))
         Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM Articolo_StoricoPrezziVend WHERE CodCausale = 2 AND IDArt = " & a.ID)))
         Assert.Equal("K9", Sql("SELECT CodArtForn FROM Articolo_StoricoPrezziAcq WHERE Data = '2026-09-01 10:00' AND IDArt = " & a.ID))
+
+        row("NewPrezzoAcq") = 9.5D
+        logic.SalvaPrezziVendArt(New Date(2026, 9, 2, 10, 0, 0), ds, pv, cluster, True)
+        Assert.Equal(9.5D, Price(member.ID).PrezzoAcq)
     End Sub
 
     <Fact>

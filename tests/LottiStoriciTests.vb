@@ -82,6 +82,7 @@ Public Class LottiStoriciTests
             s.CodCausale = ArticoloStoricoPrezziAcq.Causale.DocumentoAcquisto
             s.PrezzoAcq = 5D
             s.ScontoPerc = "10+5"
+            s.CodArtForn = "A-7"
             s.PrezzoAcqNetto = 4.275D
             db.AddItem(s)
             Dim first = s.TimeStamp
@@ -100,6 +101,7 @@ Public Class LottiStoriciTests
             Dim newRow = schema.NewRow()
             ArticoloStoricoPrezziAcq.Item2DataRow(s, newRow, LookupTable("CausaleStoricoPrzAcq"), Nothing)
             Assert.Equal("Documento acquisto", newRow("DescrCausale"))
+            Assert.Equal("A-7", newRow("CodArtForn"))
         End Using
     End Sub
 

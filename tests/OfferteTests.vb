@@ -53,6 +53,7 @@ Public Class OfferteTests
             db.AddItem(toDelete)
             db.DelItem(toDelete)
             Assert.Equal(-1L, db.GetItemID(toDelete.Codice))
+            Assert.Equal("", db.GetItemCode(toDelete.ID))
 
             db.SetDataStampaAnticipataEtichette(t.ID)
             Dim printed = CDate(Sql("SELECT DataStampaAnticipataEtichette FROM OffertaTestata WHERE IDOffertaTestata = " & t.ID))

@@ -158,9 +158,18 @@ Public Class PuntoVenditaTests
             sale.TimeStamp = 0L
             Assert.Throws(Of SqlException)(Sub() db.UpdItem(sale))
 
-            Dim list = db.ItemList(Nothing, "IDArt = " & a.ID, "Data")
-            Assert.Equal({0D, 0D, 5D}, list.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("QtaUscita"))).ToArray())
-            Assert.Equal({0D, 6D, 0D}, list.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("QtaEntrata"))).ToArray())
+            Dim production = m
+            production.CodTipo = ArticoloPuntoVenditaMovimenti.TipiMovimento.UscitaProduzione
+            production.Data = New Date(2026, 5, 5)
+            production.Quantita = 1D
+            db.AddItem(production)
+            production.CodTipo = ArticoloPuntoVenditaMovimenti.TipiMovimento.ResoMerceClienteFatt
+            production.Quantita = 2D
+            db.AddItem(production)
+
+            Dim list = db.ItemList(Nothing, "IDArt = " & a.ID, "Data, CodTipo")
+            Assert.Equal({0D, 0D, 5D, 1D, 0D}, list.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("QtaUscita"))).ToArray())
+            Assert.Equal({0D, 6D, 0D, 0D, 2D}, list.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("QtaEntrata"))).ToArray())
             Assert.Equal(2D, CDec(list.Rows(2)("PrezzoVendMedio")))
         End Using
 
@@ -168,14 +177,14 @@ Public Class PuntoVenditaTests
             Dim c = db.GetItem(pv, a.ID)
             Assert.Equal(10, c.QtaGiacenzaIniziale)
             Assert.Equal(6, c.QtaAcquistato)
-            Assert.Equal(5, c.QtaVenduto)
-            Assert.Equal(11, c.QtaGiacenza)
+            Assert.Equal(3, c.QtaVenduto)
+            Assert.Equal(12, c.QtaGiacenza)
             Assert.Equal(pvCode, db.ItemList(Nothing, "IDArt = " & a.ID).Rows.Find({pv, a.ID})("CodPV"))
 
             Dim pivot = db.PivotItemList(New ArrayList({"NOPE", pvCode}), a.ID & ", -5")
             Dim row = Assert.Single(pivot.Rows.Cast(Of DataRow)())
             Assert.Equal(0, CInt(row("QtaGiacenza1")))
-            Assert.Equal(11, CInt(row("QtaGiacenza2")))
+            Assert.Equal(12, CInt(row("QtaGiacenza2")))
             Assert.Throws(Of ArgumentException)(Sub() db.PivotItemList(New ArrayList(), a.ID.ToString()))
         End Using
     End Sub
