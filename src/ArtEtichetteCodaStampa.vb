@@ -65,7 +65,7 @@ Public Class ArtEtichetteCodaStampa
 #Region " Properties "
 
     Private _DBConn As SqlConnection = Nothing
-    Private _DBParams As ZalnoNixDB.MSSqlServer.DBParameters
+    Private _DBParams As TPCommonDB.MSSqlServer.DBParameters
 
 #End Region
 
@@ -109,16 +109,16 @@ Public Class ArtEtichetteCodaStampa
                                         Optional ByVal VarStatoAssortimento As Boolean = False)
         If CodTerminale Is Nothing Then CodTerminale = String.Empty
 
-        Dim SPInfo As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspSetFlagStampaEtichetteScaffale")
+        Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspSetFlagStampaEtichetteScaffale")
         'setta i paramentri della stored 
         SPInfo.ParametersName = {"@IDArt", "@NumEtichette", "@CodCausaleArtNuovo", "@CodCausaleArtVer", "@CodCausaleDescr", "@CodCausaleConfInfo", "@CodCausaleVarPrzVendDec", "@CodCausaleVarPrzVendInc", "@CodCausaleAccodamento", "@CodCausaleVarStatoAssortimento", "@CodTerminale"}
         SPInfo.ParametersValue = {IDArt, NumEtichette, ArtNuovo, ArtVerificato, VarDescrizione, VarConfInfo,
                                   VarPrzVendDec, VarPrzVendInc, AccodamentoManuale, VarStatoAssortimento, CodTerminale}
-        Dim SQLSrv As New ZalnoNixDB.MSSqlServer
+        Dim SQLSrv As New TPCommonDB.MSSqlServer
 
         SQLSrv.ExecStoredProcedure(SPInfo, _DBConn)
         ' log aggiunto come verifica... vediamo se serve
-        ZalnoNix.Log.WriteLog(ZalnoNix.Log.LevelType.Information, ZalnoNix.Log.LoggerType.Everything, "Set Flag Stampa Etichette Scaffale Art. ID: " & IDArt)
+        TPCommon.Log.WriteLog(TPCommon.Log.LevelType.Information, TPCommon.Log.LoggerType.Everything, "Set Flag Stampa Etichette Scaffale Art. ID: " & IDArt)
     End Sub
 
 
@@ -134,12 +134,12 @@ Public Class ArtEtichetteCodaStampa
     ''' <remarks></remarks>
     Public Sub SetFlagEtichettaProdotto(ByVal IDArt As Integer, ByVal NumEtichette As Integer)
 
-        Dim SPInfo As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspSetFlagStampaEtichetteProdotto")
+        Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspSetFlagStampaEtichetteProdotto")
 
         'setta i paramentri della stored 
         SPInfo.ParametersName = {"@IDArt", "@NumEtichette"}
         SPInfo.ParametersValue = {IDArt, NumEtichette}
-        Dim SQLSrv As New ZalnoNixDB.MSSqlServer
+        Dim SQLSrv As New TPCommonDB.MSSqlServer
 
         SQLSrv.ExecStoredProcedure(SPInfo, _DBConn)
 
@@ -148,12 +148,12 @@ Public Class ArtEtichetteCodaStampa
 
     Public Sub SetFlagEtichettaProdottoLotto(ByVal IDArt As Integer, ByVal NumEtichette As Integer, ByVal IDLotto As Long)
 
-        Dim SPInfo As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspSetFlagStampaEtichetteProdottoLotto")
+        Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspSetFlagStampaEtichetteProdottoLotto")
 
         'setta i paramentri della stored 
         SPInfo.ParametersName = {"@IDArt", "@NumEtichette", "@IDLotto"}
         SPInfo.ParametersValue = {IDArt, NumEtichette, IDLotto}
-        Dim SQLSrv As New ZalnoNixDB.MSSqlServer
+        Dim SQLSrv As New TPCommonDB.MSSqlServer
 
         SQLSrv.ExecStoredProcedure(SPInfo, _DBConn)
 
@@ -181,7 +181,7 @@ Public Class ArtEtichetteCodaStampa
             SQLQuery = String.Format("UPDATE Articolo_CodiciCassa SET NumEtichetteStampare = {0} WHERE IDArtCodCassa = {1}", NumEtichette, IDArtCodCassa)
         End If
 
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         SQLTPServer.ExecuteNonQuery(SQLQuery, _DBConn)
 
     End Sub
@@ -191,7 +191,7 @@ Public Class ArtEtichetteCodaStampa
         'punta sulla tabella base
         Dim SQLQuery As String = String.Format("UPDATE Articolo SET NumEtichetteProdottoStampare = {0} WHERE IDArt = {1}", NumEtichette, IDArt)
 
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         SQLTPServer.ExecuteNonQuery(SQLQuery, _DBConn)
 
     End Sub
@@ -206,7 +206,7 @@ Public Class ArtEtichetteCodaStampa
             SQLQuery = String.Format("UPDATE Articolo_CodiciCassa SET IDLayoutEtichettaStampare = {0} WHERE IDArtCodCassa = {1}", IDLayoutEtichetta, IDArtCodCassa)
         End If
 
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         SQLTPServer.ExecuteNonQuery(SQLQuery, _DBConn)
 
     End Sub
@@ -215,7 +215,7 @@ Public Class ArtEtichetteCodaStampa
 
         'punta sulla tabella base
         Dim SQLQuery As String = String.Format("UPDATE Articolo SET IDLayoutEtichettaProdottoStampare = {0} WHERE IDArt = {1}", IDLayoutEtichetta, IDArt)
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         SQLTPServer.ExecuteNonQuery(SQLQuery, _DBConn)
 
     End Sub
@@ -233,7 +233,7 @@ Public Class ArtEtichetteCodaStampa
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLQuery = SQLQuery & " ORDER BY " & Sort
 
         'Esegue la query e torna i dati
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
 
         Return SQLTPServer.GetDataTable(SQLQuery, _DBConn, {TableField_IDArt, TableField_IDArtCodCassa, TableField_IDArtCodBilancia, TableField_IDOffertaDettaglio, TableField_IDLayoutEtichettaStampare})
 
@@ -242,7 +242,7 @@ Public Class ArtEtichetteCodaStampa
     Public Sub ResetFlagStampaEtichetteScaffale(ByVal IDArt As Integer)
 
         'punta solo sulla tabella articolo (caso prodotto a peso/pezzo singolo)
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         Dim SQLQuery As String = "UPDATE Articolo SET IDLayoutEtichettaStampare = -1, NumEtichetteStampare = 0, CodCausaleEtichetteStampare = '00000000000000000000', EtichetteCodTerm= '', OrdEtichetteFlussoTerm = 0 WHERE IDArt = {0}"
         SQLTPServer.ExecuteNonQuery(String.Format(SQLQuery, IDArt), _DBConn)
 
@@ -251,7 +251,7 @@ Public Class ArtEtichetteCodaStampa
     Public Sub ResetFlagStampaEtichetteProdotto(ByVal IDArt As Integer)
 
         'punta solo sulla tabella articolo (caso articolo venduto al commerciante)
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         Dim SQLQuery As String = "UPDATE Articolo SET IDLayoutEtichettaProdottoStampare = -1, NumEtichetteProdottoStampare = 0, OrdEtichetteFlussoTerm = 0 WHERE IDArt = {0}"
         SQLTPServer.ExecuteNonQuery(String.Format(SQLQuery, IDArt), _DBConn)
 
@@ -259,7 +259,7 @@ Public Class ArtEtichetteCodaStampa
 
     Public Sub ResetFlagStampaEtichetteScaffaleCodiceCassa(ByVal IDArtCodCassa As Integer)
 
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         Dim SQLQuery As String = "UPDATE Articolo_CodiciCassa SET IDLayoutEtichettaStampare = -1, NumEtichetteStampare = 0 WHERE IDArtCodCassa = {0}"
         SQLTPServer.ExecuteNonQuery(String.Format(SQLQuery, IDArtCodCassa), _DBConn)
 
@@ -267,7 +267,7 @@ Public Class ArtEtichetteCodaStampa
 
     Public Function Count(ByVal TipoEtichetta As TipoEtichetta) As Integer
 
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         Dim SQLQuery As String
         Dim NumRecord As Integer
 
@@ -292,11 +292,11 @@ Public Class ArtEtichetteCodaStampa
 
         If IDOffertaTestate Is Nothing OrElse IDOffertaTestate.Length.Equals(0) Then Return Nothing
 
-        Dim SPInfo As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspRptStampaEtichetteOfferta")
+        Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspRptStampaEtichetteOfferta")
         SPInfo.ParametersName = {"@IDOffertaTestate"}
         SPInfo.ParametersValue = {String.Join(",", IDOffertaTestate)}
-        Dim SQLTServer As New ZalnoNixDB.MSSqlServer
-        Dim SQLReader As SqlDataReader = SQLTServer.ExecStoredProcedure(SPInfo, _DBConn, ZalnoNixDB.MSSqlServer.ReturnValueType.SQLReader, 360)
+        Dim SQLTServer As New TPCommonDB.MSSqlServer
+        Dim SQLReader As SqlDataReader = SQLTServer.ExecStoredProcedure(SPInfo, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.SQLReader, 360)
         Dim DT As New DataTable
         DT.Load(SQLReader)
 
@@ -309,11 +309,11 @@ Public Class ArtEtichetteCodaStampa
 #End Region
 
 #Region "Constructor"
-    Public Sub New(ByVal DBParams As ZalnoNixDB.MSSqlServer.DBParameters)
+    Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
 
         _DBParams = DBParams
 
-        Dim SQLServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLServer As New TPCommonDB.MSSqlServer
         _DBConn = SQLServer.OpenDBConn(_DBParams, 400)
 
     End Sub

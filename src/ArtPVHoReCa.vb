@@ -137,7 +137,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
         Dim ItemID As Boolean = False
         Dim TempItemID As Object = Nothing
 
-        TempItemID = New ZalnoNixDB.MSSqlServer().ExecuteScalar(String.Format("SELECT FLAttivo FROM {0} WHERE IDPV = {1} AND IDArt = {2}", TableName, IDPV, IDArt), _DBConn)
+        TempItemID = New TPCommonDB.MSSqlServer().ExecuteScalar(String.Format("SELECT FLAttivo FROM {0} WHERE IDPV = {1} AND IDArt = {2}", TableName, IDPV, IDArt), _DBConn)
 
         If TempItemID IsNot Nothing AndAlso Not IsDBNull(TempItemID) Then
             ItemID = CBool(TempItemID)
@@ -151,7 +151,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
         Dim ItemID As Int64 = -1
         Dim TempItemID As Object = Nothing
 
-        TempItemID = New ZalnoNixDB.MSSqlServer().ExecuteScalar(String.Format("SELECT IDArtPVHoReCa FROM {0} WHERE IDPV = {1} AND IDArt = {2}", TableName, IDPV, IDArt), _DBConn)
+        TempItemID = New TPCommonDB.MSSqlServer().ExecuteScalar(String.Format("SELECT IDArtPVHoReCa FROM {0} WHERE IDPV = {1} AND IDArt = {2}", TableName, IDPV, IDArt), _DBConn)
 
         If TempItemID IsNot Nothing AndAlso Not IsDBNull(TempItemID) Then
             ItemID = CLng(TempItemID)
@@ -163,7 +163,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
 
     Public Function ItemListSchema() As DataTable
 
-        Return New ZalnoNixDB.MSSqlServer().GetTableSchema(ViewName, _DBConn, {TableField_IDPV, TableField_IDArt})
+        Return New TPCommonDB.MSSqlServer().GetTableSchema(ViewName, _DBConn, {TableField_IDPV, TableField_IDArt})
     End Function
 
 
@@ -179,7 +179,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
         If Not String.IsNullOrWhiteSpace(Filter) Then SQLQuery &= " WHERE " & Filter
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLQuery &= " ORDER BY " & Sort
 
-        Return New ZalnoNixDB.MSSqlServer().GetDataTable(SQLQuery, _DBConn, {TableField_IDPV, TableField_IDArt}, 360)
+        Return New TPCommonDB.MSSqlServer().GetDataTable(SQLQuery, _DBConn, {TableField_IDPV, TableField_IDArt}, 360)
     End Function
 
 
@@ -197,7 +197,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
 
     Public Function GetItem(ByVal IDArtPVHoReCa As Int64) As ArtHoReCa
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDArtPVHoReCa = {1}", ViewName, IDArtPVHoReCa)
-        Dim DBRead As SqlClient.SqlDataReader = New ZalnoNixDB.MSSqlServer().ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim DBRead As SqlClient.SqlDataReader = New TPCommonDB.MSSqlServer().ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
         Dim Item As ArtHoReCa = Nothing
 
         Item.SetDefault()
@@ -233,7 +233,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
 
 
     Public Sub AddItem(ByRef Item As ArtHoReCa)
-        Dim SPParams As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspInsArtPVHoReCa", "@" & TableField_TimeStampCol, "@" & TableField_ID)
+        Dim SPParams As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspInsArtPVHoReCa", "@" & TableField_TimeStampCol, "@" & TableField_ID)
 
         SPParams.ParametersName = {"@" & TableField_IDPV,
                                    "@" & TableField_IDArt,
@@ -270,7 +270,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
                                     Item.MaxGustiArtCombinazione,
                                     Nothing,
                                     -1L}
-        Call New ZalnoNixDB.MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, ZalnoNixDB.MSSqlServer.ReturnValueType.None, 360)
+        Call New TPCommonDB.MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
 
         Item.ID = CInt(SPParams.IDFieldValue)
         Item.TimeStamp = SPParams.TimeStampFieldValue
@@ -278,7 +278,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
 
 
     Public Sub UpdItem(ByRef Item As ArtHoReCa)
-        Dim SPParams As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspUpdArtPVHoReCa", "@" & TableField_TimeStampCol, Nothing)
+        Dim SPParams As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspUpdArtPVHoReCa", "@" & TableField_TimeStampCol, Nothing)
 
         SPParams.ParametersName = {"@" & TableField_ID,
                                    "@" & TableField_IDPV,
@@ -318,21 +318,21 @@ Public Class ArtPVHoReCa : Implements IDisposable
                                     Item.TimeStamp,
                                     Nothing}
 
-        Call New ZalnoNixDB.MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, ZalnoNixDB.MSSqlServer.ReturnValueType.None, 360)
+        Call New TPCommonDB.MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
 
         Item.TimeStamp = SPParams.TimeStampFieldValue
     End Sub
 
 
     Public Sub DelItem(ByRef Item As ArtHoReCa)
-        Dim SPParams As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspDelArtPVHoReCa", Nothing, Nothing)
+        Dim SPParams As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspDelArtPVHoReCa", Nothing, Nothing)
 
         SPParams.ParametersName = {"@" & TableField_ID,
                                    "@" & TableField_TimeStampCol}
 
         SPParams.ParametersValue = {Item.ID,
                                     Item.TimeStamp}
-        Call New ZalnoNixDB.MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, ZalnoNixDB.MSSqlServer.ReturnValueType.None, 360)
+        Call New TPCommonDB.MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
     End Sub
 
 
@@ -340,7 +340,7 @@ Public Class ArtPVHoReCa : Implements IDisposable
         Dim SQLQuery As String = String.Format("SELECT COUNT(*) FROM {0}", TableName)
         If Not String.IsNullOrWhiteSpace(Filter) Then SQLQuery &= " WHERE " & Filter
 
-        Return CInt(New ZalnoNixDB.MSSqlServer().ExecuteScalar(SQLQuery, _DBConn))
+        Return CInt(New TPCommonDB.MSSqlServer().ExecuteScalar(SQLQuery, _DBConn))
     End Function
 
 
@@ -408,8 +408,8 @@ Public Class ArtPVHoReCa : Implements IDisposable
     End Function
 
 
-    Public Sub New(ByVal DBParams As ZalnoNixDB.MSSqlServer.DBParameters)
-        Dim DB As New ZalnoNixDB.MSSqlServer
+    Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
+        Dim DB As New TPCommonDB.MSSqlServer
 
         _DBConn = DB.OpenDBConn(DBParams, 400, 120)
     End Sub

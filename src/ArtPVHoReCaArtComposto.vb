@@ -1,5 +1,5 @@
-Imports ZalnoNixDB
-Imports ZalnoNixDB.MSSqlServer
+Imports TPCommonDB
+Imports TPCommonDB.MSSqlServer
 
 
 Public Class ArtPVHoReCaArtComposto

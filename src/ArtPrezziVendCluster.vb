@@ -211,7 +211,7 @@ Public Class ArtPrezziVendCluster
         Dim SQLQuery As String = String.Format("SELECT IDArtPrezzoVendCluster FROM Articolo_PrezzoVendCluster WHERE IDArt = {0} AND IDClusterPrezzi = {1}",
                                                IDArt, IDClusterPrezzi)
 
-        Dim TmpValue As Object = New ZalnoNixDB.MSSqlServer().ExecuteScalar(SQLQuery, Me._DBConn)
+        Dim TmpValue As Object = New TPCommonDB.MSSqlServer().ExecuteScalar(SQLQuery, Me._DBConn)
         If Not TmpValue Is Nothing Then Value = CInt(TmpValue)
 
         Return Value
@@ -227,7 +227,7 @@ Public Class ArtPrezziVendCluster
 
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDArt = {1} AND IDClusterPrezzi = {2}",
                                                ViewName, IDArt, IDClusterPrezzi)
-        Dim objRead As SqlClient.SqlDataReader = New ZalnoNixDB.MSSqlServer().ExecuteReader(SQLQuery, Me._DBConn, CommandBehavior.SingleResult, 360)
+        Dim objRead As SqlClient.SqlDataReader = New TPCommonDB.MSSqlServer().ExecuteReader(SQLQuery, Me._DBConn, CommandBehavior.SingleResult, 360)
         Dim Item As ArtPrezzoVendCluster = Nothing
         ' Defaults come first so a missing row returns ID -1 and StatoAssortimento 1.
         Item.SetDefault()
@@ -294,12 +294,12 @@ Public Class ArtPrezziVendCluster
         ' The key declares one row per cluster and article.
         Dim PKCols() As String = {TableField_IDClusterPrezzi, TableField_IDArt}
 
-        Return New ZalnoNixDB.MSSqlServer().GetDataTable(SQLQuery, Me._DBConn, PKCols, 360)
+        Return New TPCommonDB.MSSqlServer().GetDataTable(SQLQuery, Me._DBConn, PKCols, 360)
 
     End Function
 
     Public Function ItemListSchema() As DataTable
-        Return New ZalnoNixDB.MSSqlServer().GetTableSchema(ViewName, Me._DBConn)
+        Return New TPCommonDB.MSSqlServer().GetTableSchema(ViewName, Me._DBConn)
     End Function
 
     Public Function ItemListOfferta(ByVal IDOffertaTestata As Long, ByVal CodTipoEntitaAnag As OfferteDettaglio.CodTipoEntitaAnag) As DataTable
@@ -338,7 +338,7 @@ Public Class ArtPrezziVendCluster
         ' articles.
         Dim PKCols() As String = {"IDOffertaDettaglio", TableField_ID}
 
-        Return New ZalnoNixDB.MSSqlServer().GetDataTable(SQLQuery, Me._DBConn, PKCols, 360)
+        Return New TPCommonDB.MSSqlServer().GetDataTable(SQLQuery, Me._DBConn, PKCols, 360)
 
     End Function
 
@@ -348,14 +348,14 @@ Public Class ArtPrezziVendCluster
 
         Dim PKCols() As String = {"IDOffertaDettaglio", TableField_ID}
 
-        Return New ZalnoNixDB.MSSqlServer().GetDataTable(SQLQuery, Me._DBConn, PKCols, 360)
+        Return New TPCommonDB.MSSqlServer().GetDataTable(SQLQuery, Me._DBConn, PKCols, 360)
 
     End Function
 
     Public Function GetInfoGestionePrzVendArtDoc(ByVal IDClusterPrezzi As Integer, ByVal IDArts() As String, ByVal ManageAlternativePrices As Boolean) As DataSet
 
-        Dim objTPM_DB As New ZalnoNixDB.MSSqlServer
-        Dim SPParam As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspGetInfoGestionePrzVendArtDoc")
+        Dim objTPM_DB As New TPCommonDB.MSSqlServer
+        Dim SPParam As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspGetInfoGestionePrzVendArtDoc")
         SPParam.ParametersName = New String() {"@IDClusterPrezzi", "@IDArts"}
         ' All article IDs go to the procedure as a single comma-separated string.
         SPParam.ParametersValue = New Object() {IDClusterPrezzi, String.Join(",", IDArts)}
@@ -494,7 +494,7 @@ Public Class ArtPrezziVendCluster
 
     Public Sub AddItem(ByRef Item As ArtPrezzoVendCluster)
 
-        Dim SPParam As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspInsArtPrzVendCluster", "@TimeStampCol", "@IDArtPrezzoVendCluster")
+        Dim SPParam As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspInsArtPrzVendCluster", "@TimeStampCol", "@IDArtPrezzoVendCluster")
         ' Names and values are matched by position, 19 of each. Adding a parameter means
         ' adding it at the same index in both arrays. The trailing Nothing and -1 only fill
         ' the output slots.
@@ -537,9 +537,9 @@ Public Class ArtPrezziVendCluster
                                                 Nothing,
                                                 -1}
 
-        Dim objTPM_DB As New ZalnoNixDB.MSSqlServer
+        Dim objTPM_DB As New TPCommonDB.MSSqlServer
         With objTPM_DB
-            .ExecStoredProcedure(SPParam, Me._DBConn, ZalnoNixDB.MSSqlServer.ReturnValueType.ReturnValue, QueryTimeOut:=360)
+            .ExecStoredProcedure(SPParam, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ReturnValue, QueryTimeOut:=360)
             ' Item is a structure, so ByRef is what lets the caller see the new ID and
             ' timestamp. Both come back through the output parameters named in the
             ' StoredProcedureProperty constructor.
@@ -550,12 +550,12 @@ Public Class ArtPrezziVendCluster
         ' Fields are {3} article ID, {0:C3} purchase price with three decimals, {1:C2}
         ' VAT-inclusive price with two decimals, and {2} assortment status. Currency
         ' formatting follows the current culture.
-        ZalnoNix.Log.WriteLog(ZalnoNix.Log.LevelType.Trace, ZalnoNix.Log.LoggerType.File, String.Format("Salvato prezzo articolo ID: {3} - {0:C3} {1:C2} {2}", Item.PrezzoAcq, Item.PrezzoVendIvato, Item.StatoAssortimento, Item.IDArt))
+        TPCommon.Log.WriteLog(TPCommon.Log.LevelType.Trace, TPCommon.Log.LoggerType.File, String.Format("Salvato prezzo articolo ID: {3} - {0:C3} {1:C2} {2}", Item.PrezzoAcq, Item.PrezzoVendIvato, Item.StatoAssortimento, Item.IDArt))
 
     End Sub
 
     Public Sub UpdItem(ByRef Item As ArtPrezzoVendCluster)
-        Dim SPParam As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspUpdArtPrzVendCluster", "@TimeStampCol", Nothing)
+        Dim SPParam As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspUpdArtPrzVendCluster", "@TimeStampCol", Nothing)
         SPParam.ParametersName = New String() {"@IDClusterPrezzi",
                                                "@IDArt",
                                                "@PrezzoAcq",
@@ -595,9 +595,9 @@ Public Class ArtPrezziVendCluster
                                                 Item.TimeStamp,
                                                 Item.TimeStamp}
 
-        Dim objTPM_DB As New ZalnoNixDB.MSSqlServer
+        Dim objTPM_DB As New TPCommonDB.MSSqlServer
         With objTPM_DB
-            .ExecStoredProcedure(SPParam, Me._DBConn, ZalnoNixDB.MSSqlServer.ReturnValueType.ReturnValue, QueryTimeOut:=360)
+            .ExecStoredProcedure(SPParam, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ReturnValue, QueryTimeOut:=360)
             ' Item is a structure passed ByRef, so the caller's copy receives the new
             ' timestamp. Keep it, because the next UpdItem must send it as the original.
             Item.TimeStamp = SPParam.TimeStampFieldValue
@@ -610,7 +610,7 @@ Public Class ArtPrezziVendCluster
         ' date format setting. Any time part of Data is dropped.
         Dim SQLQuery As String = String.Format("SELECT dbo.ufnGetUltimoPrezzoAcq({0}, {1}, '{2:yyyyMMdd}')",
                                                IDPV, IDArt, Data)
-        Dim TmpValue As Object = New ZalnoNixDB.MSSqlServer().ExecuteScalar(SQLQuery, Me._DBConn)
+        Dim TmpValue As Object = New TPCommonDB.MSSqlServer().ExecuteScalar(SQLQuery, Me._DBConn)
         ' 0 is returned when the scalar call gives Nothing.
         If Not TmpValue Is Nothing Then Value = CDec(TmpValue)
 
@@ -627,7 +627,7 @@ Public Class ArtPrezziVendCluster
         Dim SQLQuery As String = String.Format("SELECT CodStatoAssortimento FROM Articolo_PrezzoVendCluster WHERE IDArt = {0} AND IDClusterPrezzi = {1}",
                                                IDArt, IDClusterPrezzi)
 
-        Dim TmpValue As Object = New ZalnoNixDB.MSSqlServer().ExecuteScalar(SQLQuery, Me._DBConn)
+        Dim TmpValue As Object = New TPCommonDB.MSSqlServer().ExecuteScalar(SQLQuery, Me._DBConn)
         If Not TmpValue Is Nothing Then Value = CShort(TmpValue)
 
         Return Value
@@ -641,8 +641,8 @@ Public Class ArtPrezziVendCluster
     ''' The connection opens at construction and stays open for the object's life, so callers
     ''' should dispose the instance.
     ''' </summary>
-    Public Sub New(ByVal DBParams As ZalnoNixDB.MSSqlServer.DBParameters)
-        Dim objTPM_DB As New ZalnoNixDB.MSSqlServer
+    Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
+        Dim objTPM_DB As New TPCommonDB.MSSqlServer
         Me._DBConn = objTPM_DB.OpenDBConn(DBParams, 400, 120)
     End Sub
 

@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports ZalnoNixDB
+Imports TPCommonDB
 
 ''' <summary>
 ''' Articolo Distinta Base Componenti

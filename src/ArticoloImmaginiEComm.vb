@@ -59,13 +59,13 @@ Public Class ArticoloImmaginiEComm
     Public Sub AddItem(ByRef Item As ArticoloImmagineEComm)
 
         'Creo l'oggetto che contiene le informazioni per chiamare la Stored Procedure
-        Dim SPInfo As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspInsArtECommImg", "@TimeStampCol", "@IDArtECommImg")
+        Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspInsArtECommImg", "@TimeStampCol", "@IDArtECommImg")
 
         'setta i paramentri della stored 
         SPInfo.ParametersName = {"@IDArt", "@PathImmagine", "@FLImgToEcomm", "@TimeStampCol", "@IDArtECommImg"}
 
         SPInfo.ParametersValue = {Item.IDArt, Item.PathImmagine, Item.FLImgToEComm, Nothing, -1L}
-        Dim SQLSrv As New ZalnoNixDB.MSSqlServer
+        Dim SQLSrv As New TPCommonDB.MSSqlServer
         SQLSrv.ExecStoredProcedure(SPInfo, _DBConn)
 
         'setta le informazioni di ritorno
@@ -77,12 +77,12 @@ Public Class ArticoloImmaginiEComm
     Public Sub UpdItem(ByRef Item As ArticoloImmagineEComm)
 
         'Creo l'oggetto che contiene le informazioni per chiamare la Stored Procedure
-        Dim SPInfo As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspUpdArtImgEComm", "@TimeStampCol")
+        Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspUpdArtImgEComm", "@TimeStampCol")
 
         'setta i paramentri della stored 
         SPInfo.ParametersName = {"@IDArtECommImg", "@IDArt", "@PathImmagine", "@FLImgToEcomm", "@OriginalTimeStampCol", "@TimeStampCol"}
         SPInfo.ParametersValue = {Item.ID, Item.IDArt, Item.PathImmagine, Item.FLImgToEComm, Item.TimeStamp, Nothing}
-        Dim SQLSrv As New ZalnoNixDB.MSSqlServer
+        Dim SQLSrv As New TPCommonDB.MSSqlServer
         SQLSrv.ExecStoredProcedure(SPInfo, _DBConn)
 
         'setta le informazioni di ritorno
@@ -93,12 +93,12 @@ Public Class ArticoloImmaginiEComm
     Public Sub DelItem(ByRef Item As ArticoloImmagineEComm)
 
         'Creo l'oggetto che contiene le informazioni per chiamare la Stored Procedure
-        Dim SPInfo As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspDelArtImgEComm")
+        Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspDelArtImgEComm")
 
         'setta i paramentri della stored 
         SPInfo.ParametersName = {"@IDArtECommImg", "@TimeStampCol"}
         SPInfo.ParametersValue = {Item.ID, Item.TimeStamp}
-        Dim SQLSrv As New ZalnoNixDB.MSSqlServer
+        Dim SQLSrv As New TPCommonDB.MSSqlServer
         SQLSrv.ExecStoredProcedure(SPInfo, _DBConn)
 
     End Sub
@@ -107,7 +107,7 @@ Public Class ArticoloImmaginiEComm
 
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDArtECommImg = {1}", TableName, IDArtECommImg)
         Dim SQLReader As SqlDataReader
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         SQLReader = SQLTPServer.ExecuteReader(SQLQuery, _DBConn)
 
         'Dichiara la struttura che conterrà i dati
@@ -142,14 +142,14 @@ Public Class ArticoloImmaginiEComm
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLQuery = SQLQuery & " ORDER BY " & Sort
 
         'Esegue la query e torna i dati
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         Return SQLTPServer.GetDataTable(SQLQuery, _DBConn, TableField_ID)
 
     End Function
 
-    Public Sub New(ByVal DBParams As ZalnoNixDB.MSSqlServer.DBParameters)
+    Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
 
-        Dim SQLServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLServer As New TPCommonDB.MSSqlServer
         _DBConn = SQLServer.OpenDBConn(DBParams, 400)
 
     End Sub

@@ -50,12 +50,12 @@ Public Class ArticoloInformazioniEtichettaProdotto
     Public Sub AddItem(ByRef Item As ArticoloInformazioneEtichettaProdotto)
 
         'Creo l'oggetto che contiene le informazioni per chiamare la Stored Procedure
-        Dim SPInfo As New ZalnoNixDB.MSSqlServer.StoredProcedureProperty("uspInsInfoEtichettaProd", "@TimeStampCol")
+        Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspInsInfoEtichettaProd", "@TimeStampCol")
 
         'setta i paramentri della stored 
         SPInfo.ParametersName = {"@IDArt", "@Codice", "@ValoreInfo1", "@ValoreInfo2", "@TimeStampCol"}
         SPInfo.ParametersValue = {Item.IDArt, Item.Codice, Item.ValoreInfo1, Item.ValoreInfo2, Nothing}
-        Dim SQLSrv As New ZalnoNixDB.MSSqlServer
+        Dim SQLSrv As New TPCommonDB.MSSqlServer
         SQLSrv.ExecStoredProcedure(SPInfo, _DBConn)
 
         'setta le informazioni di ritorno
@@ -84,7 +84,7 @@ Public Class ArticoloInformazioniEtichettaProdotto
         If Not String.IsNullOrWhiteSpace(Sort) Then SQLQuery = SQLQuery & " ORDER BY " & Sort
 
         'Esegue la query e torna i dati
-        Dim SQLTPServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
         Return SQLTPServer.GetDataTable(SQLQuery, _DBConn, {TableField_IDArt, TableField_Codice}, 360)
 
     End Function
@@ -106,9 +106,9 @@ Public Class ArticoloInformazioniEtichettaProdotto
 
     End Function
 
-    Public Sub New(ByVal DBParams As ZalnoNixDB.MSSqlServer.DBParameters)
+    Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
 
-        Dim SQLServer As New ZalnoNixDB.MSSqlServer
+        Dim SQLServer As New TPCommonDB.MSSqlServer
         _DBConn = SQLServer.OpenDBConn(DBParams, 400)
 
     End Sub

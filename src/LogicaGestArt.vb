@@ -1,7 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.Data.SqlClient
-Imports ZalnoNix
-Imports ZalnoNixDB
+Imports TPCommon
+Imports TPCommonDB
 
 ''' <summary>
 ''' Pricing logic for articles across price clusters. Every database access uses the parameters

@@ -1,8 +1,8 @@
 Option Strict On
 Option Explicit On
 
-Imports ZalnoNix
-Imports ZalnoNixDB
+Imports TPCommon
+Imports TPCommonDB
 
 ''' <summary>
 ''' Each instance opens its own connection in New and holds it until Dispose, so create it in a

@@ -1,6 +1,6 @@
-' Stand-in for the maker's helper library (price helpers of ZalnoNix), which is not to be had.
+' Stand-in for the maker's helper library (its price helpers), which is not to be had.
 ' Percentages are in points (22 = 22 %).
-Namespace ZalnoNix
+Namespace TPCommon
 
     Public Module CalcoliPrezzo
 

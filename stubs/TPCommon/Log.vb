@@ -63,10 +63,3 @@ Namespace TPCommon
     End Class
 
 End Namespace
-
-Namespace ZalnoNix
-    ' The same library under the maker's other spelling.
-    Public Class Log
-        Inherits TPCommon.Log
-    End Class
-End Namespace

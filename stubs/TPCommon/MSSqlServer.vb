@@ -216,10 +216,3 @@ Namespace TPCommonDB
     End Class
 
 End Namespace
-
-Namespace ZalnoNixDB
-    ' The same library under the maker's other spelling.
-    Public Class MSSqlServer
-        Inherits TPCommonDB.MSSqlServer
-    End Class
-End Namespace
