@@ -295,8 +295,8 @@ Public Class ArtEtichetteCodaStampa
         Dim SPInfo As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspRptStampaEtichetteOfferta")
         SPInfo.ParametersName = {"@IDOffertaTestate"}
         SPInfo.ParametersValue = {String.Join(",", IDOffertaTestate)}
-        Dim SQLTServer As New TPCommonDB.MSSqlServer
-        Dim SQLReader As SqlDataReader = SQLTServer.ExecStoredProcedure(SPInfo, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.SQLReader, 360)
+        Dim SQLTPServer As New TPCommonDB.MSSqlServer
+        Dim SQLReader As SqlDataReader = SQLTPServer.ExecStoredProcedure(SPInfo, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.SQLReader, 360)
         Dim DT As New DataTable
         DT.Load(SQLReader)
 

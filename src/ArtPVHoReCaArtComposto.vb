@@ -224,10 +224,10 @@ Public Class ArtPVHoReCaArtComposto
   '-----------------------------------------------------------------------
   Public Sub New(ByVal DBParams As DBParameters)
     ' The connection is opened once and reused by every query until Dispose.
-    Dim MSSQLSysrv As New MSSqlServer
+    Dim SQLServer As New MSSqlServer
 
     '--- Connessione al DB
-    _DBConn = MSSQLSysrv.OpenDBConn(DBParams, 400, 120)
+    _DBConn = SQLServer.OpenDBConn(DBParams, 400, 120)
   End Sub
   '-----------------------------------------------------------------------
   Public Sub New()

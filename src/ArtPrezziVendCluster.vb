@@ -354,13 +354,13 @@ Public Class ArtPrezziVendCluster
 
     Public Function GetInfoGestionePrzVendArtDoc(ByVal IDClusterPrezzi As Integer, ByVal IDArts() As String, ByVal ManageAlternativePrices As Boolean) As DataSet
 
-        Dim objTPM_DB As New TPCommonDB.MSSqlServer
+        Dim SQLServer As New TPCommonDB.MSSqlServer
         Dim SPParam As New TPCommonDB.MSSqlServer.StoredProcedureProperty("uspGetInfoGestionePrzVendArtDoc")
         SPParam.ParametersName = New String() {"@IDClusterPrezzi", "@IDArts"}
         ' All article IDs go to the procedure as a single comma-separated string.
         SPParam.ParametersValue = New Object() {IDClusterPrezzi, String.Join(",", IDArts)}
 
-        Dim dtTmp As DataTable = objTPM_DB.GetDataTable(SPParam, Me._DBConn)
+        Dim dtTmp As DataTable = SQLServer.GetDataTable(SPParam, Me._DBConn)
         ' This is an expression column, recomputed whenever either price changes. For example,
         ' new 2.49 and current 2.29 give 0.20. If either value is DBNull, the result is
         ' DBNull.
@@ -537,8 +537,8 @@ Public Class ArtPrezziVendCluster
                                                 Nothing,
                                                 -1}
 
-        Dim objTPM_DB As New TPCommonDB.MSSqlServer
-        With objTPM_DB
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        With SQLServer
             .ExecStoredProcedure(SPParam, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ReturnValue, QueryTimeOut:=360)
             ' Item is a structure, so ByRef is what lets the caller see the new ID and
             ' timestamp. Both come back through the output parameters named in the
@@ -595,8 +595,8 @@ Public Class ArtPrezziVendCluster
                                                 Item.TimeStamp,
                                                 Item.TimeStamp}
 
-        Dim objTPM_DB As New TPCommonDB.MSSqlServer
-        With objTPM_DB
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        With SQLServer
             .ExecStoredProcedure(SPParam, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ReturnValue, QueryTimeOut:=360)
             ' Item is a structure passed ByRef, so the caller's copy receives the new
             ' timestamp. Keep it, because the next UpdItem must send it as the original.
@@ -642,8 +642,8 @@ Public Class ArtPrezziVendCluster
     ''' should dispose the instance.
     ''' </summary>
     Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
-        Dim objTPM_DB As New TPCommonDB.MSSqlServer
-        Me._DBConn = objTPM_DB.OpenDBConn(DBParams, 400, 120)
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        Me._DBConn = SQLServer.OpenDBConn(DBParams, 400, 120)
     End Sub
 
 #Region "IDisposable Support"

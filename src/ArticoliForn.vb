@@ -84,18 +84,18 @@ Public Class ArticoliForn
 	Private Function CheckUniqueItemCod(ByVal Codice As String, ByVal IDFornitore As Integer, ByVal IDArt As Integer) As Boolean
 
 		Dim SQL As String = String.Format("SELECT COUNT(*) FROM {0} WHERE IDFornitore = {1} AND IDArt <> {2} AND CodArtForn = '{3}'", TableName, IDFornitore, IDArt, Codice.Trim.Replace("'", "''"))
-		Dim DBDati As New MSSqlServer
+		Dim DBData As New MSSqlServer
 
-		Return (CInt(DBDati.ExecuteScalar(SQL, _DBConn)) = 0)
+		Return (CInt(DBData.ExecuteScalar(SQL, _DBConn)) = 0)
 	End Function
 
 	Private _DBConn As SqlConnection = Nothing
 	Private _DBParams As MSSqlServer.DBParameters
 
 	Public Sub InitDBConn(ByVal DBParams As MSSqlServer.DBParameters)
-		Dim DBDati As New MSSqlServer
+		Dim DBData As New MSSqlServer
 
-		_DBConn = DBDati.OpenDBConn(DBParams, 400, 120)
+		_DBConn = DBData.OpenDBConn(DBParams, 400, 120)
 	End Sub
 
 	''' <summary>
@@ -109,8 +109,8 @@ Public Class ArticoliForn
 		Dim Res As Integer = -1
 		If String.IsNullOrWhiteSpace(CodArtForn) Then Return Res
 
-		Dim DBDati As New MSSqlServer()
-		Dim Objres As Object = DBDati.ExecuteScalar(String.Format("SELECT IDArt FROM Fornitore_Articoli WHERE IDFornitore = {0} AND CodArtForn = '{1}'", IDFornitore, CodArtForn.Replace("'", "''")), _DBConn)
+		Dim DBData As New MSSqlServer()
+		Dim Objres As Object = DBData.ExecuteScalar(String.Format("SELECT IDArt FROM Fornitore_Articoli WHERE IDFornitore = {0} AND CodArtForn = '{1}'", IDFornitore, CodArtForn.Replace("'", "''")), _DBConn)
 
 		If Objres IsNot Nothing AndAlso
 		   Not IsDBNull(Objres) Then
@@ -129,8 +129,8 @@ Public Class ArticoliForn
 
 		Dim Res As Integer = -1
 
-		Dim DBDati As New MSSqlServer()
-		Dim Objres As Object = DBDati.ExecuteScalar(String.Format("SELECT IDArt FROM Fornitore_Articoli WHERE IDArtForn = {0}", IDArtForn), _DBConn)
+		Dim DBData As New MSSqlServer()
+		Dim Objres As Object = DBData.ExecuteScalar(String.Format("SELECT IDArt FROM Fornitore_Articoli WHERE IDArtForn = {0}", IDArtForn), _DBConn)
 
 		If Objres IsNot Nothing AndAlso
 		   Not IsDBNull(Objres) Then
@@ -151,8 +151,8 @@ Public Class ArticoliForn
 		Dim Res As Long = -1
 		If String.IsNullOrWhiteSpace(CodArtForn) Then Return Res
 
-		Dim DBDati As New MSSqlServer
-		Dim Objres As Object = DBDati.ExecuteScalar(String.Format("SELECT IDArtForn FROM Fornitore_Articoli WHERE IDFornitore = {0} AND CodArtForn = '{1}'", IDFornitore, CodArtForn.Replace("'", "''")), _DBConn)
+		Dim DBData As New MSSqlServer
+		Dim Objres As Object = DBData.ExecuteScalar(String.Format("SELECT IDArtForn FROM Fornitore_Articoli WHERE IDFornitore = {0} AND CodArtForn = '{1}'", IDFornitore, CodArtForn.Replace("'", "''")), _DBConn)
 
 		If Objres IsNot Nothing AndAlso
 		   Not IsDBNull(Objres) Then
@@ -203,8 +203,8 @@ Public Class ArticoliForn
 		SPProp.ParametersName = {"@IDPV", "@IDFornitore", "@IDArt", "@IDArtForn"}
 		SPProp.ParametersValue = {IDPV, IDFornitore, IDArt, -1L}
 
-		Dim DBDati As New MSSqlServer
-		DBDati.ExecStoredProcedure(SPProp, _DBConn, MSSqlServer.ReturnValueType.SPReturnValue, 360)
+		Dim DBData As New MSSqlServer
+		DBData.ExecStoredProcedure(SPProp, _DBConn, MSSqlServer.ReturnValueType.SPReturnValue, 360)
 
 		Return CInt(SPProp.IDFieldValue)
 	End Function
@@ -325,8 +325,8 @@ Public Class ArticoliForn
 								  Nothing,
 								  -1}
 
-		Dim DBDati As New MSSqlServer
-		DBDati.ExecStoredProcedure(SPProp, _DBConn, MSSqlServer.ReturnValueType.SPReturnValue, 360)
+		Dim DBData As New MSSqlServer
+		DBData.ExecStoredProcedure(SPProp, _DBConn, MSSqlServer.ReturnValueType.SPReturnValue, 360)
 
 		Item.ID = CInt(SPProp.IDFieldValue)
 		Item.TimeStamp = SPProp.TimeStampFieldValue
@@ -371,8 +371,8 @@ Public Class ArticoliForn
 								  Item.TimeStamp,
 								  Nothing}
 
-		Dim DBDati As New MSSqlServer
-		DBDati.ExecStoredProcedure(SPProp, _DBConn, MSSqlServer.ReturnValueType.SPReturnValue, 360)
+		Dim DBData As New MSSqlServer
+		DBData.ExecStoredProcedure(SPProp, _DBConn, MSSqlServer.ReturnValueType.SPReturnValue, 360)
 
 		Item.TimeStamp = SPProp.TimeStampFieldValue
 	End Sub
@@ -392,8 +392,8 @@ Public Class ArticoliForn
 		SPProp.ParametersValue = {Item.ID,
 								  Item.TimeStamp}
 
-		Dim DBDati As New MSSqlServer
-		DBDati.ExecStoredProcedure(SPProp, _DBConn, MSSqlServer.ReturnValueType.SPReturnValue, 360)
+		Dim DBData As New MSSqlServer
+		DBData.ExecStoredProcedure(SPProp, _DBConn, MSSqlServer.ReturnValueType.SPReturnValue, 360)
 
 	End Sub
 
@@ -570,10 +570,10 @@ Public Class ArticoliForn
 	End Function
 
 	Public Sub New(ByVal DBParams As MSSqlServer.DBParameters)
-		Dim DBDati As New MSSqlServer
+		Dim DBData As New MSSqlServer
 
 		_DBParams = DBParams
-		_DBConn = DBDati.OpenDBConn(_DBParams, 400, 120)
+		_DBConn = DBData.OpenDBConn(_DBParams, 400, 120)
 	End Sub
 
 	Public Sub New()

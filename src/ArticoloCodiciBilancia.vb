@@ -165,8 +165,8 @@ Public Class ArticoloCodiciBilancia
         ' bench gives False. Quotes in Codice are doubled so that a code with an apostrophe
         ' stays inside the SQL literal.
         Dim sqlQuery As String = String.Format("SELECT COUNT(*) FROM {0} WHERE Codice = '{1}' AND IDBancoBilancia = {2}", TableName, Replace(Codice, "'", "''"), IDBancoBilancia)
-        Dim Conn As New TPCommonDB.MSSqlServer
-        If CInt(Conn.ExecuteScalar(sqlQuery, _DBConn)).Equals(0) Then CheckUniqueItemCod = True
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        If CInt(SQLServer.ExecuteScalar(sqlQuery, _DBConn)).Equals(0) Then CheckUniqueItemCod = True
     End Function
 
     ''' <summary>
@@ -174,16 +174,16 @@ Public Class ArticoloCodiciBilancia
     ''' Nothing, so this must be called first.
     ''' </summary>
     Public Sub InitDBConn(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
-        Dim Conn As New TPCommonDB.MSSqlServer
-        _DBConn = Conn.OpenDBConn(DBParams, 400, 120)
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        _DBConn = SQLServer.OpenDBConn(DBParams, 400, 120)
     End Sub
 
     Public Function GetItemID(ByVal Codice As String, ByVal IDBancoBilancia As Integer) As Integer
         GetItemID = -1
 
-        Dim Conn As New TPCommonDB.MSSqlServer
+        Dim SQLServer As New TPCommonDB.MSSqlServer
         Dim sqlQuery As String = String.Format("SELECT {0} FROM {1} WHERE Codice = '{2}' AND IDBancoBilancia = {3}", TableField_ID, TableName, Replace(Codice, "'", "''"), IDBancoBilancia)
-        Dim Obj As Object = Conn.ExecuteScalar(sqlQuery, _DBConn)
+        Dim Obj As Object = SQLServer.ExecuteScalar(sqlQuery, _DBConn)
         ' -1 remains when nothing comes back. GetItem(Codice, IDBancoBilancia) then passes -1
         ' on to GetItem(ID).
         If Obj IsNot Nothing Then GetItemID = CInt(Obj)
@@ -203,9 +203,9 @@ Public Class ArticoloCodiciBilancia
         ' An empty result returns an empty array, not Nothing.
         GetItemIDs = {}
 
-        Dim Conn As New TPCommonDB.MSSqlServer
+        Dim SQLServer As New TPCommonDB.MSSqlServer
 
-        Dim DBReader As SqlDataReader = Conn.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim DBReader As SqlDataReader = SQLServer.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
         While DBReader.Read
             ' The array grows by one element per row. Starting from {} the upper bound is -1,
             ' so the first row lands at index 0.
@@ -229,8 +229,8 @@ Public Class ArticoloCodiciBilancia
 
         Dim sSQL As String = String.Format("SELECT * FROM {0} WHERE IDArtCodBilancia = {1}", ViewName, IDArtCodBilancia)
 
-        Dim Conn As New TPCommonDB.MSSqlServer
-        Dim DBReader As SqlDataReader = Conn.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        Dim DBReader As SqlDataReader = SQLServer.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
         ' SetDefault runs first so that a missing row yields -1 IDs and empty strings rather
         ' than Nothing.
         GetItem = New ArticoloCodiceBilancia
@@ -301,8 +301,8 @@ Public Class ArticoloCodiciBilancia
                               Item.Tara, Item.Etichetta1, Item.Etichetta2, Item.Etichetta3, Item.Etichetta4, Item.Etichetta5, Item.Etichetta6, Item.Etichetta7, Item.Etichetta8, Item.Etichetta9, Item.Etichetta10, Item.FLTracciabilita, Item.Varieta, _
                               Item.Origine, Item.Categoria, Item.Calibro, Item.Nota, Nothing, -1}
 
-        Dim Conn As New TPCommonDB.MSSqlServer
-        Conn.ExecStoredProcedure(sp, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        SQLServer.ExecStoredProcedure(sp, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
         ' Item is ByRef, so the caller gets the new ID and timestamp back and can update or
         ' delete the item without reading it again.
         Item.ID = CInt(sp.IDFieldValue)
@@ -326,8 +326,8 @@ Public Class ArticoloCodiciBilancia
                               Item.Tara, Item.Etichetta1, Item.Etichetta2, Item.Etichetta3, Item.Etichetta4, Item.Etichetta5, Item.Etichetta6, Item.Etichetta7, Item.Etichetta8, Item.Etichetta9, Item.Etichetta10, Item.FLTracciabilita, Item.Varieta, Item.Origine, _
                               Item.Categoria, Item.Calibro, Item.Nota, Item.TimeStamp, Nothing}
 
-        Dim Conn As New TPCommonDB.MSSqlServer
-        Conn.ExecStoredProcedure(sp, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        SQLServer.ExecStoredProcedure(sp, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
         Item.TimeStamp = sp.TimeStampFieldValue
     End Sub
 
@@ -342,8 +342,8 @@ Public Class ArticoloCodiciBilancia
         sp.ParametersName = {"@" & TableField_ID, "@" & TableField_TimeStampCol}
         sp.ParametersValue = {Item.ID, Item.TimeStamp}
 
-        Dim Conn As New TPCommonDB.MSSqlServer
-        Conn.ExecStoredProcedure(sp, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        SQLServer.ExecStoredProcedure(sp, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
     End Sub
 
     ''' <summary>
@@ -379,8 +379,8 @@ Public Class ArticoloCodiciBilancia
         sp.ParametersName = {"@IDArtCodBilancia"}
         sp.ParametersValue = {IDArtCodBilancia}
 
-        Dim Conn As New TPCommonDB.MSSqlServer
-        Conn.ExecStoredProcedure(sp, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        SQLServer.ExecStoredProcedure(sp, _DBConn, TPCommonDB.MSSqlServer.ReturnValueType.None, 360)
     End Sub
 
     ''' <summary>
@@ -543,11 +543,11 @@ Public Class ArticoloCodiciBilancia
 
     Public Function GetItemIDArt(ByVal Codice As String) As Integer
         GetItemIDArt = -1
-        Dim Conn As New TPCommonDB.MSSqlServer
+        Dim SQLServer As New TPCommonDB.MSSqlServer
         ' TOP 1 has no ORDER BY. When the same code exists on several benches, which IDArt is
         ' returned is not fixed.
         Dim sqlQuery As String = String.Format("SELECT TOP 1 IDArt FROM Articolo_CodiciBilancia WHERE Codice = '{0}'", Replace(Codice, "'", "''"))
-        Dim Obj As Object = Conn.ExecuteScalar(sqlQuery, _DBConn)
+        Dim Obj As Object = SQLServer.ExecuteScalar(sqlQuery, _DBConn)
         If Obj IsNot Nothing Then GetItemIDArt = CInt(Obj)
     End Function
 
@@ -562,8 +562,8 @@ Public Class ArticoloCodiciBilancia
 
     Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
         ' Apre la connessione al database
-        Dim Conn As New TPCommonDB.MSSqlServer
-        _DBConn = Conn.OpenDBConn(DBParams, 400, 120)
+        Dim SQLServer As New TPCommonDB.MSSqlServer
+        _DBConn = SQLServer.OpenDBConn(DBParams, 400, 120)
     End Sub
 
     ''' <summary>

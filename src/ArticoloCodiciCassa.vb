@@ -867,10 +867,10 @@ Public Class ArticoloCodiciCassa
 
     SQLQuery = String.Format(SQLQuery, TableName, Prefisso, Lunghezza, Tipo.EAN_UPC.ToString("D"))
 
-    Dim MSSQlSvr As New TPCommonDB.MSSqlServer
+    Dim SQLServer As New TPCommonDB.MSSqlServer
     Dim ValoreEAN As String = String.Empty
 
-    Dim Res As Object = MSSQlSvr.ExecuteScalar(SQLQuery, _DBConn)
+    Dim Res As Object = SQLServer.ExecuteScalar(SQLQuery, _DBConn)
 
     If Res Is Nothing OrElse IsDBNull(Res) Then
 

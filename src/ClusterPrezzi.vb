@@ -28,9 +28,9 @@ Public Class ClusterPrezzi
     End Function
 
     Public Sub New(ByVal DBParams As MSSqlServer.DBParameters)
-        Dim cnDB As New MSSqlServer()
+        Dim SQLServer As New MSSqlServer()
 
-        _DBConn = cnDB.OpenDBConn(DBParams, 400S, 120S)
+        _DBConn = SQLServer.OpenDBConn(DBParams, 400S, 120S)
     End Sub
 
 #Region "IDisposable Support"

@@ -601,15 +601,15 @@ Public Class LogicaGestArt
         Dim SPParam As New MSSqlServer.StoredProcedureProperty("uspGetPrzListinoGestPolitaPrzVendArt")
         Dim DtrPrezziVend As SqlDataReader
         Dim DtbPrezziVend As New DataTable
-        Dim Command As MSSqlServer
+        Dim SQLServer As MSSqlServer
 
         SPParam.ParametersName = New String() {"@IDClusterPrezzi", "@IDFornitore", "@Data"}
         SPParam.ParametersValue = New Object() {IDClusterPrezzi, IDFornitore, Data}
 
-        Command = New MSSqlServer
+        SQLServer = New MSSqlServer
 
-        Using SQLConn As SqlConnection = Command.OpenDBConn(_DBParams)
-            DtrPrezziVend = Command.ExecStoredProcedure(SPParam, SQLConn)
+        Using SQLConn As SqlConnection = SQLServer.OpenDBConn(_DBParams)
+            DtrPrezziVend = SQLServer.ExecStoredProcedure(SPParam, SQLConn)
             DtbPrezziVend.Load(DtrPrezziVend)
             ' Keyed by IDArt, so the procedure must return at most one row per article. Setting
             ' the key throws on duplicates. Load reads the reader while the connection is still
@@ -629,15 +629,15 @@ Public Class LogicaGestArt
         Dim SPParam As New MSSqlServer.StoredProcedureProperty("uspGetPrzAcqGestPolitaPrzVendArt")
         Dim DtrPrezziVend As SqlDataReader
         Dim DtbPrezziVend As New DataTable
-        Dim Command As MSSqlServer
+        Dim SQLServer As MSSqlServer
 
         SPParam.ParametersName = New String() {"@IDClusterPrezzi"}
         SPParam.ParametersValue = New Object() {IDClusterPrezzi}
 
-        Command = New MSSqlServer
+        SQLServer = New MSSqlServer
 
-        Using SQLConn As SqlConnection = Command.OpenDBConn(_DBParams)
-            DtrPrezziVend = Command.ExecStoredProcedure(SPParam, SQLConn)
+        Using SQLConn As SqlConnection = SQLServer.OpenDBConn(_DBParams)
+            DtrPrezziVend = SQLServer.ExecStoredProcedure(SPParam, SQLConn)
             DtbPrezziVend.Load(DtrPrezziVend)
             DtbPrezziVend.PrimaryKey = New DataColumn() {DtbPrezziVend.Columns("IDArt")}
         End Using
