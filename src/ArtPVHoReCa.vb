@@ -134,16 +134,16 @@ Public Class ArtPVHoReCa : Implements IDisposable
 
 
     Public Function ItemAttivo(ByVal IDPV As Integer, ByVal IDArt As Integer) As Boolean
-        Dim ItemID As Boolean = False
-        Dim TempItemID As Object = Nothing
+        Dim Attivo As Boolean = False
+        Dim TempAttivo As Object = Nothing
 
-        TempItemID = New TPCommonDB.MSSqlServer().ExecuteScalar(String.Format("SELECT FLAttivo FROM {0} WHERE IDPV = {1} AND IDArt = {2}", TableName, IDPV, IDArt), _DBConn)
+        TempAttivo = New TPCommonDB.MSSqlServer().ExecuteScalar(String.Format("SELECT FLAttivo FROM {0} WHERE IDPV = {1} AND IDArt = {2}", TableName, IDPV, IDArt), _DBConn)
 
-        If TempItemID IsNot Nothing AndAlso Not IsDBNull(TempItemID) Then
-            ItemID = CBool(TempItemID)
+        If TempAttivo IsNot Nothing AndAlso Not IsDBNull(TempAttivo) Then
+            Attivo = CBool(TempAttivo)
         End If
 
-        Return ItemID
+        Return Attivo
     End Function
 
 

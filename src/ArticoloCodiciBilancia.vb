@@ -71,8 +71,7 @@ Public Class ArticoloCodiciBilancia
             Me.IDArtCodCassa = -1
             Me.CodStato = CodStato.Nessuno
             Me.IDBancoBilancia = -1
-            ' 1 is VenditaPeso.
-            Me.CodTipo = 1
+            Me.CodTipo = TipoArtCodBilancia.VenditaPeso
             Me.Codice = String.Empty
             Me.CodTasto = 0
             Me.Descrizione = String.Empty
@@ -447,9 +446,9 @@ Public Class ArticoloCodiciBilancia
             ItemRow.Item(TableField_ID) = .ID
             ItemRow.Item(TableField_IDArt) = .IDArt
             ItemRow.Item(TableField_IDArtCodCassa) = .IDArtCodCassa
-            ItemRow.Item(TableField_CodStato) = CStr(.CodStato.ToString("D"))
+            ItemRow.Item(TableField_CodStato) = .CodStato.ToString("D")
             ItemRow.Item(TableField_IDBancoBilancia) = .IDBancoBilancia
-            ItemRow.Item(TableField_CodTipo) = CStr(.CodTipo.ToString("D"))
+            ItemRow.Item(TableField_CodTipo) = .CodTipo.ToString("D")
             ItemRow.Item(TableField_Codice) = .Codice
             ItemRow.Item(TableField_CodTasto) = .CodTasto
             ItemRow.Item(TableField_Descrizione) = .Descrizione

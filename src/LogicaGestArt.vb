@@ -938,9 +938,9 @@ Public Class LogicaGestArt
                             PrzVendOld = New Decimal() {ArtPrzVendCluOld.PrezzoVendIvato, ArtPrzVendCluOld.PrezzoVendIvato2, ArtPrzVendCluOld.PrezzoVendIvato3, ArtPrzVendCluOld.PrezzoVendIvato4, ArtPrzVendCluOld.PrezzoVendIvato5}
 
                             If CheckVarPrzVend(PrzVendNew, PrzVendOld) Then
-                                ' Causale 2 marks history written by this save. No in-memory
+                                ' Causale DocumentoAcquisto marks history written by this save. No in-memory
                                 ' history table is kept here, so the three tables are Nothing.
-                                UpdStoricoPrzVend(IDClusterPrezzi, IDArt, CType(2, ArticoloStoricoPrezziVend.Causale), PrzVendNew, Nothing, Nothing, Nothing)
+                                UpdStoricoPrzVend(IDClusterPrezzi, IDArt, ArticoloStoricoPrezziVend.Causale.DocumentoAcquisto, PrzVendNew, Nothing, Nothing, Nothing)
                             End If
 
                             ' A purchase history row is written only when the purchase price
@@ -1423,7 +1423,7 @@ Public Class LogicaGestArt
                 PrezziVendOld = New Decimal() {OldArticolo_PrezzoVendCluster.PrezzoVendIvato, OldArticolo_PrezzoVendCluster.PrezzoVendIvato2, OldArticolo_PrezzoVendCluster.PrezzoVendIvato3, OldArticolo_PrezzoVendCluster.PrezzoVendIvato4, OldArticolo_PrezzoVendCluster.PrezzoVendIvato5}
 
                 If CheckVarPrzVend(PrezziVendNew, PrezziVendOld) Then
-                    UpdStoricoPrzVend(IDClusterPrezzi, IDArt, CType(1, ArticoloStoricoPrezziVend.Causale), PrezziVendNew, Nothing, Nothing, Nothing)
+                    UpdStoricoPrzVend(IDClusterPrezzi, IDArt, ArticoloStoricoPrezziVend.Causale.ModificaManualeArticolo, PrezziVendNew, Nothing, Nothing, Nothing)
                 End If
 
                 ' Aggiornamento Stato Articolo

@@ -112,14 +112,14 @@ Public Class OfferteDettaglio
         Public Sub SetDefault()
             Me.ID = -1
             Me.IDOffertaTestata = -1
-            Me.CodTipo = 1
+            Me.CodTipo = OfferteDettaglio.Tipo.TaglioPrezzo
             Me.CodStato = OfferteDettaglio.CodStato.Nuovo
             Me.CodTipoEntitaAnag = OfferteDettaglio.CodTipoEntitaAnag.Articolo
             Me.IDEntitaAnag = -1
             Me.DataInizio = #1/1/1900#
             Me.DataFine = #1/1/1900#
             Me.PrezzoVend = 0
-            Me.CodTipoValAtt = 1
+            Me.CodTipoValAtt = OfferteDettaglio.CodTipoValoreAttivazione.QuantitaArticolo
             Me.ValAtt = 1
             Me.ValAttStep = 1
             Me.ValRicompensa = 0
